@@ -43,7 +43,7 @@ Public Class CRDOFolders
         ' Subtracting one turns the saved count into the last slot index; with no saved count the
         ' default "0" gives -1 and the loop does not run. A non-numeric value raises an error here
         ' and the method returns False.
-        nCount = CInt(GetSetting(YSUtil_GetAppTitle, "TimedEmailOrganizer", "SavedFolderCount", "0")) - 1
+        nCount = CInt(GetSetting(YSUtil_GetAppTitle, "TimedEmailOrganizer", "SavedFolderCount" & SetName, "0")) - 1
         '
         For i = 0 To nCount
 
@@ -99,7 +99,7 @@ PROC_ERR:
         nCount = m_rdoFolders.Count
         ' Slots at or above the new count from an earlier, longer save stay in the settings, but
         ' reading is bounded by this count and never reaches them.
-        SaveSetting(YSUtil_GetAppTitle, "TimedEmailOrganizer", "SavedFolderCount", nCount)
+        SaveSetting(YSUtil_GetAppTitle, "TimedEmailOrganizer", "SavedFolderCount" & SetName, nCount)
         '
         For i = 0 To nCount - 1
             '

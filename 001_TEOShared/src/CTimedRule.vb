@@ -1894,6 +1894,11 @@ PROC_ERR:
     ''' needs both words somewhere in the text. "a or b" becomes ^((?=.*?a)|(?=.*?b)). "not spam"
     ''' becomes ^((?!.*?spam)). An empty findIn returns False before any regex is built.
     ''' </summary>
+    ' The keyword filter the sender and recipient conditions call is this class's Match.
+    Private Function YSUtil_CompareFilter(ByVal value As String, ByVal criteria As String) As Boolean
+        Return Match(value, criteria)
+    End Function
+
     Private Function Match(ByVal findIn As String, ByVal pattern As String) As Boolean
         Dim Expression As String        '   Used to build regular expression
         Dim myArray() As String
@@ -2493,7 +2498,7 @@ PROC_ERR:
         myEmailAddresses = Nothing
         myAnswer = myAnswer & vbTab & vbTab & "</ConditionEmailSentOnBehalfOf>" & vbNewLine
         myAnswer = myAnswer & vbTab & vbTab & "<ConditionAttachmentNameWanted>" & m_condition.AttachmentNameWanted & "</ConditionAttachmentNameWanted>" & vbNewLine
-        myAnswer = myAnswer & vbTab & vbTab & "<ConditionAttachmentName>" & m_condition.AttachmentName & "</ConditionAttachmentName>" & vbNewLine
+        myAnswer = myAnswer & vbTab & vbTab & "<ConditionAttachmentName>" & XMLEncode(m_condition.AttachmentName) & "</ConditionAttachmentName>" & vbNewLine
         myAnswer = myAnswer & vbTab & vbTab & "<ConditionHasAttachmentsWanted>" & m_condition.HasAttachmentsWanted & "</ConditionHasAttachmentsWanted>" & vbNewLine
         myAnswer = myAnswer & vbTab & vbTab & "<ConditionHasAttachments>" & m_condition.HasAttachments.ToString & "</ConditionHasAttachments>" & vbNewLine
         myAnswer = myAnswer & vbTab & vbTab & "<ConditionHasAttachmentsCount>" & m_condition.HasAttachmentsCount() & "</ConditionHasAttachmentsCount>" & vbNewLine
@@ -2504,7 +2509,7 @@ PROC_ERR:
         myAnswer = myAnswer & vbTab & vbTab & "<ConditionUnreadWanted>" & m_condition.UnreadWanted & "</ConditionUnreadWanted>" & vbNewLine
         myAnswer = myAnswer & vbTab & vbTab & "<ConditionUnread>" & m_condition.Unread.ToString() & "</ConditionUnread>" & vbNewLine
         myAnswer = myAnswer & vbTab & vbTab & "<ConditionCategoryWanted>" & m_condition.CategoryWanted & "</ConditionCategoryWanted>" & vbNewLine
-        myAnswer = myAnswer & vbTab & vbTab & "<ConditionCategory>" & m_condition.Category & "</ConditionCategory>" & vbNewLine
+        myAnswer = myAnswer & vbTab & vbTab & "<ConditionCategory>" & XMLEncode(m_condition.Category) & "</ConditionCategory>" & vbNewLine
         myAnswer = myAnswer & vbTab & vbTab & "<ConditionRepliedToWanted>" & m_condition.RepliedToWanted & "</ConditionRepliedToWanted>" & vbNewLine
         myAnswer = myAnswer & vbTab & vbTab & "<ConditionRepliedTo>" & m_condition.RepliedTo.ToString() & "</ConditionRepliedTo>" & vbNewLine
         myAnswer = myAnswer & vbTab & vbTab & "<ConditionLastModificationTimeWanted>" & m_condition.LastModificationTimeWanted.ToString() & "</ConditionLastModificationTimeWanted>" & vbNewLine
@@ -2534,7 +2539,7 @@ PROC_ERR:
         myAnswer = myAnswer & vbTab & vbTab & "<ActionClearAllCategoriesWanted>" & m_action.ClearAllCategoriesWanted & "</ActionClearAllCategoriesWanted>" & vbNewLine
         myAnswer = myAnswer & vbTab & vbTab & "<ActionModifySubjectWanted>" & m_action.ModifySubjectWanted & "</ActionModifySubjectWanted>" & vbNewLine
         myAnswer = myAnswer & vbTab & vbTab & "<ActionModifySubject>" & m_action.ModifySubject & "</ActionModifySubject>" & vbNewLine
-        myAnswer = myAnswer & vbTab & vbTab & "<ActionModifySubjectText>" & m_action.ModifySubjectText() & "</ActionModifySubjectText>" & vbNewLine
+        myAnswer = myAnswer & vbTab & vbTab & "<ActionModifySubjectText>" & XMLEncode(m_action.ModifySubjectText()) & "</ActionModifySubjectText>" & vbNewLine
         myAnswer = myAnswer & vbTab & vbTab & "<ActionCopyToFoldersWanted>" & m_action.CopyToFoldersWanted & "</ActionCopyToFoldersWanted>" & vbNewLine
         myAnswer = myAnswer & vbTab & vbTab & "<ActionCopyToFolders>" & vbNewLine
         oneRDOFolders = m_action.CopyToFolders
@@ -2720,7 +2725,7 @@ PROC_ERR:
         myEmailAddresses = Nothing
         myAnswer = myAnswer & vbTab & vbTab & "</ExceptionEmailSentOnBehalfOf>" & vbNewLine
         myAnswer = myAnswer & vbTab & vbTab & "<ExceptionAttachmentNameWanted>" & m_exception.AttachmentNameWanted & "</ExceptionAttachmentNameWanted>" & vbNewLine
-        myAnswer = myAnswer & vbTab & vbTab & "<ExceptionAttachmentName>" & m_exception.AttachmentName & "</ExceptionAttachmentName>" & vbNewLine
+        myAnswer = myAnswer & vbTab & vbTab & "<ExceptionAttachmentName>" & XMLEncode(m_exception.AttachmentName) & "</ExceptionAttachmentName>" & vbNewLine
         myAnswer = myAnswer & vbTab & vbTab & "<ExceptionHasAttachmentsWanted>" & m_exception.HasAttachmentsWanted & "</ExceptionHasAttachmentsWanted>" & vbNewLine
         myAnswer = myAnswer & vbTab & vbTab & "<ExceptionUnreadWanted>" & m_exception.UnreadWanted & "</ExceptionUnreadWanted>" & vbNewLine
         myAnswer = myAnswer & vbTab & vbTab & "<ExceptionUnread>" & m_exception.Unread.ToString() & "</ExceptionUnread>" & vbNewLine

@@ -274,6 +274,8 @@ ErrorHandler:
 
                         .ExecutionOrder = GetXnodeInteger(Node, "ExecutionOrder")
 
+                        .Tag = GetXnodeString(Node, "Tag")
+
                         .DateCreated = GetXnodeString(Node, "DateCreated")
 
                         .DateModified = GetXnodeString(Node, "DateModified")
@@ -928,11 +930,11 @@ ErrorHandler:
         ' The rules run on a worker thread while this thread keeps pumping messages every 100 ms,
         ' so Outlook's UI stays responsive. DoRulesProcessing clears _ProcessBusy once
         ' ProcessRules returns.
+        _ProcessBusy = True
         _ProcessThread = New Threading.Thread(AddressOf DoRulesProcessing)
         _ProcessThread.Start()
 
         ProcessIndex = 6
-        _ProcessBusy = True
         Do While _ProcessBusy
             ProcessIndex = 8
 

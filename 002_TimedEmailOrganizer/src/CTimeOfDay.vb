@@ -156,7 +156,7 @@ Public Class CTimeOfDay
 ' Any error skips the save and retries in one minute. Times advanced before the error are lost.
 ErrorHandler:
     Dim TheMessage As String = "Error occurred.  Reason: " & Err.Description
-    Call ElnetoShared.CYSUtil.YSUtil_MsgBox(TheMessage, MsgBoxResult.Ok, "TimedEmailOrganizer.frmExecuteRules.cmdRun")
+    Call TEOShared.SharedGlobals.YSUtil_MsgBox(TheMessage, MsgBoxResult.Ok, "TimedEmailOrganizer.frmExecuteRules.cmdRun")
     RaiseEvent SetTimer(60000)
 
     Return False

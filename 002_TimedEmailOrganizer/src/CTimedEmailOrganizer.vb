@@ -340,6 +340,15 @@ E_Handler:
     End Function
 
     Private Function ElnetoInterfaceEngine_IModuleAPI_YSHotkeyAction(ByRef theHotkey As HookLibrary.KeyStroke) As Integer Implements IModuleAPI.YSHotkeyAction
+        On Error GoTo E_Handler
+        ' The execute-rules hotkey runs all rules, as the rules engine's timer does.
+        If GetSetting(YSUtil_GetAppTitle, "TimedEmailOrganizer", "HotkeyExecuteRulesEnabled", CStr(False)) Then
+            Dim myRules As New CTimedRules
+            If myRules.Load("") Then myRules.ExecuteAllRules(m_engine)
+        End If
+        Exit Function
+E_Handler:
+        YSUtil_MsgBox("Error occurred.  Reason: " & Err.Description, , "TimedEmailOrganizer.YSHotkeyAction")
     End Function
 
     Private Function ElnetoInterfaceEngine_IModuleAPI_YSItemEvent(ByRef EventSelector As EventSelectors.EventSelectorType, ByRef item As Object, ByRef Cancel As Boolean, ByRef folderEntryId As String, ByRef folderStoreId As String) As Integer Implements IModuleAPI.YSItemEvent

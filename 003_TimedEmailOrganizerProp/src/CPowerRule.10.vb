@@ -132,7 +132,7 @@ Partial Public Class CPowerRule
 
 ProcError:
         ' The handler shows the message and returns the flag as it stood when the error occurred.
-        CYSUtil.YSUtil_MsgBox("Error occurred.  Reason: " & Err.Description, MsgBoxResult.Ok, "TimedEmailOrganizer.CPowerRule.AreConditionsRestorable")
+        YSUtil_MsgBox("Error occurred.  Reason: " & Err.Description, MsgBoxResult.Ok, "TimedEmailOrganizer.CPowerRule.AreConditionsRestorable")
         Return bConditionsValid
     End Function
 
@@ -259,7 +259,7 @@ ProcError:
         Return bActionsValid
 
 ProcError:
-        CYSUtil.YSUtil_MsgBox("Error occurred.  Reason: " & Err.Description, MsgBoxResult.Ok, "TimedEmailOrganizer.CPowerRule.AreActionsRestorable")
+        YSUtil_MsgBox("Error occurred.  Reason: " & Err.Description, MsgBoxResult.Ok, "TimedEmailOrganizer.CPowerRule.AreActionsRestorable")
         Return bActionsValid
     End Function
 
@@ -372,7 +372,7 @@ ProcError:
         Return bExceptionsValid
 
 ProcError:
-        CYSUtil.YSUtil_MsgBox("Error occurred.  Reason: " & Err.Description, MsgBoxResult.Ok, "TimedEmailOrganizer.CPowerRule.AreExceptionsRestorable")
+        YSUtil_MsgBox("Error occurred.  Reason: " & Err.Description, MsgBoxResult.Ok, "TimedEmailOrganizer.CPowerRule.AreExceptionsRestorable")
         Return bExceptionsValid
     End Function
 
@@ -408,7 +408,7 @@ ProcError:
         Exit Function
 
 ProcError:
-        CYSUtil.YSUtil_MsgBox("Error occurred.  Reason: " & Err.Description, MsgBoxResult.Ok, "TimedEmailOrganizer.CPowerRule.FetchAccount")
+        YSUtil_MsgBox("Error occurred.  Reason: " & Err.Description, MsgBoxResult.Ok, "TimedEmailOrganizer.CPowerRule.FetchAccount")
         Exit Function
     End Function
 
@@ -443,7 +443,7 @@ ProcError:
         Exit Function
 
 ProcError:
-        CYSUtil.YSUtil_MsgBox("Error occurred.  Reason: " & Err.Description, MsgBoxResult.Ok, "TimedEmailOrganizer.CPowerRule.FetchAddressList")
+        YSUtil_MsgBox("Error occurred.  Reason: " & Err.Description, MsgBoxResult.Ok, "TimedEmailOrganizer.CPowerRule.FetchAddressList")
         Exit Function
     End Function
 
@@ -529,7 +529,7 @@ ProcError:
         Exit Function
 
 ProcError:
-        CYSUtil.YSUtil_MsgBox("Error occurred.  Reason: " & Err.Description, MsgBoxResult.Ok, "TimedEmailOrganizer.CPowerRule.FetchAddressList")
+        YSUtil_MsgBox("Error occurred.  Reason: " & Err.Description, MsgBoxResult.Ok, "TimedEmailOrganizer.CPowerRule.FetchAddressList")
         Exit Function
     End Function
 
@@ -555,7 +555,7 @@ ProcError:
         Exit Function
 
 ProcError:
-        CYSUtil.YSUtil_MsgBox("Error occurred.  Reason: " & Err.Description, MsgBoxResult.Ok, "TimedEmailOrganizer.CPowerRule.FetchImportance")
+        YSUtil_MsgBox("Error occurred.  Reason: " & Err.Description, MsgBoxResult.Ok, "TimedEmailOrganizer.CPowerRule.FetchImportance")
         Exit Function
     End Function
 
@@ -585,7 +585,7 @@ ProcError:
         Exit Function
 
 ProcError:
-        CYSUtil.YSUtil_MsgBox("Error occurred.  Reason: " & Err.Description, MsgBoxResult.Ok, "TimedEmailOrganizer.CPowerRule.FetchMarkInterval")
+        YSUtil_MsgBox("Error occurred.  Reason: " & Err.Description, MsgBoxResult.Ok, "TimedEmailOrganizer.CPowerRule.FetchMarkInterval")
         Exit Function
     End Function
 

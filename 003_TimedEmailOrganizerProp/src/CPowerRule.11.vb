@@ -6,7 +6,7 @@ Imports SperryShared.CYSUtil
 Imports RichTextBoxLinks
 
 Partial Public Class CPowerRule
-    Inherits Outlook.Rule
+    Implements Outlook.Rule
 
     ''' <summary>
     ''' Adds a display of Conditions, Actions, and Exceptions to an existing Rich Text Box.

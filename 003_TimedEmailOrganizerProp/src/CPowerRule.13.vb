@@ -689,7 +689,7 @@ Partial Public Class CPowerRule
 Error_Handler:
         ' Err.Description is shown in a message box titled with the class and method name. The
         ' error is not raised again.
-        CYSUtil.YSUtil_MsgBox("Error occurred.  Reason: " & Err.Description, MsgBoxResult.Ok, "TimedEmailOrganizer.CPowerRule." & sMODULE_NAME)
+        YSUtil_MsgBox("Error occurred.  Reason: " & Err.Description, MsgBoxResult.Ok, "TimedEmailOrganizer.CPowerRule." & sMODULE_NAME)
 
         ' bReturn keeps the False it was declared with, so an error always gives False after the
         ' message box.

@@ -332,7 +332,7 @@ Error_Handler:
         ' After the message box the function returns an empty string. That is the same result as a
         ' rule with no enabled conditions.
         Dim msg As String = "Error occurred.  Reason: " & Err.Description
-        CYSUtil.YSUtil_MsgBox(msg, MsgBoxResult.Ok, "TimedEmailOrganizer.CPowerRule.ConditionsAsText")
+        YSUtil_MsgBox(msg, MsgBoxResult.Ok, "TimedEmailOrganizer.CPowerRule.ConditionsAsText")
         Return ""
 
     End Function
@@ -664,7 +664,7 @@ Error_Handler:
         ' The caption names this method so the message box shows which builder failed. The empty
         ' return cannot be told apart from a rule with no enabled actions.
         Dim msg As String = "Error occurred.  Reason: " & Err.Description
-        CYSUtil.YSUtil_MsgBox(msg, MsgBoxResult.Ok, "TimedEmailOrganizer.CPowerRule.ActionsAsText")
+        YSUtil_MsgBox(msg, MsgBoxResult.Ok, "TimedEmailOrganizer.CPowerRule.ActionsAsText")
         Return ""
 
     End Function

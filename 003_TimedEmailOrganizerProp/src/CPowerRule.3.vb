@@ -329,7 +329,7 @@ Partial Public Class CPowerRule
 ' the empty string set at the top, because theExceptionsStr is not assigned to the return value on
 ' this path.
 ErrHandler:
-        CYSUtil.YSUtil_MsgBox("Error occurred.  Reason: " & Err.Description, MsgBoxResult.Ok, "TimedEmailOrganizer.CPowerRule.ExceptionsAsText")
+        YSUtil_MsgBox("Error occurred.  Reason: " & Err.Description, MsgBoxResult.Ok, "TimedEmailOrganizer.CPowerRule.ExceptionsAsText")
     End Function
 
     ''' <summary>
@@ -426,9 +426,9 @@ ErrHandler:
 ' After the message box and Err.Clear the function returns Nothing, because no value is assigned
 ' on this path. The callers in this file add that Nothing to m_contactsList.
 ErrHandler:
-        CYSUtil.YSUtil_MsgBox("Error occurred.  Reason: " & Err.Description, MsgBoxResult.Ok, "TimedEmailOrganizer.CPowerRule.GetRecipientSMTPAddress")
+        YSUtil_MsgBox("Error occurred.  Reason: " & Err.Description, MsgBoxResult.Ok, "TimedEmailOrganizer.CPowerRule.GetRecipientSMTPAddress")
         If addrEntry IsNot Nothing Then
-            CYSUtil.YSUtil_MsgBox("More information: AddressEntryType: " & addrEntry.AddressEntryUserType.ToString & "; Address: " & addrEntry.Address, MsgBoxResult.Ok, "TimedEmailOrganizer.CPowerRule.GetRecipientInformation")
+            YSUtil_MsgBox("More information: AddressEntryType: " & addrEntry.AddressEntryUserType.ToString & "; Address: " & addrEntry.Address, MsgBoxResult.Ok, "TimedEmailOrganizer.CPowerRule.GetRecipientInformation")
         End If
         Err.Clear()
     End Function
@@ -514,9 +514,9 @@ ErrHandler:
 ' ByRef outputs keep whatever was set before the error. SMTPAddress may still be "" while fullName
 ' already holds recip.Name.
 ErrHandler:
-        CYSUtil.YSUtil_MsgBox("Error occurred.  Reason: " & Err.Description, MsgBoxResult.Ok, "TimedEmailOrganizer.CPowerRule.GetRecipientInformation")
+        YSUtil_MsgBox("Error occurred.  Reason: " & Err.Description, MsgBoxResult.Ok, "TimedEmailOrganizer.CPowerRule.GetRecipientInformation")
         If theEntry IsNot Nothing Then
-            CYSUtil.YSUtil_MsgBox("More information: AddressEntryType: " & theEntry.AddressEntryUserType.ToString & "; Address: " & theEntry.Address, MsgBoxResult.Ok, "TimedEmailOrganizer.CPowerRule.GetRecipientInformation")
+            YSUtil_MsgBox("More information: AddressEntryType: " & theEntry.AddressEntryUserType.ToString & "; Address: " & theEntry.Address, MsgBoxResult.Ok, "TimedEmailOrganizer.CPowerRule.GetRecipientInformation")
         End If
         Err.Clear()
     End Sub

@@ -8,7 +8,7 @@ Imports ElnetoShared
 Imports System.Xml
 
 Partial Public Class CPowerRule
-	Inherits Outlook.Rule
+	Implements Outlook.Rule
 
 	'Build the conditions into XML and return it as a string.
 	Public Function ConditionsAsXML() As String
@@ -319,8 +319,7 @@ Partial Public Class CPowerRule
                     olAddressBook = colconditions.SenderInAddressList
                     If olAddressBook.Enabled Then
                         Dim v As Object = olAddressBook.AddressList
-                        Dim listNames As String = FetchAddressListNamesFromList(CType(v, Outlook.AddressList))
-                        strTemp &= strPrefix & "sender is in the address list specified by " & listNames
+                        strLine = "  <ConditionSenderInAddressBook Enabled=" & Chr(34) & "True" & Chr(34) & "><ConditionSenderInAddressBookData0><![CDATA[" & XMLEncode(CType(v, Outlook.AddressList).Name) & "]]></ConditionSenderInAddressBookData0></ConditionSenderInAddressBook>"
                         strTemp &= ControlChars.NewLine & strLine
                     End If
                     olAddressBook = Nothing
@@ -394,7 +393,7 @@ Partial Public Class CPowerRule
 ProcError: 
         ' The message names this method so the error's source can be told apart. The return value
         ' stays the empty string set at the start.
-        CYSUtil.YSUtil_MsgBox("Error occurred.  Reason: " & Err.Description, MsgBoxResult.Ok, "TimedEmailOrganizer.CPowerRule.ConditionsAsXML")
+        YSUtil_MsgBox("Error occurred.  Reason: " & Err.Description, MsgBoxResult.Ok, "TimedEmailOrganizer.CPowerRule.ConditionsAsXML")
 		Exit Function
 	End Function
 	

@@ -418,7 +418,7 @@ Partial Public Class CPowerRule
 ErrorHandler:
         strMsg = "Error occurred.  Reason: " & Err.Description
         ' The caption names the method so the user can tell which step failed.
-        CYSUtil.YSUtil_MsgBox(strMsg, MsgBoxResult.Ok, "TimedEmailOrganizer.CPowerRule.ExceptionsAsXML")
+        YSUtil_MsgBox(strMsg, MsgBoxResult.Ok, "TimedEmailOrganizer.CPowerRule.ExceptionsAsXML")
 Cleanup:
         Exit Function
 
@@ -528,7 +528,7 @@ Cleanup:
 ErrorHandler:
         ' Any error in parsing or in setting rule properties ends the restore here after the
         ' message is shown.
-        CYSUtil.YSUtil_MsgBox("Error occurred.  Reason: " & Err.Description, MsgBoxResult.Ok, "TimedEmailOrganizer.CPowerRule.RestoreFromXML")
+        YSUtil_MsgBox("Error occurred.  Reason: " & Err.Description, MsgBoxResult.Ok, "TimedEmailOrganizer.CPowerRule.RestoreFromXML")
 Cleanup:
         Exit Function
     End Function

@@ -529,7 +529,7 @@ ErrorHandler:
         ' the last marker reached. The function then returns False. allConditionsRestored keeps
         ' whatever value it had when the error occurred, so callers should rely on the return
         ' value.
-        CYSUtil.YSUtil_MsgBox("Error occurred at line " & lCount & ".  Reason: " & Err.Description, MsgBoxResult.Ok, "TimedEmailOrganizer.CPowerRule.RestoreConditionsFromNode")
+        YSUtil_MsgBox("Error occurred at line " & lCount & ".  Reason: " & Err.Description, MsgBoxResult.Ok, "TimedEmailOrganizer.CPowerRule.RestoreConditionsFromNode")
     End Function
 
 End Class

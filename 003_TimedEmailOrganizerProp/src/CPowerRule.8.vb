@@ -627,7 +627,7 @@ Partial Public Class CPowerRule
 ' Actions applied to olRule before the error stay applied. The error is shown to the user, not
 ' logged, and the function returns False.
 VBErrHandler:
-        CYSUtil.YSUtil_MsgBox("Error occurred.  Reason: " & Err.Description, MsgBoxResult.Ok,
+        YSUtil_MsgBox("Error occurred.  Reason: " & Err.Description, MsgBoxResult.Ok,
                "TimedEmailOrganizer.CPowerRule.RestoreActionsFromNode")
     End Function
 #End Region

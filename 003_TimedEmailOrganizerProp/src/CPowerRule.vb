@@ -34,7 +34,7 @@ Partial Public Class CPowerRule
         Dim doFullPaths As Integer
 
         ' Set the initial value for the "viewing style" full
-        doFullPaths = Microsoft.VisualBasic.GetSetting(CYSUtil.YSUtil_GetAppTitle(), "TimedEmailOrganizer", "DisplayFullFolderPaths", "0")
+        doFullPaths = Microsoft.VisualBasic.GetSetting(YSUtil_GetAppTitle(), "TimedEmailOrganizer", "DisplayFullFolderPaths", "0")
         ' Any nonzero value converts to True.
         If doFullPaths Then
             m_useFolderShortNames = False
@@ -88,8 +88,8 @@ Partial Public Class CPowerRule
         Exit Sub
 errorHandler:
         ' The first box gives the error text, the second the rule and folder.
-        Call CYSUtil.YSUtil_MsgBox("Error occurred.  Reason: " & Err.Description, , "TimedEmailOrganizer.CPowerRule.Execute")
-        Call CYSUtil.YSUtil_MsgBox("Error occurred while running rule '" & m_olRule.Name & "' on folder '" & Folder.Name & "'", , "TimedEmailOrganizer.CPowerRule.Execute")
+        Call YSUtil_MsgBox("Error occurred.  Reason: " & Err.Description, , "TimedEmailOrganizer.CPowerRule.Execute")
+        Call YSUtil_MsgBox("Error occurred while running rule '" & m_olRule.Name & "' on folder '" & Folder.Name & "'", , "TimedEmailOrganizer.CPowerRule.Execute")
     End Sub
     Public Property ExecutionOrder() As Integer Implements Outlook._Rule.ExecutionOrder
         Get
@@ -228,7 +228,7 @@ errorHandler:
                             ' partial match counts. For example, a user category "Work" is found
                             ' inside "Homework". One match among several assigned names is enough
                             ' to pass.
-                            theStringLocation = InStr(searchString, theUserCategory.Name, theStringSearchOption)
+                            theStringLocation = InStr(searchString, theUserCategory.Name, CType(theStringSearchOption, CompareMethod))
                             If theStringLocation > 0 Then
                                 theUserCategoryFound = True
                                 GoTo DoneCategoriesSearch
@@ -344,7 +344,7 @@ DoneCategoriesSearch:
         Next
         Return invalidBool
 errorHandler:
-        Call CYSUtil.YSUtil_MsgBox("Error occurred.  Reason: " & Err.Description, , "TimedEmailOrganizer.CPowerRule.Invalid")
+        Call YSUtil_MsgBox("Error occurred.  Reason: " & Err.Description, , "TimedEmailOrganizer.CPowerRule.Invalid")
         Return invalidBool
 
     End Function
@@ -569,7 +569,7 @@ breakoutOfForLoop:
         befconditions = Nothing
         Return isRestorable
 errorHandler:
-        Call CYSUtil.YSUtil_MsgBox("Error occurred.  Reason: " & Err.Description, , "TimedEmailOrganizer.CPowerRule.AreConditionsRestorable")
+        Call YSUtil_MsgBox("Error occurred.  Reason: " & Err.Description, , "TimedEmailOrganizer.CPowerRule.AreConditionsRestorable")
         ' An error reports False, but edits made before it remain on the rule.
         Return False
     End Function
@@ -595,7 +595,7 @@ errorHandler:
 errorHandler:
         ' A Nothing array makes Length throw. The error is shown here and not raised, and the
         ' caller carries on with its list unchanged.
-        Call CYSUtil.YSUtil_MsgBox("Error occurred.  Reason: " & Err.Description, , "TimedEmailOrganizer.CPowerRule.AppendTextToList")
+        Call YSUtil_MsgBox("Error occurred.  Reason: " & Err.Description, , "TimedEmailOrganizer.CPowerRule.AppendTextToList")
 
     End Sub
     ''' <summary>
@@ -669,7 +669,7 @@ errorHandler:
         Exit Sub
 errorHandler:
         ' An error stops at the current recipient; recipients added before it stay in the list.
-        Call CYSUtil.YSUtil_MsgBox("Error occurred.  Reason: " & Err.Description, , "TimedEmailOrganizer.CPowerRule.AppendRecipientsToList")
+        Call YSUtil_MsgBox("Error occurred.  Reason: " & Err.Description, , "TimedEmailOrganizer.CPowerRule.AppendRecipientsToList")
 
     End Sub
 
@@ -715,7 +715,7 @@ errorHandler:
         End If
         Return AreConditionsIdentical
 errorHandler:
-        Call CYSUtil.YSUtil_MsgBox("Error occurred.  Reason: " & Err.Description, , "TimedEmailOrganizer.CPowerRule.AreConditionsIdentical")
+        Call YSUtil_MsgBox("Error occurred.  Reason: " & Err.Description, , "TimedEmailOrganizer.CPowerRule.AreConditionsIdentical")
         Return AreEnabledConditionsIdentical
 
     End Function

@@ -94,7 +94,7 @@ Public Class UC1
 
         Exit Sub
 ErrorHandler:
-        CYSUtil.YSUtil_MsgBox("Error occurred.  Reason: " & Err.Description, MsgBoxResult.Ok, "TimedEmailOrganizer.cmdStartEngine")
+        YSUtil_MsgBox("Error occurred.  Reason: " & Err.Description, MsgBoxResult.Ok, "TimedEmailOrganizer.cmdStartEngine")
         Exit Sub
     End Sub
 
@@ -110,7 +110,7 @@ ErrorHandler:
 
         Exit Sub
 ErrorHandler:
-        CYSUtil.YSUtil_MsgBox("Error occurred.  Reason: " & Err.Description, MsgBoxResult.Ok, "TimedEmailOrganizer.cmdStopEngine")
+        YSUtil_MsgBox("Error occurred.  Reason: " & Err.Description, MsgBoxResult.Ok, "TimedEmailOrganizer.cmdStopEngine")
         Exit Sub
     End Sub
 
@@ -157,7 +157,7 @@ ErrorHandler:
         Me.OpenFileDialog1.Multiselect = False
 
         Dim myMRU As String
-        myMRU = GetSetting(CYSUtil.YSUtil_GetAppTitle, m_section, "MRUReportPath", "")
+        myMRU = GetSetting(YSUtil_GetAppTitle, m_section, "MRUReportPath", "")
 
         ' The dialog starts in the last recorded report folder, or else in the Elneto Software
         ' folder under the application data folder.
@@ -166,7 +166,7 @@ ErrorHandler:
             OpenFileDialog1.InitialDirectory = myMRU
         Else
             OpenFileDialog1.FileName = "Timed Email Organizer Report.txt"
-            OpenFileDialog1.InitialDirectory = CYSUtil.YSUtil_GetAppDataFolder() & "\Elneto Software"
+            OpenFileDialog1.InitialDirectory = YSUtil_GetAppDataFolder() & "\Elneto Software"
         End If
 
         OpenFileDialog1.DefaultExt = ""
@@ -183,7 +183,7 @@ ErrorHandler:
             myFullFileName = OpenFileDialog1.FileName
             myFilePath = System.IO.Path.GetDirectoryName(myFullFileName)
 
-            SaveSetting(CYSUtil.YSUtil_GetAppTitle, m_section, "MRUPath", myFilePath)
+            SaveSetting(YSUtil_GetAppTitle, m_section, "MRUReportPath", myFilePath)
 
 
             ' With "Open", ShellExecute starts the file's associated program. Its return value is
@@ -193,7 +193,7 @@ ErrorHandler:
         End If
         Exit Sub
 ErrorHandler:
-        CYSUtil.YSUtil_MsgBox("Error occurred.  Reason: " & Err.Description, Nothing, "TimedEmailOrganizer.cmdViewReport")
+        YSUtil_MsgBox("Error occurred.  Reason: " & Err.Description, Nothing, "TimedEmailOrganizer.cmdViewReport")
         Exit Sub
     End Sub
 
@@ -203,7 +203,7 @@ ErrorHandler:
         ' running timer form. Unchecking is saved only by Apply.
         If Not m_initializing Then
             If chkShowEngine.Checked = True Then
-                SaveSetting(CYSUtil.YSUtil_GetAppTitle, m_section, "ShowEngineWanted", CStr(True))
+                SaveSetting(YSUtil_GetAppTitle, m_section, "ShowEngineWanted", CStr(True))
                 If Not GlobalShared.m_myFrmTimer Is Nothing Then
                     GlobalShared.m_myFrmTimer.Visible = True
                 Else
@@ -267,7 +267,7 @@ ErrorHandler:
 
         Exit Sub
 ErrorHandler:
-        CYSUtil.YSUtil_MsgBox("Error occurred.  Reason: " & Err.Description, MsgBoxResult.Ok, "TimedEmailOrganizer.cmdImportOutlookRules")
+        YSUtil_MsgBox("Error occurred.  Reason: " & Err.Description, MsgBoxResult.Ok, "TimedEmailOrganizer.cmdImportOutlookRules")
         Exit Sub
     End Sub
 
@@ -293,7 +293,7 @@ ErrorHandler:
 
         Exit Sub
 ErrorHandler:
-        CYSUtil.YSUtil_MsgBox("Error occurred.  Reason: " & Err.Description, MsgBoxResult.Ok, "TimedEmailOrganizer.cmdDSERules")
+        YSUtil_MsgBox("Error occurred.  Reason: " & Err.Description, MsgBoxResult.Ok, "TimedEmailOrganizer.cmdDSERules")
         Exit Sub
     End Sub
 
@@ -315,7 +315,7 @@ ErrorHandler:
 
         Exit Sub
 ErrorHandler:
-        CYSUtil.YSUtil_MsgBox("Error occurred.  Reason: " & Err.Description, MsgBoxResult.Ok, "TimedEmailOrganizer.cmdIMORules")
+        YSUtil_MsgBox("Error occurred.  Reason: " & Err.Description, MsgBoxResult.Ok, "TimedEmailOrganizer.cmdIMORules")
         Exit Sub
     End Sub
 
@@ -337,7 +337,7 @@ ErrorHandler:
 
         Exit Sub
 ErrorHandler:
-        CYSUtil.YSUtil_MsgBox("Error occurred.  Reason: " & Err.Description, MsgBoxResult.Ok, "TimedEmailOrganizer.cmdSIORules")
+        YSUtil_MsgBox("Error occurred.  Reason: " & Err.Description, MsgBoxResult.Ok, "TimedEmailOrganizer.cmdSIORules")
         Exit Sub
     End Sub
 
@@ -383,7 +383,7 @@ ErrorHandler:
         myProgressBar.lblStatus.Text = "Running"
 
         'make an ordered list of retrieved rules
-        allArguments = GetAllSettings(CYSUtil.YSUtil_GetAppTitle, "MailOrganizer")
+        allArguments = GetAllSettings(YSUtil_GetAppTitle, "MailOrganizer")
         ' This is the upper bound of the first dimension, which is the index of the last
         ' name/value pair.
         upperBound = UBound(allArguments)
@@ -567,7 +567,7 @@ ErrorHandler:
         Exit Function
 
 ErrorHandler:
-        CYSUtil.YSUtil_MsgBox("Error occurred.  Reason: " & Err.Description, MsgBoxResult.Ok, "TimedEmailOrganizer.ImportIMORules")
+        YSUtil_MsgBox("Error occurred.  Reason: " & Err.Description, MsgBoxResult.Ok, "TimedEmailOrganizer.ImportIMORules")
         Exit Function
     End Function
 
@@ -658,7 +658,7 @@ ErrorHandler:
         Return retVal
 
 ErrorHandler:
-        CYSUtil.YSUtil_MsgBox("Error occurred at line " & errorCode & ".  Reason: " & Err.Description, MsgBoxResult.Ok, "TimedEmailOrganizer.ImportKeywordsRule")
+        YSUtil_MsgBox("Error occurred at line " & errorCode & ".  Reason: " & Err.Description, MsgBoxResult.Ok, "TimedEmailOrganizer.ImportKeywordsRule")
         Return retVal
     End Function
 
@@ -752,7 +752,7 @@ ErrorHandler:
         Return retVal
 
 ErrorHandler:
-        CYSUtil.YSUtil_MsgBox("Error occurred at line " & errorCode & ".  Reason: " & Err.Description, MsgBoxResult.Ok, "TimedEmailOrganizer.ImportContactsRule")
+        YSUtil_MsgBox("Error occurred at line " & errorCode & ".  Reason: " & Err.Description, MsgBoxResult.Ok, "TimedEmailOrganizer.ImportContactsRule")
         Return retVal
     End Function
 
@@ -796,7 +796,7 @@ ErrorHandler:
         myProgressBar.lblStatus.Text = "Running"
 
         'make an ordered list of retrieved rules
-        allArguments = GetAllSettings(CYSUtil.YSUtil_GetAppTitle, "SentOrganizer")
+        allArguments = GetAllSettings(YSUtil_GetAppTitle, "SentOrganizer")
         upperBound = UBound(allArguments)
         Dim myList As New SortedList
         For i = 0 To upperBound
@@ -957,7 +957,7 @@ ErrorHandler:
         Exit Function
 
 ErrorHandler:
-        CYSUtil.YSUtil_MsgBox("Error occurred.  Reason: " & Err.Description, MsgBoxResult.Ok, "TimedEmailOrganizer.ImportSIORules")
+        YSUtil_MsgBox("Error occurred.  Reason: " & Err.Description, MsgBoxResult.Ok, "TimedEmailOrganizer.ImportSIORules")
         Exit Function
     End Function
 
@@ -1092,7 +1092,7 @@ ErrorHandler:
         Exit Function
 
 ErrorHandler:
-        CYSUtil.YSUtil_MsgBox("Error occurred.  Reason: " & Err.Description, MsgBoxResult.Ok, "TimedEmailOrganizer.ImportDSERules")
+        YSUtil_MsgBox("Error occurred.  Reason: " & Err.Description, MsgBoxResult.Ok, "TimedEmailOrganizer.ImportDSERules")
         Exit Function
     End Function
 
@@ -1119,7 +1119,7 @@ ErrorHandler:
         m_initializing = False
         Exit Sub
 ErrorHandler:
-        CYSUtil.YSUtil_MsgBox("Error occurred.  Reason: " & Err.Description, MsgBoxResult.Ok, "TimedEmailOrganizer.UserControl_Show")
+        YSUtil_MsgBox("Error occurred.  Reason: " & Err.Description, MsgBoxResult.Ok, "TimedEmailOrganizer.UserControl_Show")
         Exit Sub
     End Sub
 
@@ -1141,7 +1141,7 @@ ErrorHandler:
         m_engine = m_host.engine
         Exit Sub
 ErrorHandler:
-        CYSUtil.YSUtil_MsgBox("Error occurred.  Reason: " & Err.Description, MsgBoxResult.Ok, "TimedEmailOrganizer.SetHost")
+        YSUtil_MsgBox("Error occurred.  Reason: " & Err.Description, MsgBoxResult.Ok, "TimedEmailOrganizer.SetHost")
         Exit Sub
     End Sub
 
@@ -1170,8 +1170,8 @@ ErrorHandler:
     Public Sub Apply() Implements ElnetoInterfaceEngine.IModulePropAPI.Apply
         On Error GoTo ErrorHandler
 
-        SaveSetting(CYSUtil.YSUtil_GetAppTitle, m_section, "TimerEnabled", CStr(Me.chkTimerEnabled.Checked))
-        SaveSetting(CYSUtil.YSUtil_GetAppTitle, m_section, "TimerGranularity", Me.txtTimerGranularity.Text)
+        SaveSetting(YSUtil_GetAppTitle, m_section, "TimerEnabled", CStr(Me.chkTimerEnabled.Checked))
+        SaveSetting(YSUtil_GetAppTitle, m_section, "TimerGranularity", Me.txtTimerGranularity.Text)
 
 
         Dim oldEnabled As Boolean
@@ -1182,38 +1182,38 @@ ErrorHandler:
 
         ' This is read before it is overwritten below, so the change check can compare the old
         ' state with the new one.
-        oldEnabled = GetSetting(CYSUtil.YSUtil_GetAppTitle, m_section, m_hotkeyExecuteRulesEnabled, CStr(False))
+        oldEnabled = GetSetting(YSUtil_GetAppTitle, m_section, m_hotkeyExecuteRulesEnabled, CStr(False))
 
-        SaveSetting(CYSUtil.YSUtil_GetAppTitle, m_section, m_hotkeyExecuteRulesEnabled, CStr(Me.chkHotkeyEnabled.Checked))
-        newKeystroke = GetSetting(CYSUtil.YSUtil_GetAppTitle, m_section, m_hotkeyOldKeystrokeDisplay, "F8")
+        SaveSetting(YSUtil_GetAppTitle, m_section, m_hotkeyExecuteRulesEnabled, CStr(Me.chkHotkeyEnabled.Checked))
+        newKeystroke = GetSetting(YSUtil_GetAppTitle, m_section, m_hotkeyOldKeystrokeDisplay, "F8")
         'this translates it into a keystroke from a string. the string can be blank, like c_none which is a keystroke
         oldKeystroke = CYSUtil.YSUtil_ConvertToHotkey(newKeystroke)
 
         hotkeyDisplay = CYSUtil.YSUtil_GetHotkeyDisplayText(m_hotkeyExecuteRules)
         ' This is saved before the engine is told to refresh, so the new key is already stored
         ' when the message arrives.
-        SaveSetting(CYSUtil.YSUtil_GetAppTitle, m_section, m_hotkeyExecuteRulesDisplay, hotkeyDisplay)
+        SaveSetting(YSUtil_GetAppTitle, m_section, m_hotkeyExecuteRulesDisplay, hotkeyDisplay)
 
         If m_host.engine IsNot Nothing Then
             ' The engine is messaged only when the enabled flag or the key changed. An Apply with
             ' no hotkey change sends nothing.
             If oldEnabled <> Me.chkHotkeyEnabled.Checked Or Not oldKeystroke.IsMatch(m_hotkeyExecuteRules) Then
-                SaveSetting(CYSUtil.YSUtil_GetAppTitle, m_section, m_hotkeyOldKeystrokeDisplay, newKeystroke)
+                SaveSetting(YSUtil_GetAppTitle, m_section, m_hotkeyOldKeystrokeDisplay, newKeystroke)
                 m_host.engine.YSSendMessageToModule(m_section, "RefreshHotkeyExecuteRules")
             End If
         End If
 
-        SaveSetting(CYSUtil.YSUtil_GetAppTitle, m_section, "OutgoingCopyWanted", CStr(chkOutgoingCopyWanted.Checked))
-        SaveSetting(CYSUtil.YSUtil_GetAppTitle, m_section, "IncomingCopyWanted", CStr(chkIncomingCopyWanted.Checked))
-        SaveSetting(CYSUtil.YSUtil_GetAppTitle, m_section, "ReportWanted", CStr(chkReportWanted.Checked))
-        SaveSetting(CYSUtil.YSUtil_GetAppTitle, m_section, "ShowEngineWanted", CStr(chkShowEngine.Checked))
-        SaveSetting(CYSUtil.YSUtil_GetAppTitle, m_section, "DebugLogWanted", CStr(chkDebugLog.Checked))
+        SaveSetting(YSUtil_GetAppTitle, m_section, "OutgoingCopyWanted", CStr(chkOutgoingCopyWanted.Checked))
+        SaveSetting(YSUtil_GetAppTitle, m_section, "IncomingCopyWanted", CStr(chkIncomingCopyWanted.Checked))
+        SaveSetting(YSUtil_GetAppTitle, m_section, "ReportWanted", CStr(chkReportWanted.Checked))
+        SaveSetting(YSUtil_GetAppTitle, m_section, "ShowEngineWanted", CStr(chkShowEngine.Checked))
+        SaveSetting(YSUtil_GetAppTitle, m_section, "DebugLogWanted", CStr(chkDebugLog.Checked))
 
         Me.C1DockingTab1.SelectedIndex = 0
         m_isDirty = False
         Exit Sub
 ErrorHandler:
-        CYSUtil.YSUtil_MsgBox("Error occurred.  Reason: " & Err.Description, MsgBoxResult.Ok, "TimedEmailOrganizer.Apply")
+        YSUtil_MsgBox("Error occurred.  Reason: " & Err.Description, MsgBoxResult.Ok, "TimedEmailOrganizer.Apply")
         Exit Sub
     End Sub
     ''' <summary>
@@ -1227,9 +1227,9 @@ ErrorHandler:
         m_initializing = True
 
         Me.C1DockingTab1.SelectedIndex = 0
-        Me.chkTimerEnabled.Checked = CBool(GetSetting(CYSUtil.YSUtil_GetAppTitle, m_section, "TimerEnabled", CStr(True)))
-        Me.txtTimerGranularity.Text = GetSetting(CYSUtil.YSUtil_GetAppTitle, m_section, "TimerGranularity", CStr(30))
-        Me.lblEngineLastRanAt.Text = "Engine last ran at: " & GetSetting(CYSUtil.YSUtil_GetAppTitle, m_section, "EngineLastRanAt", "Never")
+        Me.chkTimerEnabled.Checked = CBool(GetSetting(YSUtil_GetAppTitle, m_section, "TimerEnabled", CStr(True)))
+        Me.txtTimerGranularity.Text = GetSetting(YSUtil_GetAppTitle, m_section, "TimerGranularity", CStr(30))
+        Me.lblEngineLastRanAt.Text = "Engine last ran at: " & GetSetting(YSUtil_GetAppTitle, m_section, "EngineLastRanAt", "Never")
 
         If GlobalShared.m_myFrmTimer IsNot Nothing Then
             SharedGlobals.WriteToLog("LoadValues", "TEO Timer is running")
@@ -1243,19 +1243,19 @@ ErrorHandler:
             Me.cmdStopEngine.Enabled = False
         End If
 
-        Me.chkHotkeyEnabled.Checked = CBool(GetSetting(CYSUtil.YSUtil_GetAppTitle, m_section, m_hotkeyExecuteRulesEnabled, CStr(False)))
+        Me.chkHotkeyEnabled.Checked = CBool(GetSetting(YSUtil_GetAppTitle, m_section, m_hotkeyExecuteRulesEnabled, CStr(False)))
         Dim newerKeystroke As String
         ' The stored display text doubles as the stored key. It is converted back into the
         ' KeyStroke and shown unchanged.
-        newerKeystroke = GetSetting(CYSUtil.YSUtil_GetAppTitle, m_section, m_hotkeyExecuteRulesDisplay, "F8")
+        newerKeystroke = GetSetting(YSUtil_GetAppTitle, m_section, m_hotkeyExecuteRulesDisplay, "F8")
         m_hotkeyExecuteRules = CYSUtil.YSUtil_ConvertToHotkey(newerKeystroke)
         Me.lblHotkeyExecuteRules.Text = newerKeystroke
 
-        Me.chkOutgoingCopyWanted.Checked = CBool(GetSetting(CYSUtil.YSUtil_GetAppTitle, m_section, "OutgoingCopyWanted", CStr(False)))
-        Me.chkIncomingCopyWanted.Checked = CBool(GetSetting(CYSUtil.YSUtil_GetAppTitle, m_section, "IncomingCopyWanted", CStr(False)))
-        Me.chkReportWanted.Checked = CBool(GetSetting(CYSUtil.YSUtil_GetAppTitle, m_section, "ReportWanted", CStr(True)))
-        Me.chkShowEngine.Checked = CBool(GetSetting(CYSUtil.YSUtil_GetAppTitle, m_section, "ShowEngineWanted", CStr(True)))
-        Me.chkDebugLog.Checked = CBool(GetSetting(CYSUtil.YSUtil_GetAppTitle, m_section, "DebugLogWanted", CStr(False)))
+        Me.chkOutgoingCopyWanted.Checked = CBool(GetSetting(YSUtil_GetAppTitle, m_section, "OutgoingCopyWanted", CStr(False)))
+        Me.chkIncomingCopyWanted.Checked = CBool(GetSetting(YSUtil_GetAppTitle, m_section, "IncomingCopyWanted", CStr(False)))
+        Me.chkReportWanted.Checked = CBool(GetSetting(YSUtil_GetAppTitle, m_section, "ReportWanted", CStr(True)))
+        Me.chkShowEngine.Checked = CBool(GetSetting(YSUtil_GetAppTitle, m_section, "ShowEngineWanted", CStr(True)))
+        Me.chkDebugLog.Checked = CBool(GetSetting(YSUtil_GetAppTitle, m_section, "DebugLogWanted", CStr(False)))
 
         Dim dseAddInId As Integer
         Dim mailOrgAddInId As Integer
@@ -1263,19 +1263,19 @@ ErrorHandler:
 
         ' Each companion import button is enabled only when that add-in has recorded a non-zero
         ' AddInId under its own section.
-        dseAddInId = GetSetting(CYSUtil.YSUtil_GetAppTitle, "DeleteStaleEmails", "AddInId", 0)
+        dseAddInId = GetSetting(YSUtil_GetAppTitle, "DeleteStaleEmails", "AddInId", 0)
         If dseAddInId <> 0 Then
             Me.cmdImportDSE.Enabled = True
         Else
             Me.cmdImportDSE.Enabled = False
         End If
-        mailOrgAddInId = GetSetting(CYSUtil.YSUtil_GetAppTitle, "MailOrganizer", "AddInId", 0)
+        mailOrgAddInId = GetSetting(YSUtil_GetAppTitle, "MailOrganizer", "AddInId", 0)
         If mailOrgAddInId <> 0 Then
             Me.cmdImportIMO.Enabled = True
         Else
             Me.cmdImportIMO.Enabled = False
         End If
-        sentOrgAddInId = GetSetting(CYSUtil.YSUtil_GetAppTitle, "SentOrganizer", "AddInId", 0)
+        sentOrgAddInId = GetSetting(YSUtil_GetAppTitle, "SentOrganizer", "AddInId", 0)
         If sentOrgAddInId <> 0 Then
             Me.cmdImportSIO.Enabled = True
         Else
@@ -1286,7 +1286,7 @@ ErrorHandler:
         m_initializing = False
         Exit Sub
 ErrorHandler:
-        CYSUtil.YSUtil_MsgBox("Error occurred.  Reason: " & Err.Description, Nothing, "TimedEmailOrganizer.LoadValues")
+        YSUtil_MsgBox("Error occurred.  Reason: " & Err.Description, Nothing, "TimedEmailOrganizer.LoadValues")
         Exit Sub
     End Sub
 
@@ -1314,10 +1314,10 @@ ErrorHandler:
 
         ' These are refreshed whenever visibility changes, since the shared timer form and the
         ' stored last-run time can change while the page is not shown.
-        Me.lblEngineLastRanAt.Text = "Engine last ran at: " & GetSetting(CYSUtil.YSUtil_GetAppTitle, m_section, "EngineLastRanAt", "Never")
-        Me.chkTimerEnabled.Checked = CBool(GetSetting(CYSUtil.YSUtil_GetAppTitle, m_section, "TimerEnabled", CStr(True)))
+        Me.lblEngineLastRanAt.Text = "Engine last ran at: " & GetSetting(YSUtil_GetAppTitle, m_section, "EngineLastRanAt", "Never")
+        Me.chkTimerEnabled.Checked = CBool(GetSetting(YSUtil_GetAppTitle, m_section, "TimerEnabled", CStr(True)))
 
-        Me.chkShowEngine.Checked = CBool(GetSetting(CYSUtil.YSUtil_GetAppTitle, m_section, "ShowEngineWanted", CStr(True)))
+        Me.chkShowEngine.Checked = CBool(GetSetting(YSUtil_GetAppTitle, m_section, "ShowEngineWanted", CStr(True)))
 
         If GlobalShared.m_myFrmTimer IsNot Nothing Then
             SharedGlobals.WriteToLog("LoadValues", "TEO Timer is running")
@@ -1333,7 +1333,7 @@ ErrorHandler:
 
         Exit Sub
 ErrorHandler:
-        CYSUtil.YSUtil_MsgBox("Error occurred.  Reason: " & Err.Description, Nothing, CYSUtil.YSUtil_GetAppTitle() & ".UC1.VisibleChanged")
+        YSUtil_MsgBox("Error occurred.  Reason: " & Err.Description, Nothing, YSUtil_GetAppTitle() & ".UC1.VisibleChanged")
         Exit Sub
     End Sub
 

@@ -1,0 +1,8 @@
+Namespace TimedEmailOrganizerShared
+
+    Public Module GlobalShared
+        ' The one running rules engine window.
+        Public m_myFrmTimer As frmTimer
+    End Module
+
+End Namespace
