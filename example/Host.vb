@@ -72,7 +72,7 @@ Public Class Host
                     m_settingsWindow.Show()
                     m_settingsPage.LoadValues()
                 Case "set" : SetControl(rest)
-                Case "press" : CType(FindControl(m_settingsWindow, rest), Button).PerformClick()
+                Case "press" : CType(FindControl(rest), Button).PerformClick()
                 Case "apply" : m_settingsPage.Apply()
                 Case "clientrule" : MakeClientRule(rest.Split("|"c))
                 Case "wait" : Pump(CDbl(rest))
@@ -171,39 +171,56 @@ Public Class Host
         Next
     End Sub
 
-    ' set <control name> <value>: a value typed or ticked on the settings page.
+    ' set <control name> <value>: a value typed or ticked in an open window (the settings page, the
+    ' rules grid or the rule editor), a row or tab selected by its text.
     Private Sub SetControl(rest As String)
         Dim pos As Integer = (rest & " ").IndexOf(" "c)
-        Dim theControl As Control = FindControl(m_settingsWindow, rest.Substring(0, pos))
+        Dim theControl As Control = FindControl(rest.Substring(0, pos))
         Dim value As String = rest.Substring(Math.Min(pos + 1, rest.Length))
         If TypeOf theControl Is CheckBox Then
             CType(theControl, CheckBox).Checked = CBool(value)
+        ElseIf TypeOf theControl Is ListView Then
+            For Each row As ListViewItem In CType(theControl, ListView).Items
+                row.Selected = row.SubItems.Cast(Of ListViewItem.ListViewSubItem)().Any(Function(cell) cell.Text = value)
+            Next
+        ElseIf TypeOf theControl Is TabControl Then
+            CType(theControl, TabControl).SelectedTab = CType(theControl, TabControl).TabPages.Cast(Of TabPage)().First(Function(page) page.Text = value)
+        ElseIf TypeOf theControl Is PropertyGrid Then
+            ' set <grid> <property> <value>: a value entered in a property grid.
+            Dim grid As PropertyGrid = theControl
+            Dim cut As Integer = (value & " ").IndexOf(" "c)
+            Dim prop As ComponentModel.PropertyDescriptor = ComponentModel.TypeDescriptor.GetProperties(grid.SelectedObject)(value.Substring(0, cut))
+            prop.SetValue(grid.SelectedObject, prop.Converter.ConvertFromString(value.Substring(Math.Min(cut + 1, value.Length))))
+            grid.Refresh()
         Else
             theControl.Text = value
         End If
     End Sub
 
-    Private Shared Function FindControl(parent As Control, name As String) As Control
-        Dim found As Control() = parent.Controls.Find(name, True)
-        If found.Length = 0 Then Throw New ArgumentException("no control " & name)
-        Return found(0)
+    ' The named control of the newest open window that has one.
+    Private Shared Function FindControl(name As String) As Control
+        For Each window As Form In Application.OpenForms.Cast(Of Form)().Reverse()
+            Dim found As Control() = window.Controls.Find(name, True)
+            If found.Length > 0 Then Return found(0)
+        Next
+        Throw New ArgumentException("no control " & name)
     End Function
 
-    ' Answers the open modal window with the next "choose" answer: ticks or selects the items whose
-    ' text holds one of its ";"-separated parts, then presses OK.
+    ' Answers the topmost modal window with the next "choose" answer: ticks or selects the items whose
+    ' text holds one of its ";"-separated parts, then presses OK (or the button a part names).
     Private Sub m_answerTimer_Tick(sender As Object, e As EventArgs) Handles m_answerTimer.Tick
         If m_answers.Count = 0 Then Return
-        For Each window As Form In Application.OpenForms
-            If window.Modal AndAlso window.Visible Then
-                Dim parts As String() = m_answers.Dequeue().Split(";"c)
-                For Each part As String In parts
-                    Choose(window, part.Trim())
-                Next
-                For Each theButton As Button In AllControls(window).OfType(Of Button)()
-                    If theButton.Text.Replace("&", "").ToUpperInvariant() = "OK" Then theButton.PerformClick() : Exit For
-                Next
-                Exit For
-            End If
+        Dim window As Form = Application.OpenForms.Cast(Of Form)().LastOrDefault(Function(f) f.Modal AndAlso f.Visible)
+        If window Is Nothing Then Return
+        Dim parts As String() = m_answers.Dequeue().Split(";"c)
+        Dim okText As String = "OK"
+        For Each part As String In parts
+            If AllControls(window).OfType(Of Button)().Any(Function(b) b.Text = part.Trim()) Then okText = part.Trim() Else Choose(window, part.Trim())
+        Next
+        ' A button named in the answer (one that opens another window) is pressed instead of OK,
+        ' after this tick, so that the next answer can reach the window it opens.
+        For Each theButton As Button In AllControls(window).OfType(Of Button)()
+            If theButton.Text.Replace("&", "").ToUpperInvariant() = okText.ToUpperInvariant() Then window.BeginInvoke(New MethodInvoker(AddressOf theButton.PerformClick)) : Exit For
         Next
     End Sub
 

@@ -45,26 +45,26 @@ Public Class frmEditTimedRule
         Text = "Timed rule"
         ClientSize = New Size(560, 520)
         StartPosition = FormStartPosition.CenterScreen
-        tabRule = New TabControl With {.Location = New Point(8, 8), .Size = New Size(544, 466), .Anchor = AnchorStyles.Top Or AnchorStyles.Bottom Or AnchorStyles.Left Or AnchorStyles.Right}
+        tabRule = New TabControl With {.Name = "tabRule", .Location = New Point(8, 8), .Size = New Size(544, 466), .Anchor = AnchorStyles.Top Or AnchorStyles.Bottom Or AnchorStyles.Left Or AnchorStyles.Right}
         Dim pageRule As New TabPage("Rule"), pageCondition As New TabPage("Conditions"), pageAction As New TabPage("Actions"), pageException As New TabPage("Exceptions")
         tabRule.TabPages.AddRange(New TabPage() {pageRule, pageCondition, pageAction, pageException})
-        txtName = New TextBox With {.Location = New Point(80, 12), .Size = New Size(440, 20)}
-        chkEnabled = New CheckBox With {.Text = "Enabled", .Location = New Point(80, 40), .Size = New Size(120, 22)}
-        chkUseEmailFolderEvents = New CheckBox With {.Text = "Run on arrival in the monitored folders", .Location = New Point(200, 40), .Size = New Size(320, 22)}
-        lstFolders = New ListBox With {.Location = New Point(80, 92), .Size = New Size(440, 280)}
-        cmdChooseFolders = New Button With {.Text = "Choose folders...", .Location = New Point(80, 380), .Size = New Size(130, 26)}
+        txtName = New TextBox With {.Name = "txtName", .Location = New Point(80, 12), .Size = New Size(440, 20)}
+        chkEnabled = New CheckBox With {.Name = "chkEnabled", .Text = "Enabled", .Location = New Point(80, 40), .Size = New Size(120, 22)}
+        chkUseEmailFolderEvents = New CheckBox With {.Name = "chkUseEmailFolderEvents", .Text = "Run on arrival in the monitored folders", .Location = New Point(200, 40), .Size = New Size(320, 22)}
+        lstFolders = New ListBox With {.Name = "lstFolders", .Location = New Point(80, 92), .Size = New Size(440, 280)}
+        cmdChooseFolders = New Button With {.Name = "cmdChooseFolders", .Text = "Choose folders...", .Location = New Point(80, 380), .Size = New Size(130, 26)}
         pageRule.Controls.AddRange(New Control() {New Label With {.Text = "Name", .Location = New Point(10, 15), .AutoSize = True}, txtName, chkEnabled, chkUseEmailFolderEvents,
                                                   New Label With {.Text = "Monitored folders", .Location = New Point(80, 72), .AutoSize = True}, lstFolders, cmdChooseFolders})
-        pgCondition = New PropertyGrid With {.Dock = DockStyle.Fill, .PropertySort = PropertySort.Alphabetical, .ToolbarVisible = False}
+        pgCondition = New PropertyGrid With {.Name = "pgCondition", .Dock = DockStyle.Fill, .PropertySort = PropertySort.Alphabetical, .ToolbarVisible = False}
         pageCondition.Controls.Add(pgCondition)
-        pgAction = New PropertyGrid With {.Dock = DockStyle.Fill, .PropertySort = PropertySort.Alphabetical, .ToolbarVisible = False}
-        cmdMoveFolders = New Button With {.Text = "Move to folders...", .Dock = DockStyle.Bottom}
-        cmdCopyFolders = New Button With {.Text = "Copy to folders...", .Dock = DockStyle.Bottom}
+        pgAction = New PropertyGrid With {.Name = "pgAction", .Dock = DockStyle.Fill, .PropertySort = PropertySort.Alphabetical, .ToolbarVisible = False}
+        cmdMoveFolders = New Button With {.Name = "cmdMoveFolders", .Text = "Move to folders...", .Dock = DockStyle.Bottom}
+        cmdCopyFolders = New Button With {.Name = "cmdCopyFolders", .Text = "Copy to folders...", .Dock = DockStyle.Bottom}
         pageAction.Controls.AddRange(New Control() {pgAction, cmdMoveFolders, cmdCopyFolders})
-        pgException = New PropertyGrid With {.Dock = DockStyle.Fill, .PropertySort = PropertySort.Alphabetical, .ToolbarVisible = False}
+        pgException = New PropertyGrid With {.Name = "pgException", .Dock = DockStyle.Fill, .PropertySort = PropertySort.Alphabetical, .ToolbarVisible = False}
         pageException.Controls.Add(pgException)
-        cmdOk = New Button With {.Text = "OK", .Location = New Point(390, 484), .Size = New Size(75, 26), .Anchor = AnchorStyles.Bottom Or AnchorStyles.Right}
-        cmdCancel = New Button With {.Text = "Cancel", .Location = New Point(475, 484), .Size = New Size(75, 26), .Anchor = AnchorStyles.Bottom Or AnchorStyles.Right}
+        cmdOk = New Button With {.Name = "cmdOk", .Text = "OK", .Location = New Point(390, 484), .Size = New Size(75, 26), .Anchor = AnchorStyles.Bottom Or AnchorStyles.Right}
+        cmdCancel = New Button With {.Name = "cmdCancel", .Text = "Cancel", .Location = New Point(475, 484), .Size = New Size(75, 26), .Anchor = AnchorStyles.Bottom Or AnchorStyles.Right}
         Controls.AddRange(New Control() {tabRule, cmdOk, cmdCancel})
         AcceptButton = cmdOk
         CancelButton = cmdCancel

@@ -27,7 +27,7 @@ Public Class frmGridRules
         Text = "Timed email rules"
         StartPosition = FormStartPosition.CenterScreen
         ClientSize = New Size(CInt(GetSetting(YSUtil_GetAppTitle, m_section, m_prefGridRulesWindowWidth, "900")), CInt(GetSetting(YSUtil_GetAppTitle, m_section, m_prefGridRulesWindowHeight, "400")))
-        lvwRules = New ListView With {.View = View.Details, .FullRowSelect = True, .MultiSelect = False, .HideSelection = False, .Location = New Point(8, 8),
+        lvwRules = New ListView With {.Name = "lvwRules", .View = View.Details, .FullRowSelect = True, .MultiSelect = False, .HideSelection = False, .Location = New Point(8, 8),
             .Size = New Size(ClientSize.Width - 16, ClientSize.Height - 50), .Anchor = AnchorStyles.Top Or AnchorStyles.Bottom Or AnchorStyles.Left Or AnchorStyles.Right}
         Dim titles() As String = {"Order", "Enabled", "Name", "Tag", "Folder", "Conditions", "Actions", "Exceptions"}
         Dim widths() As Integer = {50, 60, 150, 80, 120, 250, 250, 200}
@@ -35,9 +35,9 @@ Public Class frmGridRules
             lvwRules.Columns.Add(titles(i), CInt(GetSetting(YSUtil_GetAppTitle, m_section, m_widthKeys(i), CStr(widths(i)))))
         Next
         Dim buttonTop As Integer = ClientSize.Height - 34
-        cmdEdit = New Button With {.Text = "Edit", .Location = New Point(8, buttonTop), .Size = New Size(75, 26), .Anchor = AnchorStyles.Bottom Or AnchorStyles.Left}
-        cmdOk = New Button With {.Text = "OK", .Location = New Point(ClientSize.Width - 166, buttonTop), .Size = New Size(75, 26), .Anchor = AnchorStyles.Bottom Or AnchorStyles.Right}
-        cmdCancel = New Button With {.Text = "Cancel", .Location = New Point(ClientSize.Width - 83, buttonTop), .Size = New Size(75, 26), .Anchor = AnchorStyles.Bottom Or AnchorStyles.Right}
+        cmdEdit = New Button With {.Name = "cmdEdit", .Text = "Edit", .Location = New Point(8, buttonTop), .Size = New Size(75, 26), .Anchor = AnchorStyles.Bottom Or AnchorStyles.Left}
+        cmdOk = New Button With {.Name = "cmdOk", .Text = "OK", .Location = New Point(ClientSize.Width - 166, buttonTop), .Size = New Size(75, 26), .Anchor = AnchorStyles.Bottom Or AnchorStyles.Right}
+        cmdCancel = New Button With {.Name = "cmdCancel", .Text = "Cancel", .Location = New Point(ClientSize.Width - 83, buttonTop), .Size = New Size(75, 26), .Anchor = AnchorStyles.Bottom Or AnchorStyles.Right}
         Controls.AddRange(New Control() {lvwRules, cmdEdit, cmdOk, cmdCancel})
         CancelButton = cmdCancel
         ReloadGrid()
