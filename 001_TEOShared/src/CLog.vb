@@ -48,7 +48,7 @@ ErrHnd:
         Dim logFilePathName As String
         Dim pos As Integer
 
-        logFilePathName = GetSetting(SharedGlobals.YSUtil_GetAppTitle, "ElnetoSoftware", "LogFilePathName", My.Computer.FileSystem.SpecialDirectories.MyDocuments & "\" & ERRFILENAME)
+        logFilePathName = GetSetting(SharedGlobals.YSUtil_GetAppTitle, "ElnetoSoftware", "LogFilePathName", SharedGlobals.YSUtil_GetAppDataFolder(False) & ERRFILENAME)
 
         Dim oFileInfo As New System.IO.FileInfo(logFilePathName)
         ' check length
@@ -69,10 +69,10 @@ ErrHnd:
 
             llCut = llLength - llTRUNCLENGTH
 
-            pos = myText.IndexOf(vbCrLf, llCut)
+            pos = myText.IndexOf(vbLf, llCut)   ' a line ends in LF whether written as CRLF or LF
             If pos > 0 Then
                 'get rid of the newline
-                pos = pos + Len(vbCrLf)
+                pos = pos + Len(vbLf)
                 myText = myText.Substring(pos, llLength - pos)
 
                 Dim strm2 As System.IO.StreamWriter

@@ -319,10 +319,11 @@ PROC_ERR:
         If m_exception.AsText() = "" Then
             myFilter = conditionFilter
         Else
-            ' FilterBy clears and recomputes m_postProcessingWanted on each call. When an
-            ' exception exists, the value left after this line is the one computed for the
-            ' exception set.
+            ' FilterBy clears and recomputes m_postProcessingWanted on each call, so the
+            ' condition set's value is kept and joined with the exception set's.
+            Dim conditionPostProcessing As Boolean = m_postProcessingWanted
             exceptionFilter = FilterBy(m_exception)
+            m_postProcessingWanted = m_postProcessingWanted Or conditionPostProcessing
             myFilter = conditionFilter & " AND NOT (" & exceptionFilter & ")"
         End If
         WriteToDebugLog("Filter", "Filter: " & myFilter)

@@ -1564,6 +1564,7 @@ ErrorHandler:
                 result = result & " and "
             End If
             result = result + "add category '" + CategoryName + "' replacement '" + ReplacementCategoryName + "'"
+            doComma = True
         End If
         If ClearAllCategoriesWanted Then
             If CBool(doComma) Then
@@ -1650,7 +1651,7 @@ ErrorHandler:
             End If
             Select Case ModifySubject
                 Case 0
-                    result = result + " replace email subject with " + ModifySubjectText
+                    result = result + "replace email subject with " + ModifySubjectText
                     doComma = True
                 Case 1
                     result = result + "add prefix to email subject using " + ModifySubjectText
