@@ -49,6 +49,7 @@ Public Class Host
             Select Case word
                 Case "", "#"
                 Case "folder" : MakeFolder(rest)
+                Case "deletefolder" : m_session.GetFolderFromPath(rest).Delete()
                 Case "mail" : PutMail(rest.Split("|"c))
                 Case "start"
                     m_module = CreateObject("CTimedEmailOrganizer_NET.CTimedEmailOrganizer")
@@ -231,6 +232,8 @@ Public Class Host
                 For i As Integer = 0 To list.Items.Count - 1
                     If list.Items(i).ToString().Contains(part) Then list.SetItemChecked(i, True)
                 Next
+            ElseIf TypeOf theControl Is ComboBox AndAlso CType(theControl, ComboBox).DropDownStyle = ComboBoxStyle.DropDown Then
+                theControl.Text = part    ' a file dialog's file name
             ElseIf TypeOf theControl Is TreeView Then
                 For Each node As TreeNode In AllNodes(CType(theControl, TreeView).Nodes)
                     If node.FullPath.EndsWith(part) OrElse node.Text = part Then CType(theControl, TreeView).SelectedNode = node

@@ -159,14 +159,14 @@ ErrorHandler:
         Dim myMRU As String
         myMRU = GetSetting(YSUtil_GetAppTitle, m_section, "MRUReportPath", "")
 
-        ' The dialog starts in the last recorded report folder, or else in the Elneto Software
-        ' folder under the application data folder.
+        ' The dialog starts in the last recorded report folder, or else in the application data
+        ' folder, where the report is written.
         If myMRU <> "" Then
             OpenFileDialog1.FileName = "Timed Email Organizer Report.txt"
             OpenFileDialog1.InitialDirectory = myMRU
         Else
             OpenFileDialog1.FileName = "Timed Email Organizer Report.txt"
-            OpenFileDialog1.InitialDirectory = YSUtil_GetAppDataFolder() & "\Elneto Software"
+            OpenFileDialog1.InitialDirectory = YSUtil_GetAppDataFolder()
         End If
 
         OpenFileDialog1.DefaultExt = ""
@@ -1198,7 +1198,7 @@ ErrorHandler:
             ' The engine is messaged only when the enabled flag or the key changed. An Apply with
             ' no hotkey change sends nothing.
             If oldEnabled <> Me.chkHotkeyEnabled.Checked Or Not oldKeystroke.IsMatch(m_hotkeyExecuteRules) Then
-                SaveSetting(YSUtil_GetAppTitle, m_section, m_hotkeyOldKeystrokeDisplay, newKeystroke)
+                SaveSetting(YSUtil_GetAppTitle, m_section, m_hotkeyOldKeystrokeDisplay, hotkeyDisplay)
                 m_host.engine.YSSendMessageToModule(m_section, "RefreshHotkeyExecuteRules")
             End If
         End If

@@ -27,16 +27,16 @@ Public Class frmGridPowerRules
         Text = "Outlook rules"
         StartPosition = FormStartPosition.CenterScreen
         ClientSize = New Size(760, 480)
-        lvwRules = New ListView With {.Location = New Point(10, 10), .Size = New Size(740, 220), .View = View.Details,
+        lvwRules = New ListView With {.Name = "lvwRules", .Location = New Point(10, 10), .Size = New Size(740, 220), .View = View.Details,
             .FullRowSelect = True, .MultiSelect = False, .HideSelection = False}
         For Each header As String In {"Name", "Enabled", "Restorable", "Conditions", "Actions", "Exceptions"}
             lvwRules.Columns.Add(header, 120)
         Next
         rtbRule = New RichTextBoxEx With {.Location = New Point(10, 240), .Size = New Size(740, 190), .ReadOnly = True}
-        cmdBackup = New Button With {.Text = "Back up...", .Location = New Point(10, 443), .Size = New Size(100, 26)}
-        cmdRestore = New Button With {.Text = "Restore...", .Location = New Point(120, 443), .Size = New Size(100, 26)}
-        cmdDeleteInvalid = New Button With {.Text = "Delete invalid rules", .Location = New Point(230, 443), .Size = New Size(140, 26)}
-        cmdClose = New Button With {.Text = "Close", .Location = New Point(675, 443), .Size = New Size(75, 26)}
+        cmdBackup = New Button With {.Name = "cmdBackup", .Text = "Back up...", .Location = New Point(10, 443), .Size = New Size(100, 26)}
+        cmdRestore = New Button With {.Name = "cmdRestore", .Text = "Restore...", .Location = New Point(120, 443), .Size = New Size(100, 26)}
+        cmdDeleteInvalid = New Button With {.Name = "cmdDeleteInvalid", .Text = "Delete invalid rules", .Location = New Point(230, 443), .Size = New Size(140, 26)}
+        cmdClose = New Button With {.Name = "cmdClose", .Text = "Close", .Location = New Point(675, 443), .Size = New Size(75, 26)}
         Controls.AddRange(New Control() {lvwRules, rtbRule, cmdBackup, cmdRestore, cmdDeleteInvalid, cmdClose})
         CancelButton = cmdClose
     End Sub

@@ -371,6 +371,24 @@ Namespace Redemption
             End Get
         End Property
 
+        ''' <summary>Takes the folder, its subfolders and their messages out of the store.</summary>
+        Public Sub Delete()
+            SyncLock MailDb.Lock
+                Parent.Children.Remove(Me)
+                Forget(Me)
+            End SyncLock
+        End Sub
+
+        Private Shared Sub Forget(folder As RDOFolder)
+            MailDb.Folders.Remove(folder.EntryID)
+            For Each mail As RDOMail In folder.Messages
+                MailDb.Messages.Remove(mail.EntryID)
+            Next
+            For Each child As RDOFolder In folder.Children
+                Forget(child)
+            Next
+        End Sub
+
         ''' <summary>The same RDOItems object every time, so its ItemAdd handlers stay attached.</summary>
         Public ReadOnly Property Items As RDOItems
             Get
