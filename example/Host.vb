@@ -170,6 +170,10 @@ Public Class Host
                                  " | importance " & CInt(mail.Importance) & " | flag " & mail.FlagStatus)
             Next
         Next
+        Dim rules As Outlook.Rules = m_app.GetNamespace("MAPI").DefaultStore.GetRules
+        For i As Integer = 1 To rules.Count
+            Output.WriteLine("client rule " & rules.Item(i).Name)
+        Next
     End Sub
 
     ' set <control name> <value>: a value typed or ticked in an open window (the settings page, the
