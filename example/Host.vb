@@ -167,7 +167,8 @@ Public Class Host
             For i As Integer = 1 To folder.Items.Count
                 Dim mail As RDOMail = folder.Items.Item(i)
                 Output.WriteLine("    " & mail.Subject & " | unread " & mail.UnRead & " | categories " & mail.Categories &
-                                 " | importance " & CInt(mail.Importance) & " | flag " & mail.FlagStatus)
+                                 " | importance " & CInt(mail.Importance) & " | flag " & mail.FlagStatus &
+                                 " | to " & mail.To & " | body " & mail.Body.Replace(vbCr, "").Replace(vbLf, " "))
             Next
         Next
         Dim rules As Outlook.Rules = m_app.GetNamespace("MAPI").DefaultStore.GetRules

@@ -61,8 +61,8 @@ Public Class CTimeOfDay
                   ' Catch up one period per pass until the end of the following period lies in the
                   ' future. For example, with 60 minutes, a start of 07:00 and now 10:30, the
                   ' windows 07:00-08:00, 08:00-09:00 and 09:00-10:00 run and the start stays at
-                  ' 10:00.
-                  Do Until Waiting
+                  ' 10:00. A window that has not ended yet is left for a later check.
+                  Do Until Waiting Or TimedRule.Condition.HasNotBeenReceivedWithinTime.AddMinutes(GetTotalMin()) > Now
                     rData = GetTotalMin()
                     FromTime = TimedRule.Condition.HasNotBeenReceivedWithinTime
                     TargetTime = TimedRule.Condition.HasNotBeenReceivedWithinTime.AddMinutes(rData)
@@ -102,7 +102,8 @@ Public Class CTimeOfDay
                 ' 09:20 becomes 09:00 on the next day, and the minutes are not kept.
                 TimedRule.Condition.HasNotBeenReceivedByTime = FetchHasNotBeenReceivedByTimeAddOneDay(TimeOfDayIndex)
                 If TEOShared.SharedGlobals.m_RepeatActionForRule <> 0 Then
-                  Do Until WaitingByTime
+                  ' A by-time still ahead (such as tomorrow's) is left for a later check.
+                  Do Until WaitingByTime Or TimedRule.Condition.HasNotBeenReceivedByTime > Now
                     TargetTime = TimedRule.Condition.HasNotBeenReceivedByTime
                     FromTime = TargetTime.AddHours(TimedRule.Condition.HasNotBeenReceivedByHours * -1)
                     Call TEOShared.SharedGlobals.WriteToLog("DoTimeofDayRules.IsItByTime", "TargetTime: " & TargetTime.ToString & " FromTime: " & FromTime)

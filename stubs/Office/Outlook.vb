@@ -296,8 +296,10 @@ Namespace Global.Microsoft.Office.Interop.Outlook
             End Set
         End Property
 
+        ' A new item with no body yet has no format until its editor gives it one.
         Public ReadOnly Property BodyFormat As OlBodyFormat Implements MailItem.BodyFormat
             Get
+                If Body = "" AndAlso m_mail.HTMLBody = "" AndAlso m_mail.RTFBody = "" Then Return OlBodyFormat.olFormatUnspecified
                 Return CType(m_mail.BodyFormat, OlBodyFormat)
             End Get
         End Property

@@ -1,0 +1,124 @@
+Imports TEOShared
+
+Public Class EngineTests
+
+    <Fact>
+    Public Sub TheEngineRunMovesOnlyOldMailMeetingTheAgeRule()
+        Dim rule As CTimedRule = Mailbox.NewRule("Old reports", "\\Mailbox\Inbox\Reports")
+        rule.Condition.AgeWanted = True
+        rule.Condition.Age = 1
+        rule.Condition.AgeUnits = DateInterval.Day
+        rule.Condition.EmailFromWanted = True
+        rule.Condition.EmailFrom = Mailbox.From("boss@example.com")
+        rule.Action.MoveToFoldersWanted = True
+        rule.Action.MoveToFolders = Mailbox.Folders("\\Mailbox\Old reports")
+        Mailbox.SaveRules(rule)
+        Mailbox.Run("mail \\Mailbox\Inbox\Reports|Q1 report|Boss|boss@example.com|me@example.com|2020-04-01 09:00|",
+                    "mail \\Mailbox\Inbox\Reports|Q4 report|Boss|boss@example.com|me@example.com||",
+                    "mail \\Mailbox\Inbox\Reports|Old flyer|Shop|shop@example.com|me@example.com|2020-04-01 09:00|")
+        ' As frmTimer's tick runs it.
+        Dim lastUsed As Date = Mailbox.Run(Function()
+                                               Dim rules As New CTimedRules
+                                               SaveSetting(SharedGlobals.YSUtil_GetAppTitle(), "TimedEmailOrganizer", "TimerCanSaveRules", "True")
+                                               Assert.True(rules.Load("") AndAlso rules.ExecuteAllRules(SharedGlobals.m_engine, True))
+                                               rules = New CTimedRules
+                                               rules.Load("")
+                                               Return rules(0).DateLastUsed
+                                           End Function)
+        Assert.NotNull(Mailbox.Mail("\\Mailbox\Old reports", "Q1 report"))
+        Assert.NotNull(Mailbox.Mail("\\Mailbox\Inbox\Reports", "Q4 report"))
+        Assert.NotNull(Mailbox.Mail("\\Mailbox\Inbox\Reports", "Old flyer"))
+        Assert.Equal(#4/1/2020 9:00:00 AM#, lastUsed)
+    End Sub
+
+    <Fact>
+    Public Sub AnEmptyWindowSendsTheMailOnceAndMovesTheWindowOn()
+        Mailbox.SaveRules(WatchRule("Night status", "\\Mailbox\Inbox\Night"))
+        CheckTimeOfDayRules()
+        CheckTimeOfDayRules()
+        Mailbox.SaveRules()
+        Dim sent As List(Of Redemption.RDOMail) = SentMail("No Night status")
+        Assert.Single(sent)
+        Assert.Equal("ops@example.com", sent(0).To)
+        Assert.StartsWith("Nothing arrived in " & Now.Year, sent(0).Body)
+    End Sub
+
+    <Fact>
+    Public Sub AWindowHoldingMatchingMailSendsNothing()
+        Mailbox.Run("mail \\Mailbox\Inbox\Day|Day status 3|Robot|robot@example.com|me@example.com|" & Now.AddMinutes(-20).ToString("s") & "|")
+        Mailbox.SaveRules(WatchRule("Day status", "\\Mailbox\Inbox\Day"))
+        CheckTimeOfDayRules()
+        Mailbox.SaveRules()
+        Assert.Empty(SentMail("No Day status"))
+    End Sub
+
+    <Fact>
+    Public Sub ARememberedOkLeavesTheNextDaysByTimeWindowAlone()
+        Dim rule As CTimedRule = WatchRule("Morning status", "\\Mailbox\Inbox\Morning")
+        rule.Condition.HasNotBeenReceivedWithinWanted = False
+        rule.Condition.HasNotBeenReceivedByWanted = True
+        rule.Condition.HasNotBeenReceivedByHours = 2
+        rule.Condition.HasNotBeenReceivedByTime = Now.Date.AddHours(Now.Hour)
+        ' As after a notification answered OK with "repeat for this rule".
+        SharedGlobals.m_RepeatActionForRule = 1
+        Mailbox.SaveRules(rule)
+        Dim ended As Boolean = Task.Run(Sub() CheckTimeOfDayRules()).Wait(30000)
+        SharedGlobals.m_RepeatActionForRule = 0
+        Mailbox.SaveRules()
+        Assert.True(ended, "the check is still running")
+        Assert.Single(SentMail("No Morning status"))
+    End Sub
+
+    <Fact>
+    Public Sub ArrivingMailIsForwardedAndAnsweredWithTheRulesText()
+        Dim rule As CTimedRule = Mailbox.NewRule("Orders", "\\Mailbox\Inbox")
+        rule.Condition.SubjectWanted = True
+        rule.Condition.Subject = "Purchase order"
+        rule.Action.ForwardWanted = True
+        rule.Action.ForwardTo = Mailbox.From("sales@example.com")
+        rule.Action.ReplyWanted = True
+        rule.Action.ReplyBody = "{\rtf1 Thanks for <subject>.}"
+        Mailbox.SaveRules(rule)
+        Mailbox.Run("mail \\Mailbox\Inbox|Purchase order 9|Carol|carol@example.com|me@example.com||Two boxes please")
+        Mailbox.SaveRules()
+        Dim forward As Redemption.RDOMail = Mailbox.Mail("\\Mailbox\Sent Items", "FW: Purchase order 9")
+        Assert.Equal("sales@example.com", forward.To)
+        Assert.Contains("Two boxes please", forward.Body)
+        Dim reply As String = Mailbox.Mail("\\Mailbox\Sent Items", "RE: Purchase order 9").Body
+        Assert.StartsWith("Thanks for Purchase order 9.", reply)
+        Assert.Contains("Two boxes please", reply)
+    End Sub
+
+    ' A rule that mails ops when no "<subject>" mail came into the folder in the hour that ended a
+    ' minute ago.
+    Private Shared Function WatchRule(subject As String, folderPath As String) As CTimedRule
+        Dim rule As CTimedRule = Mailbox.NewRule(subject, folderPath)
+        rule.Condition.SubjectWanted = True
+        rule.Condition.Subject = subject
+        rule.Condition.HasNotBeenReceivedWithinWanted = True
+        rule.Condition.HasNotBeenReceivedWithinAge = 1
+        rule.Condition.HasNotBeenReceivedWithinAgeUnits = DateInterval.Hour
+        rule.Condition.HasNotBeenReceivedWithinTime = Now.AddMinutes(-61)
+        rule.Action.SendEmailWanted = True
+        rule.Action.SendEmailTo = Mailbox.From("ops@example.com")
+        rule.Action.SendEmailSubject = "No " & subject
+        rule.Action.SendEmailBody = "{\rtf1 Nothing arrived in <today date;yyyy>}"
+        Return rule
+    End Function
+
+    ' One tick of the module's time-of-day timer: it runs DoTimeofDayRules on its worker thread and
+    ' returns when the worker is done; the timer itself may tick too, but never beside it.
+    Private Shared Sub CheckTimeOfDayRules()
+        Mailbox.Run(Function()
+                        Dim flags As Reflection.BindingFlags = Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance
+                        Dim theModule As Object = GetType(Host).GetField("m_module", flags).GetValue(Mailbox.Host)
+                        Return theModule.GetType().GetMethod("m_TimeOfDayTimer_Tick", flags).Invoke(theModule, {Nothing, EventArgs.Empty})
+                    End Function)
+    End Sub
+
+    Private Shared Function SentMail(subject As String) As List(Of Redemption.RDOMail)
+        Dim items As Redemption.RDOItems = Mailbox.Folder("\\Mailbox\Sent Items").Items
+        Return Enumerable.Range(1, items.Count).Select(Function(i) items.Item(i)).Where(Function(m) m.Subject = subject).ToList()
+    End Function
+
+End Class
