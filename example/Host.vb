@@ -317,7 +317,9 @@ Public Class Host
         SyncLock m_arrivals
             m_subscribed.Add(folderEntryId)
         End SyncLock
-        Output.WriteLine("subscribed " & m_session.GetFolderFromID(folderEntryId, folderStoreId).FolderPath)
+        ' A folder the store does not hold is named by its id; nothing is thrown back into the module.
+        Dim folder As RDOFolder = m_session.GetFolderFromID(folderEntryId, folderStoreId)
+        Output.WriteLine("subscribed " & If(folder Is Nothing, folderEntryId, folder.FolderPath))
         Return 0
     End Function
 #End Region

@@ -6,8 +6,8 @@ Imports TimedEmailOrganizer
 Public Class ButtonTests
 
     <Fact>
-    Public Sub GridEditsARuleAndOkSavesTheRulesFile()
-        Mailbox.SaveRules(Mailbox.NewRule("Grid rule", "\\Mailbox\Inbox"))
+    Public Sub GridEditsAddsAndDeletesRulesAndOkSavesTheRulesFile()
+        Mailbox.SaveRules(Mailbox.NewRule("Grid rule", "\\Mailbox\Inbox"), Mailbox.NewRule("Unwanted", "\\Mailbox\Inbox"))
         SaveSetting(SharedGlobals.YSUtil_GetAppTitle(), "TimedEmailOrganizer", "TimerCanSaveRules", "True")
         Mailbox.Run("click 1")
         Mailbox.Run(Function()
@@ -17,12 +17,20 @@ Public Class ButtonTests
                         Dim editor As frmEditTimedRule = Application.OpenForms.OfType(Of frmEditTimedRule)().Last()
                         editor.txtName.Text = "Grid rule renamed"
                         editor.cmdOk.PerformClick()
+                        grid.cmdNew.PerformClick()
+                        editor = Application.OpenForms.OfType(Of frmEditTimedRule)().Last()
+                        Assert.Equal("Rule 3", editor.TimedRule.Name)
+                        editor.txtName.Text = "Added in the grid"
+                        editor.cmdOk.PerformClick()
+                        grid.lvwRules.Items(1).Selected = True
+                        grid.cmdDelete.PerformClick()
                         grid.cmdOk.PerformClick()
                         Return True
                     End Function)
         Dim rules As New CTimedRules
         Assert.True(Mailbox.Run(Function() rules.Load("")))
-        Assert.Equal("Grid rule renamed", rules(0).Name)
+        Assert.Equal("Grid rule renamed; Added in the grid", String.Join("; ", rules(0).Name, rules(1).Name))
+        Assert.Equal(2, rules.Count)
         Assert.Equal("False", Mailbox.Setting("TimerCanSaveRules"))
     End Sub
 

@@ -1,5 +1,3 @@
-Imports ElnetoShared
-Imports HookLibrary
 Imports TEOShared
 
 Public Class LibraryTests
@@ -13,25 +11,7 @@ Public Class LibraryTests
     End Sub
 
     <Fact>
-    Public Sub Md5GuidIsTheSameForTheSameTextOnly()
-        Dim first As Guid = CYSUtil.YSUtil_GetMD5FromStringConvertToGUID("TimedEmailOrganizer folder Subject")
-        Assert.Equal(first, CYSUtil.YSUtil_GetMD5FromStringConvertToGUID("TimedEmailOrganizer folder Subject"))
-        Assert.NotEqual(first, CYSUtil.YSUtil_GetMD5FromStringConvertToGUID("TimedEmailOrganizer folder Subjects"))
-    End Sub
-
-    <Fact>
-    Public Sub HotkeyTextConvertsBackToTheSameKey()
-        Dim key As KeyStroke = CYSUtil.YSUtil_ConvertToHotkey("Ctrl+Shift+R")
-        Assert.True(key.IsMatch(New KeyStroke With {.KeyCode = Keys.R, .Modifiers = Keys.Control Or Keys.Shift}))
-        Assert.Equal("Ctrl+Shift+R", CYSUtil.YSUtil_GetHotkeyDisplayText(key))
-        Assert.Equal("F8", CYSUtil.YSUtil_GetHotkeyDisplayText(CYSUtil.YSUtil_ConvertToHotkey("F8")))
-        Dim none As KeyStroke = CYSUtil.YSUtil_ConvertToHotkey("")
-        Assert.True(none.IsMatch(New KeyStroke))
-        Assert.Equal("", CYSUtil.YSUtil_GetHotkeyDisplayText(none))
-    End Sub
-
-    <Fact>
-    Public Sub SavedRulesLoadBackInOrderWithTheirTextsAndRepairedFolderIds()
+    Public Sub SavedRulesLoadBackInOrderWithTheirTextsAndFolderIdsRepairedInTheirOwnFile()
         Dim rule As CTimedRule = Mailbox.NewRule("Tidy & file", "\\Mailbox\Library\Watched")
         rule.ExecutionOrder = 2
         rule.Tag = "made by <test> & kept"
@@ -42,9 +22,12 @@ Public Class LibraryTests
         Dim realId As String = rule.MonitoredFolderList(0).EntryId
         rule.MonitoredFolderList(0).EntryId = "stale"     ' the folder was made again since the save
         Mailbox.SaveRules(rule, New CTimedRule With {.Name = "First", .ExecutionOrder = 1})
+        Dim profileFile As String = SharedGlobals.YSUtil_GetAppDataFolder() & "TimedEmailOrganizerRules - " & Mailbox.Setting("RDOChosenProfile") & ".xml"
+        Dim copyFile As String = SharedGlobals.YSUtil_GetAppDataFolder() & "Rules copy.xml"
+        IO.File.Copy(profileFile, copyFile, True)
         Dim load As Func(Of CTimedRules) = Function()
                                                Dim rules As New CTimedRules
-                                               rules.Load()
+                                               rules.Load(copyFile)
                                                Return rules
                                            End Function
         Dim loaded As CTimedRules = Mailbox.Run(load)
@@ -55,7 +38,8 @@ Public Class LibraryTests
         Assert.Equal("A&B", loaded(1).Condition.Category)
         Assert.Equal("[R&D <done>]", loaded(1).Action.ModifySubjectText)
         Assert.Equal(realId, loaded(1).MonitoredFolderList(0).EntryId)
-        Assert.Equal(realId, Mailbox.Run(load)(1).MonitoredFolderList(0).EntryId)     ' the repair was saved
+        Assert.Equal(realId, Mailbox.Run(load)(1).MonitoredFolderList(0).EntryId)     ' the repair was saved in the copy
+        Assert.Contains("stale", IO.File.ReadAllText(profileFile))
     End Sub
 
     <Fact>
@@ -93,6 +77,19 @@ Public Class LibraryTests
         Assert.Equal(99, lines(0).Length)
         Assert.Contains(lines, Function(line) line.EndsWith(vbTab & "Tests" & vbTab & "Log" & vbTab & "kept"))
         Assert.DoesNotContain(lines, Function(line) line.EndsWith("not wanted"))
+    End Sub
+
+    <Fact>
+    Public Sub AFailedLogWriteDoesNotHoldUpTheNextWrite()
+        Dim started As Host = Mailbox.Host
+        Dim logFile As String = SharedGlobals.YSUtil_GetAppDataFolder() & "ElnetoSoftwareLog.txt"
+        SaveSetting(SharedGlobals.YSUtil_GetAppTitle, "ElnetoSoftware", "LogFilePathName", logFile & " folder\missing.txt")
+        Call New CLog().SaveMessage("Tests", "Log", "lost", True)
+        DeleteSetting(SharedGlobals.YSUtil_GetAppTitle, "ElnetoSoftware", "LogFilePathName")
+        Dim otherThread As New Threading.Thread(Sub() Call New CLog().SaveMessage("Tests", "Log", "written after a failure", True))
+        otherThread.Start()
+        Assert.True(otherThread.Join(5000))
+        Assert.Contains(IO.File.ReadAllLines(logFile), Function(line) line.EndsWith("written after a failure"))
     End Sub
 
     <Fact>

@@ -37,6 +37,8 @@ Public Class CLog
         Exit Sub
 
 ErrHnd:
+        ' A failed write releases the mutex, or the next write would wait for it forever.
+        If logFileMutex IsNot Nothing Then logFileMutex.ReleaseMutex()
         Err.Clear()
     End Sub
 

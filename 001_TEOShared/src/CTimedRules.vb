@@ -187,7 +187,7 @@ ErrorHandler:
                     ' are stored on disk. This Save also renumbers every TimedRuleId.
                     m_SaveRules = False
                     OK = LoadXML_Rules(fullPath)
-                    If m_SaveRules Then Save()
+                    If m_SaveRules Then Save(fullPath)
                     WriteToLog("LoadXMLFile", "Read " & m_timedRules.Count & " rules successfully: " & OK)
                 Else
                     WriteToLog("LoadXMLFile", "Creating file: " & fullPath)

@@ -3,7 +3,8 @@ Imports TEOShared.SharedGlobals
 
 ''' <summary>
 ''' Lists the timed rules of the rules file, one row each. Double-clicking a row or Edit opens it
-''' in frmEditTimedRule; OK saves the rules file and closes, Cancel closes without saving.
+''' in frmEditTimedRule; New opens a new rule there and adds it on OK; Delete removes the selected
+''' rule. OK saves the rules file and closes, Cancel closes without saving.
 ''' AllDone is raised when the window closes.
 ''' </summary>
 Public Class frmGridRules
@@ -14,11 +15,15 @@ Public Class frmGridRules
 
     Public WithEvents lvwRules As ListView
     Public WithEvents cmdEdit As Button
+    Public WithEvents cmdNew As Button
+    Public WithEvents cmdDelete As Button
     Public WithEvents cmdOk As Button
     Public WithEvents cmdCancel As Button
 
     Private m_timedRules As CTimedRules
     Private WithEvents m_frmEditTimedRule As frmEditTimedRule
+    ' The rule New opened in the editor; it is added on OK.
+    Private m_newRule As CTimedRule
     ' Column settings keys, in column order, with their default widths.
     Private ReadOnly m_widthKeys() As String = {m_prefWidthGridRulesOrder, m_prefWidthGridRulesEnabled, m_prefWidthGridRulesName, m_prefWidthGridRulesTag,
         m_prefWidthGridRulesFolderName, m_prefWidthGridRulesConditions, m_prefWidthGridRulesActions, m_prefWidthGridRulesExceptions}
@@ -36,9 +41,11 @@ Public Class frmGridRules
         Next
         Dim buttonTop As Integer = ClientSize.Height - 34
         cmdEdit = New Button With {.Name = "cmdEdit", .Text = "Edit", .Location = New Point(8, buttonTop), .Size = New Size(75, 26), .Anchor = AnchorStyles.Bottom Or AnchorStyles.Left}
+        cmdNew = New Button With {.Name = "cmdNew", .Text = "New", .Location = New Point(91, buttonTop), .Size = New Size(75, 26), .Anchor = AnchorStyles.Bottom Or AnchorStyles.Left}
+        cmdDelete = New Button With {.Name = "cmdDelete", .Text = "Delete", .Location = New Point(174, buttonTop), .Size = New Size(75, 26), .Anchor = AnchorStyles.Bottom Or AnchorStyles.Left}
         cmdOk = New Button With {.Name = "cmdOk", .Text = "OK", .Location = New Point(ClientSize.Width - 166, buttonTop), .Size = New Size(75, 26), .Anchor = AnchorStyles.Bottom Or AnchorStyles.Right}
         cmdCancel = New Button With {.Name = "cmdCancel", .Text = "Cancel", .Location = New Point(ClientSize.Width - 83, buttonTop), .Size = New Size(75, 26), .Anchor = AnchorStyles.Bottom Or AnchorStyles.Right}
-        Controls.AddRange(New Control() {lvwRules, cmdEdit, cmdOk, cmdCancel})
+        Controls.AddRange(New Control() {lvwRules, cmdEdit, cmdNew, cmdDelete, cmdOk, cmdCancel})
         CancelButton = cmdCancel
         ReloadGrid()
     End Sub
@@ -76,8 +83,33 @@ Public Class frmGridRules
         m_frmEditTimedRule.Show()
     End Sub
 
+    ''' <summary>
+    ''' Opens a new rule in the editor, numbered after the rules in the grid as a rule made from a
+    ''' selected email is: with 4 rules it gets ID 5, execution order 5 and the name "Rule 5".
+    ''' </summary>
+    Private Sub cmdNew_Click(sender As Object, e As EventArgs) Handles cmdNew.Click
+        If m_frmEditTimedRule IsNot Nothing Then
+            m_frmEditTimedRule.Activate()
+            Exit Sub
+        End If
+        m_newRule = New CTimedRule With {.TimedRuleId = m_timedRules.Count + 1, .Name = "Rule " & (m_timedRules.Count + 1), .ExecutionOrder = m_timedRules.Count + 1,
+            .Enabled = True, .DateCreated = Now, .DateModified = Now}
+        m_frmEditTimedRule = New frmEditTimedRule
+        m_frmEditTimedRule.NewRulePromptWanted = True
+        m_frmEditTimedRule.TimedRule = m_newRule
+        m_frmEditTimedRule.Show()
+    End Sub
+
+    Private Sub cmdDelete_Click(sender As Object, e As EventArgs) Handles cmdDelete.Click
+        If lvwRules.SelectedIndices.Count = 0 OrElse m_frmEditTimedRule IsNot Nothing Then Exit Sub
+        m_timedRules.Remove(m_timedRules(lvwRules.SelectedIndices(0)).TimedRuleId)
+        ShowRules()
+    End Sub
+
     Private Sub m_frmEditTimedRule_AllDone(results As MsgBoxResult) Handles m_frmEditTimedRule.AllDone
         m_frmEditTimedRule = Nothing
+        If results = MsgBoxResult.Ok AndAlso m_newRule IsNot Nothing Then m_timedRules.Add(m_newRule)
+        m_newRule = Nothing
         If results = MsgBoxResult.Ok Then ShowRules()
     End Sub
 

@@ -80,6 +80,13 @@ Namespace Redemption
         Friend Shared Function NewId() As String
             Return Guid.NewGuid().ToString("N").ToUpperInvariant()
         End Function
+
+        ''' <summary>The same ID for the same text in every process, as a mailbox keeps its folders' IDs.</summary>
+        Friend Shared Function IdFor(text As String) As String
+            Using md5 As Security.Cryptography.MD5 = Security.Cryptography.MD5.Create()
+                Return BitConverter.ToString(md5.ComputeHash(System.Text.Encoding.UTF8.GetBytes(text.ToUpperInvariant()))).Replace("-", "")
+            End Using
+        End Function
     End Class
 
     <System.Runtime.InteropServices.ProgId("SSOutlook.SSRDOSession")>
@@ -280,11 +287,12 @@ Namespace Redemption
         Private ReadOnly m_defaults As New Dictionary(Of rdoDefaultFolders, RDOFolder)
 
         Public Property Name As String
-        Public ReadOnly Property EntryID As String = MailDb.NewId()
+        Public ReadOnly Property EntryID As String
         Public ReadOnly Property RootFolder As RDOFolder
 
         Friend Sub New(storeName As String)
             Name = storeName
+            EntryID = MailDb.IdFor("store " & storeName)
             RootFolder = New RDOFolder2(Me, Nothing, "", rdoFolderKind.fkRoot)
             m_defaults(rdoDefaultFolders.olFolderInbox) = RootFolder.Folders.Add("Inbox")
             m_defaults(rdoDefaultFolders.olFolderSentMail) = RootFolder.Folders.Add("Sent Items")
@@ -327,7 +335,8 @@ Namespace Redemption
         Friend ReadOnly Children As New List(Of RDOFolder)
         Friend ReadOnly Messages As New List(Of RDOMail)
 
-        Public ReadOnly Property EntryID As String = MailDb.NewId()
+        ''' <summary>Derived from the store's name and the folder's path when it is made; a move keeps it.</summary>
+        Public ReadOnly Property EntryID As String
         Public ReadOnly Property Store As RDOStore
         Public ReadOnly Property Parent As RDOFolder
         Public ReadOnly Property FolderKind As rdoFolderKind
@@ -337,6 +346,7 @@ Namespace Redemption
             Parent = folderParent
             m_name = folderName
             FolderKind = kind
+            EntryID = MailDb.IdFor(FolderPath)
             SyncLock MailDb.Lock
                 MailDb.Folders(EntryID) = Me
             End SyncLock
