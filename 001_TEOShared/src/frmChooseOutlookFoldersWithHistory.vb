@@ -34,8 +34,8 @@ Namespace Global.ElnetoShared
             MinimizeBox = False
             StartPosition = FormStartPosition.CenterScreen
             ClientSize = New Size(380, 330)
-            lblMain = New Label With {.Location = New Point(10, 10), .Size = New Size(360, 64)}
-            lstFolders = New CheckedListBox With {.Location = New Point(10, 80), .Size = New Size(360, 200), .CheckOnClick = True}
+            lblMain = New Label With {.Location = New Point(10, 10), .Size = New Size(360, 90)}
+            lstFolders = New CheckedListBox With {.Location = New Point(10, 105), .Size = New Size(360, 175), .CheckOnClick = True}
             cmdOtherFolder = New Button With {.Text = "Other folder...", .Location = New Point(10, 292), .Size = New Size(110, 26)}
             cmdOk = New Button With {.Text = "OK", .Location = New Point(210, 292), .Size = New Size(75, 26)}
             cmdCancel = New Button With {.Text = "Cancel", .Location = New Point(295, 292), .Size = New Size(75, 26), .DialogResult = DialogResult.Cancel}
