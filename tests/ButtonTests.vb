@@ -24,6 +24,12 @@ Public Class ButtonTests
                         editor.cmdOk.PerformClick()
                         grid.lvwRules.Items(1).Selected = True
                         grid.cmdDelete.PerformClick()
+                        grid.cmdNew.PerformClick()
+                        editor = Application.OpenForms.OfType(Of frmEditTimedRule)().Last()
+                        editor.txtName.Text = "Fresh rule"
+                        editor.cmdOk.PerformClick()
+                        grid.lvwRules.Items(2).Selected = True
+                        grid.cmdDelete.PerformClick()
                         grid.cmdOk.PerformClick()
                         Return True
                     End Function)

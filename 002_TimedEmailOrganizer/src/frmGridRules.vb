@@ -85,14 +85,19 @@ Public Class frmGridRules
 
     ''' <summary>
     ''' Opens a new rule in the editor, numbered after the rules in the grid as a rule made from a
-    ''' selected email is: with 4 rules it gets ID 5, execution order 5 and the name "Rule 5".
+    ''' selected email is: with 4 rules it gets execution order 5 and the name "Rule 5", and an ID
+    ''' one past the highest the grid holds (5 for rules 1 to 4).
     ''' </summary>
     Private Sub cmdNew_Click(sender As Object, e As EventArgs) Handles cmdNew.Click
         If m_frmEditTimedRule IsNot Nothing Then
             m_frmEditTimedRule.Activate()
             Exit Sub
         End If
-        m_newRule = New CTimedRule With {.TimedRuleId = m_timedRules.Count + 1, .Name = "Rule " & (m_timedRules.Count + 1), .ExecutionOrder = m_timedRules.Count + 1,
+        Dim newId As Integer = 1
+        For i As Integer = 0 To m_timedRules.Count - 1
+            newId = Math.Max(newId, m_timedRules(i).TimedRuleId + 1)
+        Next
+        m_newRule = New CTimedRule With {.TimedRuleId = newId, .Name = "Rule " & (m_timedRules.Count + 1), .ExecutionOrder = m_timedRules.Count + 1,
             .Enabled = True, .DateCreated = Now, .DateModified = Now}
         m_frmEditTimedRule = New frmEditTimedRule
         m_frmEditTimedRule.NewRulePromptWanted = True
