@@ -21,7 +21,10 @@ Public Class LibraryTests
         rule.Action.ModifySubjectText = "[R&D <done>]"
         Dim realId As String = rule.MonitoredFolderList(0).EntryId
         rule.MonitoredFolderList(0).EntryId = "stale"     ' the folder was made again since the save
-        Mailbox.SaveRules(rule, New CTimedRule With {.Name = "First", .ExecutionOrder = 1})
+        Dim first As CTimedRule = Mailbox.NewRule("First", "\\Mailbox\Library\Watched")
+        first.ExecutionOrder = 1
+        first.MonitoredFolderList(0).EntryId = "stale"
+        Mailbox.SaveRules(rule, first)
         Dim profileFile As String = SharedGlobals.YSUtil_GetAppDataFolder() & "TimedEmailOrganizerRules - " & Mailbox.Setting("RDOChosenProfile") & ".xml"
         Dim copyFile As String = SharedGlobals.YSUtil_GetAppDataFolder() & "Rules copy.xml"
         IO.File.Copy(profileFile, copyFile, True)
@@ -38,6 +41,7 @@ Public Class LibraryTests
         Assert.Equal("A&B", loaded(1).Condition.Category)
         Assert.Equal("[R&D <done>]", loaded(1).Action.ModifySubjectText)
         Assert.Equal(realId, loaded(1).MonitoredFolderList(0).EntryId)
+        Assert.Equal(realId, loaded(0).MonitoredFolderList(0).EntryId)
         Assert.Equal(realId, Mailbox.Run(load)(1).MonitoredFolderList(0).EntryId)     ' the repair was saved in the copy
         Assert.Contains("stale", IO.File.ReadAllText(profileFile))
     End Sub

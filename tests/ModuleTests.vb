@@ -27,13 +27,46 @@ Public Class ModuleTests
         rule.Action.MoveToFolders = Mailbox.Folders("\\Mailbox\Inbox\Invoices")
         rule.Action.CategoryChangeWanted = True
         rule.Action.CategoryName = "Bills"
-        Mailbox.SaveRules(rule)
+        ' Mail already answered, and team news to at most three people, a list counting its members.
+        Dim answered As CTimedRule = Mailbox.NewRule("Answered", "\\Mailbox\Inbox")
+        answered.Condition.RepliedToWanted = True
+        answered.Condition.RepliedTo = True
+        answered.Action.CategoryChangeWanted = True
+        answered.Action.CategoryName = "Answered"
+        Dim fewReaders As CTimedRule = Mailbox.NewRule("Few readers", "\\Mailbox\Inbox")
+        fewReaders.Condition.SubjectWanted = True
+        fewReaders.Condition.Subject = "Team news"
+        fewReaders.Condition.RecipientsCountWanted = True
+        fewReaders.Condition.RecipientsDLCount = True
+        fewReaders.Condition.RecipientsCount = 1
+        fewReaders.Condition.RecipientsCountNum = 3
+        fewReaders.Action.CategoryChangeWanted = True
+        fewReaders.Action.CategoryName = "Few"
+        Dim team As New Redemption.RDOAddressEntries
+        For Each member As String In {"ann", "bob", "cy"}
+            team.Add(New Redemption.RDOAddressEntry(member, member & "@example.com"))
+        Next
+        Redemption.RDOSession.AddressBook.Add(New Redemption.RDOAddressEntry("Module team", "") With {.Members = team})
+        Mailbox.SaveRules(rule, answered, fewReaders)
         Mailbox.Run("mail \\Mailbox\Inbox|Invoice 7|Billing|billing@example.com|me@example.com||",
                     "mail \\Mailbox\Inbox|Lunch?|Bob|bob@example.com|me@example.com||")
+        For Each subject As String In {"Team news 1", "Team news 2"}
+            Mailbox.Run(Function()
+                            Dim mail As Redemption.RDOMail = Mailbox.Folder("\\Mailbox\Inbox").Items.Add()
+                            mail.Subject = subject
+                            mail.Recipients.AddEx("Module team", "", "SMTP", 1)
+                            If subject.EndsWith("1") Then mail.Recipients.AddEx("dan", "dan@example.com", "SMTP", 1)
+                            mail.ReceivedTime = Now
+                            mail.Save()
+                            Return mail
+                        End Function)
+        Next
+        Mailbox.Run("wait 0")
+        Assert.Equal("|Few", Mailbox.Mail("\\Mailbox\Inbox", "Team news 1").Categories & "|" & Mailbox.Mail("\\Mailbox\Inbox", "Team news 2").Categories)
         Dim moved As Redemption.RDOMail = Mailbox.Mail("\\Mailbox\Inbox\Invoices", "Invoice 7")
         Assert.NotNull(moved)
         Assert.Equal("Bills", moved.Categories)
-        Assert.NotNull(Mailbox.Mail("\\Mailbox\Inbox", "Lunch?"))
+        Assert.Equal("", Mailbox.Mail("\\Mailbox\Inbox", "Lunch?").Categories & "")
         Assert.Contains(Mailbox.Host.Messages, Function(m) m.Contains("Status:Done") AndAlso m.EndsWith("Complete"))
     End Sub
 

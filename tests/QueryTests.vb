@@ -33,6 +33,13 @@ Public Class QueryTests
         rule.Exception.SubjectWanted = True
         rule.Exception.Subject = "draft"
         Assert.Equal({"Budget Q3", "Invoice 12"}, Selected(rule, "\\Mailbox\Query\Match"))
+        ' With a category as the only other test, the "or" still binds within the subject test.
+        rule = New CTimedRule
+        rule.Condition.SubjectWanted = True
+        rule.Condition.Subject = "budget or invoice"
+        rule.Condition.CategoryWanted = True
+        rule.Condition.Category = "Paid"
+        Assert.Empty(Selected(rule, "\\Mailbox\Query\Match"))
     End Sub
 
     <Fact>

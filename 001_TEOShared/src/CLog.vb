@@ -38,6 +38,7 @@ Public Class CLog
 
 ErrHnd:
         ' A failed write releases the mutex, or the next write would wait for it forever.
+        If strm IsNot Nothing Then strm.Close()
         If logFileMutex IsNot Nothing Then logFileMutex.ReleaseMutex()
         Err.Clear()
     End Sub

@@ -1542,6 +1542,7 @@ PROC_ERR:
                 If myRDORecipients.Item(i).AddressEntry.Members IsNot Nothing Then
                     If SharedGlobals.m_DLcache.ContainsKey(myRDORecipients.Item(i).Name) = False Then
                         myLineNumber = 12
+                        Dim countBefore As Integer = totalCount
 
                         ' A member that is itself a list is counted by FindTotalDLAdressesCount,
                         ' which adds one for the nested list as well as its members.
@@ -1554,10 +1555,9 @@ PROC_ERR:
                             End If
                         Next
 
-                        ' TryAdd stores totalCount as it stands here, which includes recipients
-                        ' counted earlier in this loop. A name already in the cache is not
-                        ' overwritten.
-                        SharedGlobals.m_DLcache.TryAdd(myRDORecipients.Item(i).Name, totalCount)
+                        ' TryAdd stores the list's own count, without the recipients counted
+                        ' earlier in this loop. A name already in the cache is not overwritten.
+                        SharedGlobals.m_DLcache.TryAdd(myRDORecipients.Item(i).Name, totalCount - countBefore)
                     Else
                         Dim savedValue As Integer
 
@@ -1684,7 +1684,7 @@ PROC_ERR:
 
         myAnswer = True
         If myCondition.RepliedToWanted = True Then
-            myAnswer = True
+            myAnswer = False
             myProperty = myRDOMail("http://schemas.microsoft.com/mapi/proptag/0x" & _
                 Redemption.MAPITags.PR_LAST_VERB_EXECUTED.ToString("X"))
             If IsNumeric(myProperty) Then
@@ -1862,7 +1862,7 @@ PROC_ERR:
                             Exit Function
                         End If
                     Case DateInterval.Month
-                        myComparisonTime = myCondition.HasNotBeenReceivedWithinTime.AddMinutes(Convert.ToDouble(myCondition.HasNotBeenReceivedWithinAge))
+                        myComparisonTime = myCondition.HasNotBeenReceivedWithinTime.AddMonths(Convert.ToInt32(myCondition.HasNotBeenReceivedWithinAge))
                         If myCondition.HasNotBeenReceivedWithinTime <= myComparisonTime Then
                             Exit Function
                         End If
@@ -2922,7 +2922,7 @@ PROC_ERR:
                                 ' actions ran. Messages skipped here are still inside the next
                                 ' run's window.
                                 If isSentMailFolder = True Then
-                                    If Me.m_dateLastUsed < myRDOMail.ReceivedTime() Then
+                                    If Me.m_dateLastUsed < myRDOMail.SentOn() Then
                                         m_dateLastUsed = myRDOMail.SentOn()
                                     End If
                                 Else
@@ -3022,7 +3022,7 @@ PROC_ERR:
                 Else
                     myFilter = "SELECT ReceivedTime, SenderName, Subject, EntryId FROM Folder WHERE "
                 End If
-                myFilter = myFilter & Filter(fromDate, toDate)
+                myFilter = myFilter & Filter(fromDate, toDate, isSentMailFolder)
                 If isSentMailFolder = True Then
                     myFilter = myFilter & " ORDER BY SentOn"
                 Else

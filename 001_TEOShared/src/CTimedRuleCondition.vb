@@ -701,6 +701,22 @@ Public Class CTimedRuleCondition
             Count += 1
         End If
 
+        If RecipientsCountWanted Then
+            Count += 1
+        End If
+
+        If CategoryWanted Then
+            Count += 1
+        End If
+
+        If HasNotBeenReceivedWithinWanted Then
+            Count += 1
+        End If
+
+        If HasNotBeenReceivedByWanted Then
+            Count += 1
+        End If
+
         ' Leaving here keeps the success path from running the Trap message box. If an error jumps
         ' to Trap, Count still returns the total added up before the error.
         Exit Function

@@ -862,7 +862,7 @@ ErrorHandler:
             xml_file = saveToPath
         End If
 
-        WriteToXMLFile(xmlString, xml_file)
+        If Not WriteToXMLFile(xmlString, xml_file) Then Return False
 
         Return True
         Exit Function
@@ -908,6 +908,7 @@ ErrorHandler:
         Exit Function
 
 ErrorHandler:
+        If objWriter IsNot Nothing Then objWriter.Close()
         YSUtil_MsgBox("Warning: Could not write to file '" & FilePath & "'.  Reason: " & Err.Description, MsgBoxResult.Ok, "TimedEmailOrganizer.WriteToXMLFile")
         Err.Clear()
 
@@ -996,6 +997,7 @@ Finished:
             End With
         Catch ex As Exception
             YSUtil_MsgBox("Error occurred.  Reason: " & ex.Message, MsgBoxResult.Ok, "TimedEmailOrganizer.DoPDFWork_1")
+            _ProcessBusy = False
         End Try
 
     End Sub
@@ -1016,7 +1018,8 @@ Finished:
 
         ' Each full path is looked up only the first time it appears in m_CheckedFolderList. A
         ' later appearance, in this rule or another one, returns False without a lookup and leaves
-        ' FitIt and the folder's ids as they are.
+        ' FitIt and the folder's ids as they are; a repaired path is dropped from the list, so its
+        ' later copies are looked up and repaired too.
         If Not m_CheckedFolderList.Contains(FullPathName) Then
             m_CheckedFolderList.Add(FullPathName)
 
@@ -1040,6 +1043,7 @@ Finished:
                         CheckedRDOFolder.EntryId = rFolder.EntryID
                         CheckedRDOFolder.StoreId = rFolder.StoreID
                         FitIt = True
+                        m_CheckedFolderList.Remove(FullPathName)
 
                     End If
 

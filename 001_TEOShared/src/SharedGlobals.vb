@@ -132,7 +132,7 @@ errHandler:
         Return Replace(Replace(Replace(expression, "&", "&amp;"), "<", "&lt;"), ">", "&gt;")
     End Function
     Public Function XMLDecode(ByVal expression As String) As String
-        Return Replace(Replace(Replace(expression, "&amp;", "&"), "&lt;", "<"), "&gt;", ">")
+        Return Replace(Replace(Replace(expression, "&lt;", "<"), "&gt;", ">"), "&amp;", "&")
     End Function
 
     Public Sub WriteToReport(ByVal msg As String, Optional ByVal appendWanted As Boolean = True)
@@ -321,7 +321,7 @@ errHandler:
                 tempRdoSession = CreateObject("SSOutlook.SSRDOSession")
             Catch ex As Exception
                 YSUtil_MsgBox("Error occurred creating SSRDOSession in " & ex.Source & ": " & ex.Message, 0, "TimedEmailOrganizer.StartRDOSession (from " & caller & ")")
-                YSUtil_MsgBox("More Information => StackTrace: " & Err.GetException().StackTrace, vbOK, "TimedEmailOrganizer.StartRDOSession")
+                YSUtil_MsgBox("More Information => StackTrace: " & Err.GetException().StackTrace, vbOKOnly, "TimedEmailOrganizer.StartRDOSession")
                 Return rdoSession
             End Try
             stage = 4
@@ -393,7 +393,7 @@ errHandler:
             rdoSession = tempRdoSession
         Catch ex As Exception
             YSUtil_MsgBox("Error occurred creating SSRDOSession in " & ex.Source & ": " & ex.Message, 0, "TimedEmailOrganizer.StartRDOSession (from " & caller & ")")
-            YSUtil_MsgBox("More Information => StackTrace: " & Err.GetException().StackTrace, vbOK, "TimedEmailOrganizer.StartRDOSession")
+            YSUtil_MsgBox("More Information => StackTrace: " & Err.GetException().StackTrace, vbOKOnly, "TimedEmailOrganizer.StartRDOSession")
             rdoSession = Nothing
         End Try
 
