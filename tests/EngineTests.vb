@@ -78,8 +78,15 @@ Public Class EngineTests
         rule.Action.ForwardTo = Mailbox.From("sales@example.com")
         rule.Action.ReplyWanted = True
         rule.Action.ReplyBody = "{\rtf1 Thanks for <subject>.}"
-        Mailbox.SaveRules(rule)
-        Mailbox.Run("mail \\Mailbox\Inbox|Purchase order 9|Carol|carol@example.com|me@example.com||Two boxes please")
+        Dim copyRule As CTimedRule = Mailbox.NewRule("Order copies", "\\Mailbox\Inbox")
+        copyRule.Condition.SubjectWanted = True
+        copyRule.Condition.Subject = "Purchase order"
+        copyRule.Action.ForwardAsAttachmentWanted = True
+        copyRule.Action.ForwardAsAttachmentTo = Mailbox.From("archive@example.com")
+        copyRule.Action.ForwardAsAttachmentSubject = "Order copy"
+        copyRule.Action.ForwardAsAttachmentBody = "{\rtf1 Copy of <subject> for <to name>}"
+        Mailbox.SaveRules(copyRule, rule)
+        Mailbox.Run("mail \\Mailbox\Inbox|Purchase order 9|Carol|carol@example.com|me@example.com; ann@example.com||Two boxes please")
         Mailbox.SaveRules()
         Dim forward As Redemption.RDOMail = Mailbox.Mail("\\Mailbox\Sent Items", "FW: Purchase order 9")
         Assert.Equal("sales@example.com", forward.To)
@@ -87,6 +94,9 @@ Public Class EngineTests
         Dim reply As String = Mailbox.Mail("\\Mailbox\Sent Items", "RE: Purchase order 9").Body
         Assert.StartsWith("Thanks for Purchase order 9.", reply)
         Assert.Contains("Two boxes please", reply)
+        Assert.StartsWith("Copy of Purchase order 9 for me@example.com; ann@example.com", Mailbox.Mail("\\Mailbox\Sent Items", "Order copy").Body)
+        Dim unclosed As Task(Of String) = Task.Run(Function() rule.Action.ReplaceKeywords(Nothing, "Sent <received date"))
+        Assert.True(unclosed.Wait(30000), "the keywords are still being replaced")
     End Sub
 
     ' A rule that mails ops when no "<subject>" mail came into the folder in the hour that ended a

@@ -24,7 +24,7 @@ Public Class ModuleTests
         rule.Condition.EmailFromWanted = True
         rule.Condition.EmailFrom = Mailbox.From("billing@example.com")
         rule.Action.MoveToFoldersWanted = True
-        rule.Action.MoveToFolders = Mailbox.Folders("\\Mailbox\Inbox\Invoices")
+        rule.Action.MoveToFolders = Mailbox.Folders("\\Mailbox\Inbox\Invoices", "\\Mailbox\Paid bills")
         rule.Action.CategoryChangeWanted = True
         rule.Action.CategoryName = "Bills"
         ' Mail already answered, and team news to at most three people, a list counting its members.
@@ -66,6 +66,8 @@ Public Class ModuleTests
         Dim moved As Redemption.RDOMail = Mailbox.Mail("\\Mailbox\Inbox\Invoices", "Invoice 7")
         Assert.NotNull(moved)
         Assert.Equal("Bills", moved.Categories)
+        Assert.NotNull(Mailbox.Mail("\\Mailbox\Paid bills", "Invoice 7"))
+        Assert.True(Mailbox.Run(Function() rule.Action.CategoryChangeTo(moved)))
         Assert.Equal("", Mailbox.Mail("\\Mailbox\Inbox", "Lunch?").Categories & "")
         Assert.Contains(Mailbox.Host.Messages, Function(m) m.Contains("Status:Done") AndAlso m.EndsWith("Complete"))
     End Sub

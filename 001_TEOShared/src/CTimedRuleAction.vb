@@ -534,7 +534,7 @@ Public Class CTimedRuleAction
                 WriteToReport("Change Category To succeeded", True)
             End If
         End If
-        Exit Function
+        Return True
 ErrorHandler:
         Dim errText As String = Err.Description
         YSUtil_MsgBox("Error occurred.  Reason: " & errText, MsgBoxResult.Ok, "TimedEmailOrganizer.CategoryChangeTo")
@@ -604,8 +604,9 @@ ErrorHandler:
     ' Move the email to the destination folder(s)
 
     Public Function MoveEmail(ByVal myRDOSession As RDOSession, ByVal myRDOEmail As RDOMail) As Boolean
-        ' Moves to each folder of MoveToFolders in turn and returns True, an empty list
-        ' included. The first failure stops the loop and returns False.
+        ' Copies to each folder of MoveToFolders but the last and moves to the last, then
+        ' returns True, an empty list included. The first failure stops the loop and returns
+        ' False.
         On Error GoTo ErrorHandler
         Dim myCRDOFolder As CRDOFolder
         Dim myRDOFolder As RDOFolder
@@ -613,7 +614,11 @@ ErrorHandler:
         For j As Integer = 0 To m_actionMoveToFolders.Count - 1
             myCRDOFolder = m_actionMoveToFolders.Item(j)
             myRDOFolder = myCRDOFolder.FetchRDOFolder(myRDOSession)
-            myRDOEmail.Move(myRDOFolder)
+            If j < m_actionMoveToFolders.Count - 1 Then
+                myRDOEmail.CopyTo(myRDOFolder)
+            Else
+                myRDOEmail.Move(myRDOFolder)
+            End If
             WriteToReport("    Move To Folder '" & myCRDOFolder.FullPathName & "' succeeded", True)
             myRDOFolder = Nothing
             myCRDOFolder = Nothing
@@ -759,7 +764,7 @@ ErrorHandler:
                         Dim userProperty As Redemption.RDOUserProperty
                         ' Each folder is stored as a text property TEO:Folder0, TEO:Folder1
                         ' and so on, holding its folder path, so filing can follow later.
-                        ' UserPropertyExists finds them by the TEO:Folder prefix.
+                        ' Filing finds them by the TEO:Folder prefix.
                         userProperty = myUserProperties.Add("TEO:" & "Folder" & j, rdoUserPropertyType.olText)
                         userProperty.Value = myFolder2.FolderPath
                         SharedGlobals.WriteToReport("    Prompted for folder during Send...queueing '" & myFolder2.FolderPath & "' succeeded", True)
@@ -1147,7 +1152,7 @@ ErrorHandler:
 ErrorHandler:
         Dim errText As String = "Error occurred.  Reason: " & Err.Description
         YSUtil_MsgBox(errText, MsgBoxResult.Ok, "TimedEmailOrganizer.SendEmail")
-        YSUtil_MsgBox("More Information: Subject of Email=>'" & myRDOEmail.Subject & "'", MsgBoxResult.Ok, "TimedEmailOrganizer.SendEmail")
+        If myRDOEmail IsNot Nothing Then YSUtil_MsgBox("More Information: Subject of Email=>'" & myRDOEmail.Subject & "'", MsgBoxResult.Ok, "TimedEmailOrganizer.SendEmail")
         Return False
     End Function
 
@@ -1282,7 +1287,7 @@ ErrorHandler:
 
         newCRDOEmail.Subject = m_actionForwardAsAttachmentSubject
 
-        Dim forwardEmailBody As String = ReplaceKeywords(newCRDOEmail, m_actionForwardAsAttachmentBody, Nothing)
+        Dim forwardEmailBody As String = ReplaceKeywords(myRDOEmail, m_actionForwardAsAttachmentBody, Nothing)
 
         ' Make a temp copy of the original
         Dim tempFolder As String = CYSUtil.YSUtil_GetTempFolderPath()
@@ -1321,6 +1326,9 @@ ErrorHandler:
         Dim errText As String = "Error occurred.  Reason: " & Err.Description
         YSUtil_MsgBox(errText, MsgBoxResult.Ok, "TimedEmailOrganizer.ForwardEmailAsAttachment")
         YSUtil_MsgBox("More Information: Subject of Email=>'" & myRDOEmail.Subject & "'", MsgBoxResult.Ok, "TimedEmailOrganizer.ForwardEmailAsAttachment")
+        If tempFilename <> "" AndAlso My.Computer.FileSystem.FileExists(tempFolder & tempFilename & ".msg") Then
+            My.Computer.FileSystem.DeleteFile(tempFolder & tempFilename & ".msg")
+        End If
         Return False
 
     End Function
@@ -1357,6 +1365,7 @@ ErrorHandler:
             Dim myRTB As New System.Windows.Forms.RichTextBox
             myRTB.Rtf = sBodyText
             TextInsert(myRDOEmail, myRTB.Text, "", True, newCMailItem)
+            myRTB.Dispose()
         Else
             sBodyText = ReplaceKeywords(myRDOEmail, m_actionReplyBody)
             TextInsert(myRDOEmail, "", sBodyText, True, newCMailItem)
@@ -1418,11 +1427,11 @@ ErrorHandler:
 
     End Function
     ''' <summary>
-    ''' True when the mail carries a text user property whose name starts with lookForName.
+    ''' True when the mail carries a text user property named lookForName.
     ''' These markers are how forward, forward as attachment, reply and subject change avoid
-    ''' running twice on one message. The match is a prefix test: "TEO:Folder" finds
-    ''' "TEO:Folder0", and "TEO:ForwardedEmail" also finds "TEO:ForwardedEmailAsAttachment". On
-    ''' error a message is shown and False is returned, so the action would run again.
+    ''' running twice on one message. The name must match exactly, so "TEO:ForwardedEmail"
+    ''' does not find "TEO:ForwardedEmailAsAttachment". On error a message is shown and False
+    ''' is returned, so the action would run again.
     ''' </summary>
     Private Function UserPropertyExists(ByVal myRDOEmail As RDOMail, ByVal lookForName As String) As Boolean
         On Error GoTo ErrorHandler
@@ -1432,7 +1441,7 @@ ErrorHandler:
         For j As Integer = myUserProperties.Count To 1 Step -1
             myUserProp = myUserProperties.Item(j)
             If myUserProp.Type = Redemption.rdoUserPropertyType.olText Then
-                If myUserProp.Name.StartsWith(lookForName) Then
+                If myUserProp.Name = lookForName Then
                     UserPropertyExists = True
                     myUserProp = Nothing
                     Exit For
@@ -1997,6 +2006,7 @@ ErrorHandler:
         Dim returnStr As String = KeyWordText
         On Error GoTo ErrorHandler
         Dim lastLineNumber As Integer = 0
+        maxLength = GetSetting(YSUtil_GetAppTitle(), "TimedEmailOrganizer", "BoundaryLength", 60)
         Dim ReplacementText As String = ""
         Dim splitText() As String
         Dim sentToaddressStr As String
@@ -2021,12 +2031,14 @@ ErrorHandler:
         While KeyWordFound = False
             ' Each pass takes the first token starting "<received date" up to its ">". It
             ' formats the date and replaces every copy of that exact token text. The loop ends
-            ' when no such token is left, so tokens with different formats are handled one per
-            ' pass. A token reads "<received date;format>". Without a ";" the format is empty
-            ' and the general date format is used.
+            ' when no such token is left, or the first one has no ">" and stays as it is, so
+            ' tokens with different formats are handled one per pass. A token reads "<received
+            ' date;format>". Without a ";" the format is empty and the general date format is
+            ' used.
             If returnStr.IndexOf("<received date", StringComparison.InvariantCultureIgnoreCase) >= 0 Then
                 CounterStart = returnStr.IndexOf("<received date", StringComparison.InvariantCultureIgnoreCase)
                 TextBetween = returnStr.Substring(CounterStart, returnStr.Length - CounterStart)
+                If TextBetween.IndexOf(">") < 0 Then Exit While
                 TextBetween = TextBetween.Substring(0, TextBetween.IndexOf(">") + 1)
 
                 DateFormat = GetDateTimeFormat(TextBetween)
@@ -2064,6 +2076,7 @@ ErrorHandler:
             If returnStr.IndexOf("<client submit date", StringComparison.InvariantCultureIgnoreCase) >= 0 Then
                 CounterStart = returnStr.IndexOf("<client submit date", StringComparison.InvariantCultureIgnoreCase)
                 TextBetween = returnStr.Substring(CounterStart, returnStr.Length - CounterStart)
+                If TextBetween.IndexOf(">") < 0 Then Exit While
                 TextBetween = TextBetween.Substring(0, TextBetween.IndexOf(">") + 1)
 
                 DateFormat = GetDateTimeFormat(TextBetween)
@@ -2095,6 +2108,7 @@ ErrorHandler:
             If returnStr.IndexOf("<today date", StringComparison.InvariantCultureIgnoreCase) >= 0 Then
                 CounterStart = returnStr.IndexOf("<today date", StringComparison.InvariantCultureIgnoreCase)
                 TextBetween = returnStr.Substring(CounterStart, returnStr.Length - CounterStart)
+                If TextBetween.IndexOf(">") < 0 Then Exit While
                 TextBetween = TextBetween.Substring(0, TextBetween.IndexOf(">") + 1)
 
                 DateFormat = GetDateTimeFormat(TextBetween)
@@ -2118,6 +2132,7 @@ ErrorHandler:
             If returnStr.IndexOf("<last modified date", StringComparison.InvariantCultureIgnoreCase) >= 0 Then
                 CounterStart = returnStr.IndexOf("<last modified date", StringComparison.InvariantCultureIgnoreCase)
                 TextBetween = returnStr.Substring(CounterStart, returnStr.Length - CounterStart)
+                If TextBetween.IndexOf(">") < 0 Then Exit While
                 TextBetween = TextBetween.Substring(0, TextBetween.IndexOf(">") + 1)
 
                 DateFormat = GetDateTimeFormat(TextBetween)
@@ -2139,7 +2154,7 @@ ErrorHandler:
 
         lastLineNumber = 14
         ' Sender Name-------
-        If InStr(1, returnStr, "<sender name>", CompareMethod.Text) Then
+        If myRDOEmail IsNot Nothing AndAlso InStr(1, returnStr, "<sender name>", CompareMethod.Text) Then
             senderName = myRDOEmail.SenderName
             WriteToLog("ReplaceKeywords", "Sender Name: " & senderName)
             returnStr = Replace(Expression:=returnStr, Find:="<sender name>", Replacement:=senderName, compare:=CompareMethod.Text)
