@@ -347,7 +347,7 @@ Partial Public Class CPowerRule
                                 rcps = olFwd.Recipients         'Get the recipients as a Collection
                                 ' In full-list mode the placeholder is written even when
                                 ' recipients are set.
-                                If rcps Is Nothing Or allActionsWanted Then
+                                If rcps Is Nothing OrElse rcps.Count = 0 Or allActionsWanted Then
                                     rtfExRuleAsText.InsertLink("recipient", "Action::Recipient::" & type.ToString() & "::New")
                                 Else
                                     ' The outer loop's bound was already read on entry, so
@@ -395,7 +395,7 @@ Partial Public Class CPowerRule
                                 rcps = olFwdAsAttach.Recipients         'Get the recipients as a Collection
                                 ' In full-list mode the placeholder is written even when
                                 ' recipients are set.
-                                If rcps Is Nothing Or allActionsWanted Then
+                                If rcps Is Nothing OrElse rcps.Count = 0 Or allActionsWanted Then
                                     rtfExRuleAsText.InsertLink("recipient", "Action::Recipient::" & type.ToString() & "::New")
                                 Else
                                     ' Same reuse of the outer bound as above, with no effect on
@@ -583,7 +583,7 @@ Partial Public Class CPowerRule
                                 rcps = olRedir.Recipients         'Get the recipients as a Collection
                                 ' In full-list mode the placeholder is written even when
                                 ' recipients are set.
-                                If rcps Is Nothing Or allActionsWanted Then
+                                If rcps Is Nothing OrElse rcps.Count = 0 Or allActionsWanted Then
                                     rtfExRuleAsText.InsertLink("recipient", "Action::Recipient::" & type.ToString() & "::New")
                                 Else
                                     ' Same reuse of the outer bound as above, with no effect on

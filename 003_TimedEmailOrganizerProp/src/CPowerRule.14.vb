@@ -312,7 +312,7 @@ Partial Public Class CPowerRule
                         If oRSS.Enabled = True And allExceptionsWanted = False Then
                             If m_olRule.RuleType = Microsoft.Office.Interop.Outlook.OlRuleType.olRuleReceive Then
                                 m_allowableExceptions.Add(Outlook.OlRuleConditionType.olConditionFromRssFeed)
-                                rtfExRuleAsText.SelectedText = "message is from these RSS feeds: " & TypeName(oRSS)
+                                rtfExRuleAsText.SelectedText = "message is from these RSS feeds: " & FetchTextFromList(oRSS.FromRssFeed)
                                 bClauseEstablished = True
                             End If
                         End If

@@ -296,6 +296,8 @@ ErrorHandler:
         ' Runs until an Exit Do; it only goes round again when the user answers Yes to choosing
         ' another store.
         Do Until False
+            ' Ends the handler's hold on the error, so the On Error lines below take effect.
+            On Error GoTo -1
             Err.Clear()
             ' Set on every pass because the Resume Next further down would otherwise still be in
             ' force when the session is recreated.

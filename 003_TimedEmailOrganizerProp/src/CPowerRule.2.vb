@@ -172,7 +172,7 @@ Partial Public Class CPowerRule
                 ElseIf olCondition.ConditionType = Outlook.OlRuleConditionType.olConditionFromRssFeed Then
                     Dim olFromRSSFeed As Outlook.FromRssFeedRuleCondition = olConditions.FromRssFeed
                     If olFromRSSFeed.Enabled = True Then
-                        strTemp = strTemp & strConjunction & "message is from these RSS feeds: " & TypeName(olFromRSSFeed)
+                        strTemp = strTemp & strConjunction & "message is from these RSS feeds: " & FetchTextFromList(CType(olFromRSSFeed.FromRssFeed, String()))
                     End If
                     olFromRSSFeed = Nothing
                 ElseIf olCondition.ConditionType = Outlook.OlRuleConditionType.olConditionHasAttachment Then

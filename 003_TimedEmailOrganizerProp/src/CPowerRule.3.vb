@@ -171,7 +171,7 @@ Partial Public Class CPowerRule
                 ElseIf theCond.ConditionType = OlRuleConditionType.olConditionFromRssFeed Then
                     theFromRssFeed = theConditions.FromRssFeed
                     If theFromRssFeed.Enabled Then
-                        theExceptionsStr = theExceptionsStr & theAndWord & "message is from these RSS feeds: " & TypeName(theFromRssFeed)
+                        theExceptionsStr = theExceptionsStr & theAndWord & "message is from these RSS feeds: " & FetchTextFromList(theFromRssFeed.FromRssFeed)
                     End If
                     theFromRssFeed = Nothing
 
@@ -577,9 +577,9 @@ ErrHandler:
     ''' </summary>
     Private Function XMLDecode(ByVal expression As String) As String
         Dim thestr As String = expression
-        thestr = Replace(thestr, "&amp;", "&", 1, -1, CompareMethod.Text)
         thestr = Replace(thestr, "&lt;", "<", 1, -1, CompareMethod.Text)
         thestr = Replace(thestr, "&gt;", ">", 1, -1, CompareMethod.Text)
+        thestr = Replace(thestr, "&amp;", "&", 1, -1, CompareMethod.Text)
 
         XMLDecode = thestr
     End Function

@@ -199,8 +199,10 @@ Partial Public Class CPowerRule
                     If olFromRSS.Enabled Then
                         strLine = "  <ConditionFromRSSFeed Enabled=" & Chr(34) & "True" & Chr(34) & ">"
                         strTemp &= ControlChars.NewLine & strLine
-                        strLine = "    <ConditionFromRSSFeedData>" & XMLEncode(olFromRSS.FromRssFeed.ToString) & "</ConditionFromRSSFeedData>"
-                        strTemp &= ControlChars.NewLine & strLine
+                        For Each feedName As String In CType(olFromRSS.FromRssFeed, String())
+                            strLine = "    <ConditionFromRSSFeedData>" & XMLEncode(feedName) & "</ConditionFromRSSFeedData>"
+                            strTemp &= ControlChars.NewLine & strLine
+                        Next
                         strLine = "  </ConditionFromRSSFeed>"
                         strTemp &= ControlChars.NewLine & strLine
                     End If

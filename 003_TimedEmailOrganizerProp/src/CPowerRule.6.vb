@@ -210,8 +210,10 @@ Partial Public Class CPowerRule
                     If thisFromRSSFeed.Enabled = True Then
                         strLine = "  <ExceptionFromRSSFeed Enabled=""True"">"
                         strException = strException & vbCrLf & strLine
-                        strLine = "    <ExceptionFromRSSFeedData>" & XMLEncode(thisFromRSSFeed.FromRssFeed.ToString) & "</ExceptionFromRSSFeedData>"
-                        strException = strException & vbCrLf & strLine
+                        For Each feedName As String In thisFromRSSFeed.FromRssFeed
+                            strLine = "    <ExceptionFromRSSFeedData>" & XMLEncode(feedName) & "</ExceptionFromRSSFeedData>"
+                            strException = strException & vbCrLf & strLine
+                        Next
                         strLine = "  </ExceptionFromRSSFeed>"
                         strException = strException & vbCrLf & strLine
                     End If
@@ -333,16 +335,9 @@ Partial Public Class CPowerRule
                     If thisAddressList.Enabled = True Then
                         strLine = "  <ExceptionSenderInAddressBook Enabled=""True"">"
                         strException = strException & vbCrLf & strLine
-                        ' Declared as Object so that Length and indexing bind at run time against
-                        ' whatever AddressList returns.
-                        Dim addressLists As Object = thisAddressList.AddressList
-                        For iArrayPtr = 0 To addressLists.Length - 1
-                            Dim addressListEntry As Outlook.AddressList = addressLists(iArrayPtr)
-                            strLine = "    <ExceptionSenderInAddressBookData" & iArrayPtr & "><![CDATA[" & XMLEncode(addressListEntry.Name) & "]]></ExceptionSenderInAddressBookData" & iArrayPtr & ">"
-                            strException = strException & vbCrLf & strLine
-                        Next
+                        ' AddressList holds a single address list, not an array.
                         Dim addressEntry As Outlook.AddressList = thisAddressList.AddressList
-                        strLine = "    <ExceptionSenderInAddressBookData" & iArrayPtr & "><![CDATA[" & XMLEncode(addressEntry.Name) & "]]></ExceptionSenderInAddressBookData" & iArrayPtr & ">"
+                        strLine = "    <ExceptionSenderInAddressBookData0><![CDATA[" & XMLEncode(addressEntry.Name) & "]]></ExceptionSenderInAddressBookData0>"
                         strException = strException & vbCrLf & strLine
                         strLine = "  </ExceptionSenderInAddressBook>"
                         strException = strException & vbCrLf & strLine
@@ -527,8 +522,9 @@ Cleanup:
         GoTo Cleanup
 ErrorHandler:
         ' Any error in parsing or in setting rule properties ends the restore here after the
-        ' message is shown.
+        ' message is shown, and the restore reports failure.
         YSUtil_MsgBox("Error occurred.  Reason: " & Err.Description, MsgBoxResult.Ok, "TimedEmailOrganizer.CPowerRule.RestoreFromXML")
+        RestoreFromXML = False
 Cleanup:
         Exit Function
     End Function

@@ -42,7 +42,6 @@ Partial Public Class CPowerRule
             m_useFolderShortNames = True
         End If
         m_olRule = olRule
-        m_useFolderShortNames = True
         m_contactsList = New Specialized.StringCollection
     End Sub
     'the following are all properties of the .NET Outlook Rule object
@@ -89,7 +88,7 @@ Partial Public Class CPowerRule
 errorHandler:
         ' The first box gives the error text, the second the rule and folder.
         Call YSUtil_MsgBox("Error occurred.  Reason: " & Err.Description, , "TimedEmailOrganizer.CPowerRule.Execute")
-        Call YSUtil_MsgBox("Error occurred while running rule '" & m_olRule.Name & "' on folder '" & Folder.Name & "'", , "TimedEmailOrganizer.CPowerRule.Execute")
+        Call YSUtil_MsgBox("Error occurred while running rule '" & m_olRule.Name & "' on folder '" & If(Folder Is Nothing, "", Folder.Name) & "'", , "TimedEmailOrganizer.CPowerRule.Execute")
     End Sub
     Public Property ExecutionOrder() As Integer Implements Outlook._Rule.ExecutionOrder
         Get
@@ -224,11 +223,10 @@ errorHandler:
                         ucCount = theUserCategories.Count
                         For ucIndex = 1 To ucCount
                             theUserCategory = theUserCategories.Item(ucIndex)
-                            ' InStr matches the category name anywhere inside searchString, so a
-                            ' partial match counts. For example, a user category "Work" is found
-                            ' inside "Homework". One match among several assigned names is enough
-                            ' to pass.
-                            theStringLocation = InStr(searchString, theUserCategory.Name, CType(theStringSearchOption, CompareMethod))
+                            ' searchString holds each assigned name in single quotes, so the quoted
+                            ' category name matches a whole name only. One match among several
+                            ' assigned names is enough to pass.
+                            theStringLocation = InStr(searchString, "'" & theUserCategory.Name & "'", CType(theStringSearchOption, CompareMethod))
                             If theStringLocation > 0 Then
                                 theUserCategoryFound = True
                                 GoTo DoneCategoriesSearch

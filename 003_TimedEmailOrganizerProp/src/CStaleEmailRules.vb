@@ -263,10 +263,8 @@ L0:
         Next i
         xmlContent &= "</Rules>"
         line = 8
-        ' A failed write is reported only by WriteToXMLFile's own warning.
-        Call WriteToXMLFile(xmlContent)
-
-        Return True
+        ' A failed write is shown by WriteToXMLFile's own warning and returns False.
+        Return WriteToXMLFile(xmlContent)
 L0:
         Dim msg As String = "Error occurred.  Reason: " & Err.Description
         Dim msgStyle As MsgBoxResult = MsgBoxResult.Ok

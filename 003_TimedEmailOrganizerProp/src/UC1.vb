@@ -548,7 +548,7 @@ ErrorHandler:
             If i > upperBound Then
                 i = upperBound
             End If
-            myProgressBar.ProgressBar1.Value = CInt((i / upperBound) * 100)
+            If upperBound > 0 Then myProgressBar.ProgressBar1.Value = CInt((i / upperBound) * 100)
         Loop
         myProgressBar.lblStatus.Text = "Complete"
         ' Nothing is saved and no message appears when no rule was added.
@@ -939,7 +939,7 @@ ErrorHandler:
                 i = upperBound
             End If
             ' Because i is clamped above, this value stays at or below 100.
-            myProgressBar.ProgressBar1.Value = CInt((i / upperBound) * 100)
+            If upperBound > 0 Then myProgressBar.ProgressBar1.Value = CInt((i / upperBound) * 100)
         Loop
         myProgressBar.lblStatus.Text = "Complete"
         If count > 0 Then
