@@ -70,6 +70,48 @@ Public Class EngineTests
     End Sub
 
     <Fact>
+    Public Sub ARepeatLeftByAnEarlierRuleRunsOnlyTheDueByTimeWindow()
+        Dim rule As CTimedRule = WatchRule("Evening status", "\\Mailbox\Inbox\Evening")
+        rule.Condition.HasNotBeenReceivedWithinWanted = False
+        rule.Condition.HasNotBeenReceivedByWanted = True
+        rule.Condition.HasNotBeenReceivedByHours = 2
+        rule.Condition.HasNotBeenReceivedByTime = Now.Date.AddDays(-1).AddHours(Now.Hour)
+        ' In one call on the host's thread, so that the timer's own tick cannot run today's window
+        ' in between.
+        Dim sent As Integer = Mailbox.Run(Function()
+                                              SharedGlobals.m_RepeatActionForRule = 1
+                                              Mailbox.SaveRules(rule)
+                                              CheckTimeOfDayRules()
+                                              SharedGlobals.m_RepeatActionForRule = 0
+                                              Mailbox.SaveRules()
+                                              Return SentMail("No Evening status").Count
+                                          End Function)
+        Assert.Equal(1, sent)
+    End Sub
+
+    <Fact>
+    Public Sub AnHourWindowEndingInAMinuteIsCheckedWhenItEnds()
+        Dim rule As CTimedRule = WatchRule("Noon status", "\\Mailbox\Inbox\Noon")
+        rule.Condition.HasNotBeenReceivedWithinTime = Now.AddMinutes(-59)
+        Dim wait As Integer = Mailbox.Run(Function()
+                                              Mailbox.SaveRules(rule)
+                                              CheckTimeOfDayRules()
+                                              Mailbox.SaveRules()
+                                              Dim theModule As Object = GetType(Host).GetField("m_module", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(Mailbox.Host)
+                                              Return CInt(theModule.GetType().GetField("m_TimeOfDayTimerInterval", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(theModule))
+                                          End Function)
+        Assert.InRange(wait, 1, 60000)
+    End Sub
+
+    <Fact>
+    Public Sub ASecondCheckOnTheSameObjectReadsTheRulesAgain()
+        Mailbox.SaveRules()
+        Dim check As New TimedEmailOrganizer.CTimeOfDay
+        Assert.True(Mailbox.Run(Function() check.DoTimeofDayRules()))
+        Assert.True(Mailbox.Run(Function() check.DoTimeofDayRules()))
+    End Sub
+
+    <Fact>
     Public Sub ArrivingMailIsForwardedAndAnsweredWithTheRulesText()
         Dim rule As CTimedRule = Mailbox.NewRule("Orders", "\\Mailbox\Inbox")
         rule.Condition.SubjectWanted = True

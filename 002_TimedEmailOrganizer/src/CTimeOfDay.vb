@@ -28,6 +28,7 @@ Public Class CTimeOfDay
 
     On Error GoTo ErrorHandler
 
+    TimedRules = New TEOShared.CTimedRules
     TimedRules.Load("")
 
     ' Items are zero-based, hence RuleCount - 1.
@@ -94,6 +95,7 @@ Public Class CTimeOfDay
                 ' For a by-time of 09:00 and 4 hours the window runs from 05:00 to 09:00.
                 FromTime = TargetTime.AddHours(TimedRule.Condition.HasNotBeenReceivedByHours * -1)
                 Call TEOShared.SharedGlobals.WriteToLog("DoTimeofDayRules.IsItByTime", "TargetTime: " & TargetTime.ToString & " FromTime: " & FromTime)
+                TEOShared.SharedGlobals.m_RepeatActionForRule = 0
                 TimedRule.ExecuteHasNotBeenReceived(ProcessInfo.RdoSession, FromTime, TargetTime)
                 'Found Message That Hasnt Been Received For The Dated Time
 
@@ -186,7 +188,7 @@ ErrorHandler:
         If Now > dt Then
           Return True
         Else
-          Dim ts As TimeSpan = TimedRule.Condition.HasNotBeenReceivedWithinTime.TimeOfDay - dt.TimeOfDay
+          Dim ts As TimeSpan = dt.TimeOfDay
           NextTime = GetNextTimerTime(ts)
         End If
       Case DateInterval.Day
@@ -195,7 +197,7 @@ ErrorHandler:
         If Now > dt Then
           Return True
         Else
-          Dim ts As TimeSpan = TimedRule.Condition.HasNotBeenReceivedWithinTime.TimeOfDay - dt.TimeOfDay
+          Dim ts As TimeSpan = dt.TimeOfDay
           NextTime = GetNextTimerTime(ts)
         End If
       Case DateInterval.Month
@@ -204,7 +206,7 @@ ErrorHandler:
         If Now > dt Then
           Return True
         Else
-          Dim ts As TimeSpan = TimedRule.Condition.HasNotBeenReceivedWithinTime.TimeOfDay - dt.TimeOfDay
+          Dim ts As TimeSpan = dt.TimeOfDay
           NextTime = GetNextTimerTime(ts)
         End If
     End Select
@@ -263,10 +265,9 @@ ErrorHandler:
 
     AmountOfTime = (ThisTime - Now.TimeOfDay)
 
-    ' Only a gap under one hour whose seconds part is above zero gives a shorter wait. For
-    ' example, a target of 10:05:30 at 10:00:00 returns 330000. A gap of exactly 10:00, a negative
-    ' gap or a longer gap all fall back to 15 minutes.
-    If AmountOfTime.Days = 0 And AmountOfTime.Hours = 0 And AmountOfTime.Seconds > 0 Then
+    ' Only a positive gap under one hour gives a shorter wait. For example, a target of 10:05:30 at
+    ' 10:00:00 returns 330000. A negative gap or a longer gap falls back to 15 minutes.
+    If AmountOfTime.Days = 0 And AmountOfTime.Hours = 0 And AmountOfTime.TotalSeconds > 0 Then
       If AmountOfTime.TotalSeconds < (60 * 15) Then  '---> 15 Minutes
         Return CInt(AmountOfTime.TotalSeconds * 1000)
       Else

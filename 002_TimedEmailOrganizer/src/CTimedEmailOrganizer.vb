@@ -106,6 +106,8 @@ E_Handler:
         Dim myLog As New CLog
         myLog.SaveMessage("TimedEmailOrganizer", "Shutdown", "TimedEmailOrganizer is stopping", False)
         myLog = Nothing
+        m_TimeOfDayTimer.Stop()
+        m_TimeOfDayCheckTimer.Stop()
         m_rdoSession = Nothing
         m_engine = Nothing
         Exit Function
@@ -450,7 +452,7 @@ E_Handler:
                             iStep = 20
                             If myTimedRule.MeetsMonitoredFolders(folderEntryId, folderStoreId) = True Then
                                 'email arrived in a monitored folder
-                                If item.Subject <> "IPM.Activity" Then
+                                If item.MessageClass <> "IPM.Activity" Then
                                     WriteToLog("IModuleAPI_YSItemEvent", "New email '" & item.Subject & "' arrived in monitored folder")
                                     iStep = 22
                                     Dim myRDOMail As Redemption.RDOMail = m_rdoSession.GetRDOObjectFromOutlookObject(item)

@@ -121,9 +121,7 @@ ProcError:
             Return
         End If
 
-        ' Without ES_CONTINUOUS this call only resets the system idle timer once, so a long rule
-        ' run can still reach the sleep timeout.
-        SetThreadExecutionState(EXECUTION_STATE.ES_SYSTEM_REQUIRED)
+        SetThreadExecutionState(EXECUTION_STATE.ES_CONTINUOUS Or EXECUTION_STATE.ES_SYSTEM_REQUIRED)
 
         m_processingRules = True
 

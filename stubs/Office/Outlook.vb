@@ -48,6 +48,7 @@ Namespace Global.Microsoft.Office.Interop.Outlook
     Public Interface MailItem
         ReadOnly Property [Class] As OlObjectClass
         ReadOnly Property EntryID As String
+        ReadOnly Property MessageClass As String
         Property Subject As String
         Property Body As String
         ReadOnly Property BodyFormat As OlBodyFormat
@@ -273,6 +274,13 @@ Namespace Global.Microsoft.Office.Interop.Outlook
         Public ReadOnly Property EntryID As String Implements MailItem.EntryID
             Get
                 Return m_mail.EntryID
+            End Get
+        End Property
+
+        ' Every item of the stand-in store is a mail.
+        Public ReadOnly Property MessageClass As String Implements MailItem.MessageClass
+            Get
+                Return "IPM.Note"
             End Get
         End Property
 
