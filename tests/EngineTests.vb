@@ -97,8 +97,7 @@ Public Class EngineTests
                                               Mailbox.SaveRules(rule)
                                               CheckTimeOfDayRules()
                                               Mailbox.SaveRules()
-                                              Dim theModule As Object = GetType(Host).GetField("m_module", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(Mailbox.Host)
-                                              Return CInt(theModule.GetType().GetField("m_TimeOfDayTimerInterval", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(theModule))
+                                              Return CInt(HostModule().GetType().GetField("m_TimeOfDayTimerInterval", Hidden).GetValue(HostModule()))
                                           End Function)
         Assert.InRange(wait, 1, 60000)
     End Sub
@@ -158,13 +157,19 @@ Public Class EngineTests
         Return rule
     End Function
 
+    Private Const Hidden As Reflection.BindingFlags = Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance
+
+    ' The module the host created.
+    Private Shared Function HostModule() As Object
+        Return GetType(Host).GetField("m_module", Hidden).GetValue(Mailbox.Host)
+    End Function
+
     ' One tick of the module's time-of-day timer: it runs DoTimeofDayRules on its worker thread and
     ' returns when the worker is done; the timer itself may tick too, but never beside it.
     Private Shared Sub CheckTimeOfDayRules()
         Mailbox.Run(Function()
-                        Dim flags As Reflection.BindingFlags = Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance
-                        Dim theModule As Object = GetType(Host).GetField("m_module", flags).GetValue(Mailbox.Host)
-                        Return theModule.GetType().GetMethod("m_TimeOfDayTimer_Tick", flags).Invoke(theModule, {Nothing, EventArgs.Empty})
+                        Dim theModule As Object = HostModule()
+                        Return theModule.GetType().GetMethod("m_TimeOfDayTimer_Tick", Hidden).Invoke(theModule, {Nothing, EventArgs.Empty})
                     End Function)
     End Sub
 
