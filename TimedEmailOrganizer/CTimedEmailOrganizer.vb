@@ -162,9 +162,9 @@ E_Handler:
         iStep = 16
         ' The button IDs 1 and 2 used here are the ones YSButtonAction branches on. Both
         ' context-menu entries share ID 2, so either one starts rule creation.
-        m_engine.YSAddButtonExplorer(Me, 1, 160, "View or edit timed email rules", True, explorer, "TimedEmailOrganizer", "Timed Email Organizer")
-        m_engine.YSAddButtonExplorer(Me, 2, 0, "Timed Email Organizer", False, explorer, "TimedEmailOrganizer-ExplorerContextMenuCreateRule", "TEO Create Rule")
-        m_engine.YSAddButtonExplorer(Me, 2, 0, "Timed Email Organizer", False, explorer, "TimedEmailOrganizer-ExplorerContextMenuCreateRuleNewMailItem", "TEO Create Rule")
+        m_engine.YSAddButtonExplorer(Me, m_explorerButtonId, 160, "View or edit timed email rules", True, explorer, "TimedEmailOrganizer", "Timed Email Organizer")
+        m_engine.YSAddButtonExplorer(Me, m_explorerCreateNewRuleButtonId, 0, "Timed Email Organizer", False, explorer, "TimedEmailOrganizer-ExplorerContextMenuCreateRule", "TEO Create Rule")
+        m_engine.YSAddButtonExplorer(Me, m_explorerCreateNewRuleButtonId, 0, "Timed Email Organizer", False, explorer, "TimedEmailOrganizer-ExplorerContextMenuCreateRuleNewMailItem", "TEO Create Rule")
         iStep = 18
         MapFolders(myOlNamespace)
         iStep = 24
@@ -243,8 +243,8 @@ E_Handler:
     Private Function ElnetoInterfaceEngine_IModuleAPI_YSInspectorOpen(inspector As Microsoft.Office.Interop.Outlook.Inspector) As Integer Implements IModuleAPI.YSInspectorOpen
         On Error GoTo E_Handler
         ' IDs 3 and 4 must match the Close-and-file and Send-and-file branches in YSButtonAction.
-        m_engine.YSAddButtonInspector(Me, 3, 0, "Close and file this email", True, inspector, "TimedEmailOrganizer-CloseAndFile", "Close and File")
-        m_engine.YSAddButtonInspector(Me, 4, 0, "Send and file this email", True, inspector, "TimedEmailOrganizer-SendAndFile", "Send and File")
+        m_engine.YSAddButtonInspector(Me, m_inspectorCloseAndFileButtonId, 0, "Close and file this email", True, inspector, "TimedEmailOrganizer-CloseAndFile", "Close and File")
+        m_engine.YSAddButtonInspector(Me, m_inspectorSendAndFileButtonId, 0, "Send and file this email", True, inspector, "TimedEmailOrganizer-SendAndFile", "Send and File")
         Exit Function
 E_Handler:
         YSUtil_MsgBox("Error occurred.  Reason: " & Err.Description, , "TimedEmailOrganizer.YSInspectorOpen")
@@ -265,7 +265,7 @@ E_Handler:
         ' Busy is always paired with Ready, and the error handler also sends Ready, so a failed
         ' click does not leave the engine queue showing Busy.
         m_engine.YSSendMessageToModule("EngineQueue", "TimedEmailOrganizer; Status:Busy")
-        If buttonId = 1 Then
+        If buttonId = m_explorerButtonId Then
             ' The stored string is converted to Boolean here. EnsureDefaultSettings writes True on
             ' every explorer open, so this branch is taken unless the setting is changed
             ' afterwards.
@@ -276,7 +276,7 @@ E_Handler:
                 Dim myExeString As String = My.Application.Info.DirectoryPath & "\" & "TEO.exe"
                 SharedGlobals.Execute(myExeString, 1)
             End If
-        ElseIf buttonId = 3 Then
+        ElseIf buttonId = m_inspectorCloseAndFileButtonId Then
             WriteToLog("YSButtonAction", "Close and file button clicked")
             Dim myOLApp As Outlook.Application = m_engine.olApp
             Dim myActiveInspector As Outlook.Inspector = myOLApp.ActiveInspector()
@@ -294,7 +294,7 @@ E_Handler:
             End If
             myActiveInspector = Nothing
             myOLApp = Nothing
-        ElseIf buttonId = 2 Then
+        ElseIf buttonId = m_explorerCreateNewRuleButtonId Then
             Dim myOLApp As Outlook.Application = m_engine.olApp
             Dim myCurrentItem As Outlook.MailItem = Nothing
             If myOLApp.ActiveExplorer IsNot Nothing Then
@@ -304,7 +304,7 @@ E_Handler:
                 myCurrentItem = myOLApp.ActiveExplorer.Selection.Item(1)    'should only be one item selected
             End If
             CreateNewRuleRightButtonClick(myCurrentItem)
-        ElseIf buttonId = 4 Then
+        ElseIf buttonId = m_inspectorSendAndFileButtonId Then
             WriteToLog("YSButtonAction", "Send and file button clicked")
             Dim myOLApp As Outlook.Application = m_engine.olApp
             Dim myActiveInspector As Outlook.Inspector = myOLApp.ActiveInspector()
