@@ -6,9 +6,9 @@ Public Class CTimeOfDay
   ''' </summary>
   Public Event SetTimer(ByVal NextTime As Integer)
 
-  Public ProcessInfo As New PassProccesStut
+  Public ProcessInfo As New PassProcessStruct
 
-  Public Structure PassProccesStut
+  Public Structure PassProcessStruct
     Dim RdoSession As Redemption.RDOSession
   End Structure
 
@@ -48,10 +48,10 @@ Public Class CTimeOfDay
 
                 TargetTime = dt
 
-                Dim rData As Integer = GetTotalMin()
+                Dim PeriodMinutes As Integer = GetTotalMin()
                 ' The window is the period that just ended. For an age of 2 hours and a due time
                 ' of 10:00 it runs from 08:00 to 10:00.
-                FromTime = dt.AddMinutes(rData * -1)
+                FromTime = dt.AddMinutes(PeriodMinutes * -1)
                 Call TEOShared.SharedGlobals.WriteToLog("DoTimeofDayRules.IsItWithinTime", "TargetTime: " & TargetTime.ToString & " FromTime: " & FromTime)
                 ' Cleared so that a value left by an earlier rule does not start the catch-up
                 ' loop.
@@ -64,10 +64,10 @@ Public Class CTimeOfDay
                   ' windows 07:00-08:00, 08:00-09:00 and 09:00-10:00 run and the start stays at
                   ' 10:00. A window that has not ended yet is left for a later check.
                   Do Until Waiting Or TimedRule.Condition.HasNotBeenReceivedWithinTime.AddMinutes(GetTotalMin()) > Now
-                    rData = GetTotalMin()
+                    PeriodMinutes = GetTotalMin()
                     FromTime = TimedRule.Condition.HasNotBeenReceivedWithinTime
-                    TargetTime = TimedRule.Condition.HasNotBeenReceivedWithinTime.AddMinutes(rData)
-                    NextDateTime = TargetTime.AddMinutes(rData) '---> False End Time
+                    TargetTime = TimedRule.Condition.HasNotBeenReceivedWithinTime.AddMinutes(PeriodMinutes)
+                    NextDateTime = TargetTime.AddMinutes(PeriodMinutes) '---> False End Time
                     Call TEOShared.SharedGlobals.WriteToLog("DoTimeofDayRules.IsItWithinTime", "TargetTime: " & TargetTime.ToString & " FromTime: " & FromTime)
                     TimedRule.ExecuteHasNotBeenReceived(ProcessInfo.RdoSession, FromTime, TargetTime)
                     TimedRule.Condition.HasNotBeenReceivedWithinTime = TargetTime 'Move Time Ahead
@@ -188,8 +188,7 @@ ErrorHandler:
         If Now > dt Then
           Return True
         Else
-          Dim ts As TimeSpan = dt.TimeOfDay
-          NextTime = GetNextTimerTime(ts)
+          NextTime = GetNextTimerTime(dt.TimeOfDay)
         End If
       Case DateInterval.Day
         'Received In (2) Days Start 10:45 End 10:45
@@ -197,8 +196,7 @@ ErrorHandler:
         If Now > dt Then
           Return True
         Else
-          Dim ts As TimeSpan = dt.TimeOfDay
-          NextTime = GetNextTimerTime(ts)
+          NextTime = GetNextTimerTime(dt.TimeOfDay)
         End If
       Case DateInterval.Month
         'St: 02/05/2006 09:05:19     End: 02/07/2006 09:05 
@@ -206,8 +204,7 @@ ErrorHandler:
         If Now > dt Then
           Return True
         Else
-          Dim ts As TimeSpan = dt.TimeOfDay
-          NextTime = GetNextTimerTime(ts)
+          NextTime = GetNextTimerTime(dt.TimeOfDay)
         End If
     End Select
     Return False
@@ -236,24 +233,24 @@ ErrorHandler:
   End Function
 
   Private Function IsItByTime(ByRef NextTime As Integer) As Boolean
-    Dim hour As TimeSpan
+    Dim ByTimeOfDay As TimeSpan
 
-    hour = TimedRule.Condition.HasNotBeenReceivedByTime.TimeOfDay
+    ByTimeOfDay = TimedRule.Condition.HasNotBeenReceivedByTime.TimeOfDay
 
     ' A by-time dated tomorrow means today's check is done. Any other date except today counts as
     ' due straight away.
     If TimedRule.Condition.HasNotBeenReceivedByTime.Date <> Now.AddDays(1).Date Then
       'Time IsNot One Day Beyond End Of Day
       'Check Current Time Against Hour
-      If Now.TimeOfDay >= hour Or TimedRule.Condition.HasNotBeenReceivedByTime.Date <> Now.Date Then
+      If Now.TimeOfDay >= ByTimeOfDay Or TimedRule.Condition.HasNotBeenReceivedByTime.Date <> Now.Date Then
         'TimeIsOrBeenExceeded 
         Return True
       Else
         'Set Precide Time For Next Event
-        NextTime = GetNextTimerTime(hour)
+        NextTime = GetNextTimerTime(ByTimeOfDay)
       End If
     Else
-      NextTime = GetNextTimerTime(hour)
+      NextTime = GetNextTimerTime(ByTimeOfDay)
     End If
 
     Return False
@@ -281,18 +278,15 @@ ErrorHandler:
   End Function
 
   Private Function FetchHasNotBeenReceivedByTimeAddOneDay(ByVal SelectedIndex As Integer) As Date
-    Dim rTime As Integer = SelectedIndex
     Dim dt As Date
     Dim ctime As Double
     dt = TimedRule.Condition.HasNotBeenReceivedByTime.AddDays(1) 'New Date To Compute
     ctime = dt.TimeOfDay.TotalHours
     dt = dt.AddHours(ctime * -1) 'Clear Out The Old Time
-    Dim ndt As Date = dt.AddHours(rTime)
-    Return ndt
+    Return dt.AddHours(SelectedIndex)
   End Function
 
   Private Function FetchTimeOfDay(ByVal ThisDate As Date) As Integer
-    Dim TotalHours As Double = ThisDate.TimeOfDay.TotalHours
-    Return CInt(TotalHours)
+    Return CInt(ThisDate.TimeOfDay.TotalHours)
   End Function
 End Class

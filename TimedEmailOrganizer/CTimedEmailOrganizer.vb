@@ -43,7 +43,7 @@ Partial Public Class CTimedEmailOrganizer
     Private m_TimeOfDayTimerInterval As Integer
     Private m_TimeOfDayTimerCheckInterval As Integer
     Private _CTimeOfDayThread As System.Threading.Thread
-    Private _WorkStut As CTimeOfDay.PassProccesStut
+    Private _WorkStruct As CTimeOfDay.PassProcessStruct
     Private _CTimeOfDayBusy As Boolean
 
     Private Declare Function GetFocus Lib "user32" () As Integer
@@ -763,9 +763,9 @@ E_Handler:
     ''' </summary>
     Private Sub m_TimeOfDayTimer_Tick(sender As Object, e As EventArgs) Handles m_TimeOfDayTimer.Tick
         If _CTimeOfDayBusy = False Then
-            ' The session is stored in _WorkStut before the worker starts, because TimeOfDayWork
+            ' The session is stored in _WorkStruct before the worker starts, because TimeOfDayWork
             ' reads it from there rather than from m_rdoSession.
-            _WorkStut.RdoSession = m_rdoSession
+            _WorkStruct.RdoSession = m_rdoSession
             CTimeOfDayPro = New CTimeOfDay
             ' The flag is set before the worker is launched so that a re-entrant tick during the
             ' wait loop already sees it as busy.
@@ -808,7 +808,7 @@ E_Handler:
     Private Sub TimeOfDayWork()
         Try
             Dim myCTimeOfDayPro As CTimeOfDay = CTimeOfDayPro
-            myCTimeOfDayPro.ProcessInfo.RdoSession = _WorkStut.RdoSession
+            myCTimeOfDayPro.ProcessInfo.RdoSession = _WorkStruct.RdoSession
             myCTimeOfDayPro.DoTimeofDayRules()
             myCTimeOfDayPro = Nothing
         Catch ex As System.Exception
