@@ -317,9 +317,9 @@ E_Handler:
             myOLApp = Nothing
             Dim myTimedRuleAction As New TEOShared.CTimedRuleAction
             Dim myRDOMailItem As Redemption.RDOMail = m_rdoSession.GetRDOObjectFromOutlookObject(myCurrentItem)
-            Dim myUserCancelled As Boolean = myTimedRuleAction.PromptForFolder(m_rdoSession, myRDOMailItem, True, True)
-            WriteToLog("YSButtonAction", "User cancelled: " & Not myUserCancelled)
-            If myUserCancelled = True Then
+            Dim myFolderChosen As Boolean = myTimedRuleAction.PromptForFolder(m_rdoSession, myRDOMailItem, True, True)
+            WriteToLog("YSButtonAction", "User cancelled: " & Not myFolderChosen)
+            If myFolderChosen = True Then
                 If myCurrentItem.Saved Then
                     myCurrentItem.Close(OlInspectorClose.olSave)
                 Else
