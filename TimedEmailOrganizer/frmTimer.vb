@@ -39,7 +39,7 @@ Public Class frmTimer
 
     Private WithEvents m_timer As COutlookTimer
 
-    Private Sub frmMain_FormClosing(sender As Object, e As System.Windows.Forms.FormClosingEventArgs) _
+    Private Sub frmTimer_FormClosing(sender As Object, e As System.Windows.Forms.FormClosingEventArgs) _
           Handles Me.FormClosing
 
         Const tcThisSub As String = "TEOEngine.frmMain.FormClosing"
@@ -60,7 +60,7 @@ ProcError:
         YSUtil_MsgBox("Error occurred.  Reason: " & Err.Description, MsgBoxResult.Ok, tcThisSub)
     End Sub
 
-    Private Sub frmMain_Load(sender As System.Object, e As System.EventArgs) Handles Me.Load
+    Private Sub frmTimer_Load(sender As System.Object, e As System.EventArgs) Handles Me.Load
 
         Const tcThisSub As String = "TEOEngine.frmMain.Load"
 
@@ -150,10 +150,10 @@ ProcError:
 
                 ' Captured once so the label and the saved EngineLastRanAt show the same time.
                 ' CStr formats it with the current culture.
-                Dim totalDateTime As DateTime = Now
-                lblProgressValue.Text = "Finished executing rules at " & CStr(totalDateTime)
+                Dim finishedAt As DateTime = Now
+                lblProgressValue.Text = "Finished executing rules at " & CStr(finishedAt)
 
-                SaveSetting(YSUtil_GetAppTitle(), "TimedEmailOrganizer", "EngineLastRanAt", CStr(totalDateTime))
+                SaveSetting(YSUtil_GetAppTitle(), "TimedEmailOrganizer", "EngineLastRanAt", CStr(finishedAt))
 
             End If
             'Done with rules object, clean it up
@@ -255,7 +255,7 @@ ProcError:
 
     Private m_addedSystemEventHandlers As Boolean
 
-    Private Sub frmMain_VisibleChanged(sender As Object, e As System.EventArgs) Handles Me.VisibleChanged
+    Private Sub frmTimer_VisibleChanged(sender As Object, e As System.EventArgs) Handles Me.VisibleChanged
         ' Setting Visible here raises VisibleChanged again only if the value changes, so the
         ' second pass stops the loop. Show() leaves the form hidden unless ShowEngineWanted is
         ' "True".
