@@ -13,9 +13,9 @@ Public Class CStaleEmailRules
     Public ReadOnly Property Count As Integer
         Get
             ' If an error occurs, the message is shown and Count returns 0.
-            On Error GoTo L0
+            On Error GoTo ErrorHandler
             Return m_staleEmailRules.Count
-L0:
+ErrorHandler:
             Dim msg As String = "Error occurred.  Reason: " & Err.Description
             Dim msgStyle As MsgBoxResult = MsgBoxResult.Ok
             Dim title As String = "TimedEmailOrganizer.CStaleEmailsRules.Count"
@@ -27,9 +27,9 @@ L0:
         Get
             ' The index is zero-based. An index out of range shows the message and returns
             ' Nothing.
-            On Error GoTo L0
+            On Error GoTo ErrorHandler
             Return m_staleEmailRules.Item(index)
-L0:
+ErrorHandler:
             Dim msg As String = "Error occurred.  Reason: " & Err.Description
             Dim msgStyle As MsgBoxResult = MsgBoxResult.Ok
             Dim title As String = "TimedEmailOrganizer.CStaleEmailsRules.Item"
@@ -38,13 +38,13 @@ L0:
     End Property
 
     Public Function Add(ByVal staleEmailRule As CStaleEmailRule) As Boolean
-        ' The success path returns before L0. Any error falls through to the message and leaves
+        ' The success path returns before the handler. Any error falls through to the message and leaves
         ' the result False.
-        On Error GoTo L0
+        On Error GoTo ErrorHandler
         Add = False
         m_staleEmailRules.Add(staleEmailRule)
         Return True
-L0:
+ErrorHandler:
         Dim msg As String = "Error occurred.  Reason: " & Err.Description
         Dim msgStyle As MsgBoxResult = MsgBoxResult.Ok
         Dim title As String = "TimedEmailOrganizer.CStaleEmailsRules.Add"
@@ -56,7 +56,7 @@ L0:
     ''' 0..Count-1 by Save, so between saves there may be gaps or duplicates.
     ''' </summary>
     Public Function Find(theExecutionOrder As Integer) As CStaleEmailRule
-        On Error GoTo L0
+        On Error GoTo ErrorHandler
         Find = Nothing
         For i As Integer = 0 To m_staleEmailRules.Count - 1
             Dim r As CStaleEmailRule = CType(m_staleEmailRules(i), CStaleEmailRule)
@@ -67,7 +67,7 @@ L0:
         Next i
         ' Needed so that finding no match returns Nothing without showing the error message.
         Exit Function
-L0:
+ErrorHandler:
         Dim msg As String = "Error occurred.  Reason: " & Err.Description
         Dim msgStyle As MsgBoxResult = MsgBoxResult.Ok
         Dim title As String = "TimedEmailOrganizer.CStaleEmailRules.Find"
@@ -79,7 +79,7 @@ L0:
     ''' rules keep their order values until Save renumbers them.
     ''' </summary>
     Public Function Remove(ByVal theExecutionOrder As Integer) As Boolean
-        On Error GoTo L0
+        On Error GoTo ErrorHandler
         Remove = False
         For i As Integer = 0 To m_staleEmailRules.Count - 1
             Dim r As CStaleEmailRule = CType(m_staleEmailRules(i), CStaleEmailRule)
@@ -90,7 +90,7 @@ L0:
             r = Nothing
         Next i
         Exit Function
-L0:
+ErrorHandler:
         Dim msg As String = "Error occurred.  Reason: " & Err.Description
         Dim msgStyle As MsgBoxResult = MsgBoxResult.Ok
         Dim title As String = "TimedEmailOrganizer.CStaleEmailRules.Find"
@@ -98,7 +98,7 @@ L0:
     End Function
 
     Public Function LoadFromXML() As Boolean
-        On Error GoTo L0
+        On Error GoTo ErrorHandler
         LoadFromXML = False
         ' Any rules already held are discarded before reading. A missing file leaves an empty list
         ' and still returns True.
@@ -118,7 +118,7 @@ L0:
             sr = Nothing
         End If
         Return True
-L0:
+ErrorHandler:
         Dim msg As String = "Error occurred.  Reason: " & Err.Description
         Dim msgStyle As MsgBoxResult = MsgBoxResult.Ok
         Dim title As String = "TimedEmailOrganizer.LoadFromXML"
@@ -126,7 +126,7 @@ L0:
     End Function
 
     Private Function ReadFromXML(ByVal xmlString As String) As Boolean
-        On Error GoTo L0
+        On Error GoTo ErrorHandler
         ReadFromXML = False
         ' The line value only marks progress for the error message, so a failure reports roughly
         ' where in the file reading stopped.
@@ -230,7 +230,7 @@ L0:
         nodeList = Nothing
         xml = Nothing
         Return True
-L0:
+ErrorHandler:
         Dim msg As String = "Error occurred at line " & line & ".  Reason: " & Err.Description
         Dim msgStyle As MsgBoxResult = MsgBoxResult.Ok
         Dim title As String = "TimedEmailOrganizer.ReadFromXML"
@@ -239,7 +239,7 @@ L0:
 
 
     Public Function Save() As Boolean
-        On Error GoTo L0
+        On Error GoTo ErrorHandler
         Dim line As Integer = 2
         ' Renumber to match list position before writing. For example, after removing order 1 from
         ' 0,1,2, the remaining rules become 0,1.
@@ -265,7 +265,7 @@ L0:
         line = 8
         ' A failed write is shown by WriteToXMLFile's own warning and returns False.
         Return WriteToXMLFile(xmlContent)
-L0:
+ErrorHandler:
         Dim msg As String = "Error occurred.  Reason: " & Err.Description
         Dim msgStyle As MsgBoxResult = MsgBoxResult.Ok
         Dim title As String = "TimedEmailOrganizer.Save"
@@ -273,7 +273,7 @@ L0:
     End Function
 
     Private Function WriteToXMLFile(ByVal xmlContent As String, Optional ByVal append As Boolean = False) As Boolean
-        On Error GoTo L0
+        On Error GoTo ErrorHandler
         WriteToXMLFile = False
         Dim xmlFile As String = YSUtil_GetAppDataFolder() & "DeleteStaleEmailRules.xml"
         ' When append is False the file is overwritten, so each save replaces the whole rule set.
@@ -282,7 +282,7 @@ L0:
         sw.Flush()
         sw.Close()
         Return True
-L0:
+ErrorHandler:
         MsgBox("Warning: Could not write to file '" & xmlFile & "'.  Reason: " & Err.Description, MsgBoxStyle.OkCancel, "TimedEmailOrganizer.WriteToXMLFile")
         ' Clearing the error lets the function return False quietly after the warning.
         Err.Clear()
