@@ -16,10 +16,7 @@ Public Class CStaleEmailRules
             On Error GoTo ErrorHandler
             Return m_staleEmailRules.Count
 ErrorHandler:
-            Dim msg As String = "Error occurred.  Reason: " & Err.Description
-            Dim msgStyle As MsgBoxResult = MsgBoxResult.Ok
-            Dim title As String = "TimedEmailOrganizer.CStaleEmailsRules.Count"
-            Call YSUtil_MsgBox(msg, msgStyle, title)
+            YSUtil_MsgBox("Error occurred.  Reason: " & Err.Description, MsgBoxResult.Ok, "TimedEmailOrganizer.CStaleEmailsRules.Count")
         End Get
     End Property
 
@@ -30,10 +27,7 @@ ErrorHandler:
             On Error GoTo ErrorHandler
             Return m_staleEmailRules.Item(index)
 ErrorHandler:
-            Dim msg As String = "Error occurred.  Reason: " & Err.Description
-            Dim msgStyle As MsgBoxResult = MsgBoxResult.Ok
-            Dim title As String = "TimedEmailOrganizer.CStaleEmailsRules.Item"
-            Call YSUtil_MsgBox(msg, msgStyle, title)
+            YSUtil_MsgBox("Error occurred.  Reason: " & Err.Description, MsgBoxResult.Ok, "TimedEmailOrganizer.CStaleEmailsRules.Item")
         End Get
     End Property
 
@@ -45,10 +39,7 @@ ErrorHandler:
         m_staleEmailRules.Add(staleEmailRule)
         Return True
 ErrorHandler:
-        Dim msg As String = "Error occurred.  Reason: " & Err.Description
-        Dim msgStyle As MsgBoxResult = MsgBoxResult.Ok
-        Dim title As String = "TimedEmailOrganizer.CStaleEmailsRules.Add"
-        Call YSUtil_MsgBox(msg, msgStyle, title)
+        YSUtil_MsgBox("Error occurred.  Reason: " & Err.Description, MsgBoxResult.Ok, "TimedEmailOrganizer.CStaleEmailsRules.Add")
     End Function
 
     ''' <summary>
@@ -68,10 +59,7 @@ ErrorHandler:
         ' Needed so that finding no match returns Nothing without showing the error message.
         Exit Function
 ErrorHandler:
-        Dim msg As String = "Error occurred.  Reason: " & Err.Description
-        Dim msgStyle As MsgBoxResult = MsgBoxResult.Ok
-        Dim title As String = "TimedEmailOrganizer.CStaleEmailRules.Find"
-        Call YSUtil_MsgBox(msg, msgStyle, title)
+        YSUtil_MsgBox("Error occurred.  Reason: " & Err.Description, MsgBoxResult.Ok, "TimedEmailOrganizer.CStaleEmailRules.Find")
     End Function
 
     ''' <summary>
@@ -91,10 +79,7 @@ ErrorHandler:
         Next i
         Exit Function
 ErrorHandler:
-        Dim msg As String = "Error occurred.  Reason: " & Err.Description
-        Dim msgStyle As MsgBoxResult = MsgBoxResult.Ok
-        Dim title As String = "TimedEmailOrganizer.CStaleEmailRules.Find"
-        Call YSUtil_MsgBox(msg, msgStyle, title)
+        YSUtil_MsgBox("Error occurred.  Reason: " & Err.Description, MsgBoxResult.Ok, "TimedEmailOrganizer.CStaleEmailRules.Find")
     End Function
 
     Public Function LoadFromXML() As Boolean
@@ -119,10 +104,7 @@ ErrorHandler:
         End If
         Return True
 ErrorHandler:
-        Dim msg As String = "Error occurred.  Reason: " & Err.Description
-        Dim msgStyle As MsgBoxResult = MsgBoxResult.Ok
-        Dim title As String = "TimedEmailOrganizer.LoadFromXML"
-        Call YSUtil_MsgBox(msg, msgStyle, title)
+        YSUtil_MsgBox("Error occurred.  Reason: " & Err.Description, MsgBoxResult.Ok, "TimedEmailOrganizer.LoadFromXML")
     End Function
 
     Private Function ReadFromXML(ByVal xmlString As String) As Boolean
@@ -231,10 +213,7 @@ ErrorHandler:
         xml = Nothing
         Return True
 ErrorHandler:
-        Dim msg As String = "Error occurred at line " & line & ".  Reason: " & Err.Description
-        Dim msgStyle As MsgBoxResult = MsgBoxResult.Ok
-        Dim title As String = "TimedEmailOrganizer.ReadFromXML"
-        Call YSUtil_MsgBox(msg, msgStyle, title)
+        YSUtil_MsgBox("Error occurred at line " & line & ".  Reason: " & Err.Description, MsgBoxResult.Ok, "TimedEmailOrganizer.ReadFromXML")
     End Function
 
 
@@ -266,10 +245,7 @@ ErrorHandler:
         ' A failed write is shown by WriteToXMLFile's own warning and returns False.
         Return WriteToXMLFile(xmlContent)
 ErrorHandler:
-        Dim msg As String = "Error occurred.  Reason: " & Err.Description
-        Dim msgStyle As MsgBoxResult = MsgBoxResult.Ok
-        Dim title As String = "TimedEmailOrganizer.Save"
-        Call YSUtil_MsgBox(msg, msgStyle, title)
+        YSUtil_MsgBox("Error occurred.  Reason: " & Err.Description, MsgBoxResult.Ok, "TimedEmailOrganizer.Save")
     End Function
 
     Private Function WriteToXMLFile(ByVal xmlContent As String, Optional ByVal append As Boolean = False) As Boolean
