@@ -50,7 +50,7 @@ ErrorHandler:
         On Error GoTo ErrorHandler
         Find = Nothing
         For i As Integer = 0 To m_staleEmailRules.Count - 1
-            Dim r As CStaleEmailRule = CType(m_staleEmailRules(i), CStaleEmailRule)
+            Dim r As CStaleEmailRule = m_staleEmailRules(i)
             If theExecutionOrder = r.ExecutionOrder Then
                 Return r
             End If
@@ -70,7 +70,7 @@ ErrorHandler:
         On Error GoTo ErrorHandler
         Remove = False
         For i As Integer = 0 To m_staleEmailRules.Count - 1
-            Dim r As CStaleEmailRule = CType(m_staleEmailRules(i), CStaleEmailRule)
+            Dim r As CStaleEmailRule = m_staleEmailRules(i)
             If theExecutionOrder = r.ExecutionOrder Then
                 m_staleEmailRules.RemoveAt(i)
                 Return True
@@ -119,7 +119,7 @@ ErrorHandler:
 
         line = 4
         Dim nodeList As XmlNodeList = xml.GetElementsByTagName("Rules")
-        Dim rulesNode As XmlNode = CType(nodeList.Item(0), XmlNode)
+        Dim rulesNode As XmlNode = nodeList.Item(0)
         Dim childNodes As XmlNodeList = rulesNode.ChildNodes
         rulesNode = Nothing
         nodeList = Nothing
@@ -130,7 +130,7 @@ ErrorHandler:
             WriteToLog("ReadFromXML", "Reading rule " & i & " of " & childNodesCount)
 
             line = 8
-            Dim node As XmlNode = CType(childNodes.Item(i), XmlNode)
+            Dim node As XmlNode = childNodes.Item(i)
             WriteToLog("ReadFromXML", "Node.nodename: " & node.Name)
             ' The FileVersion element is written by Save and holds no rule, so it is skipped by
             ' name.
@@ -145,37 +145,37 @@ ErrorHandler:
                     line = 100
                     ' Rule fields are read by position, not by element name. The order must match
                     ' what XMLText writes: enabled, order, age, units, name, folder, sender.
-                    childNode = CType(node.ChildNodes(0), XmlNode)
+                    childNode = node.ChildNodes(0)
                     WriteToLog("ReadFromXML", childNode.Name & i & ": " & childNode.InnerText)
                     rule.Enabled = CBool(childNode.InnerText)
                     childNode = Nothing
 
                     line = 200
-                    childNode = CType(node.ChildNodes(1), XmlNode)
+                    childNode = node.ChildNodes(1)
                     WriteToLog("ReadFromXML", childNode.Name & i & ": " & childNode.InnerText)
                     rule.ExecutionOrder = CInt(childNode.InnerText)
                     childNode = Nothing
 
                     line = 300
-                    childNode = CType(node.ChildNodes(2), XmlNode)
+                    childNode = node.ChildNodes(2)
                     WriteToLog("ReadFromXML", childNode.Name & i & ": " & childNode.InnerText)
                     rule.ExecutionAge = CInt(childNode.InnerText)
                     childNode = Nothing
 
                     line = 400
-                    childNode = CType(node.ChildNodes(3), XmlNode)
+                    childNode = node.ChildNodes(3)
                     WriteToLog("ReadFromXML", childNode.Name & i & ": " & childNode.InnerText)
                     rule.ExecutionAgeUnits = childNode.InnerText
                     childNode = Nothing
 
                     line = 500
-                    childNode = CType(node.ChildNodes(4), XmlNode)
+                    childNode = node.ChildNodes(4)
                     WriteToLog("ReadFromXML", childNode.Name & i & ": " & childNode.InnerText)
                     rule.Name = XMLDecode(childNode.InnerText)
                     childNode = Nothing
 
                     line = 600
-                    childNode = CType(node.ChildNodes(5), XmlNode)
+                    childNode = node.ChildNodes(5)
                     WriteToLog("ReadFromXML", childNode.Name & i & ": " & childNode.InnerText)
                     rule.FolderPath = XMLDecode(childNode.InnerText)
                     ' A missing attribute makes GetNamedItem return Nothing, which raises an error
@@ -185,7 +185,7 @@ ErrorHandler:
                     childNode = Nothing
 
                     line = 700
-                    childNode = CType(node.ChildNodes(6), XmlNode)
+                    childNode = node.ChildNodes(6)
                     WriteToLog("ReadFromXML", childNode.Name & i & ": " & childNode.InnerText)
                     WriteToLog("ReadFromXML", "SenderEmailAddressType: " & childNode.Attributes.GetNamedItem("senderEmailAddressType").InnerText)
                     WriteToLog("ReadFromXML", "SenderAddress: " & childNode.Attributes.GetNamedItem("senderAddress").InnerText)
@@ -223,7 +223,7 @@ ErrorHandler:
         ' Renumber to match list position before writing. For example, after removing order 1 from
         ' 0,1,2, the remaining rules become 0,1.
         For i As Integer = 0 To m_staleEmailRules.Count - 1
-            Dim r As CStaleEmailRule = CType(m_staleEmailRules(i), CStaleEmailRule)
+            Dim r As CStaleEmailRule = m_staleEmailRules(i)
             r.ExecutionOrder = i
             r = Nothing
         Next i
@@ -236,7 +236,7 @@ ErrorHandler:
         xmlContent &= "<FileVersion>4.0</FileVersion>" & vbNewLine
         line = 6
         For i As Integer = 0 To m_staleEmailRules.Count - 1
-            Dim r As CStaleEmailRule = CType(m_staleEmailRules(i), CStaleEmailRule)
+            Dim r As CStaleEmailRule = m_staleEmailRules(i)
             xmlContent &= r.XMLText
             r = Nothing
         Next i

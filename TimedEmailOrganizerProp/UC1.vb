@@ -188,7 +188,7 @@ ErrorHandler:
 
             ' With "Open", ShellExecute starts the file's associated program. Its return value is
             ' not checked.
-            ShellExecute(0, "Open", myFullFileName.ToString, "", "", SW_SHOWNORMAL)
+            ShellExecute(0, "Open", myFullFileName, "", "", SW_SHOWNORMAL)
 
         End If
         Exit Sub
@@ -605,10 +605,10 @@ ErrorHandler:
             myRDOFolderPlain = m_rdoSession.GetDefaultFolder(Redemption.rdoDefaultFolders.olFolderSentMail)
         End If
         myRDOFolder2 = New TEOShared.CRDOFolder
-        myRDOFolder2.Name = CType(myRDOFolderPlain, Redemption.RDOFolder).Name
-        myRDOFolder2.EntryId = CType(myRDOFolderPlain, Redemption.RDOFolder).EntryID
-        myRDOFolder2.StoreId = CType(myRDOFolderPlain, Redemption.RDOFolder).StoreID
-        myRDOFolder2.FullPathName = CType(myRDOFolderPlain, Redemption.RDOFolder).FolderPath
+        myRDOFolder2.Name = myRDOFolderPlain.Name
+        myRDOFolder2.EntryId = myRDOFolderPlain.EntryID
+        myRDOFolder2.StoreId = myRDOFolderPlain.StoreID
+        myRDOFolder2.FullPathName = myRDOFolderPlain.FolderPath
         myRule.MonitoredFolderList.Add(myRDOFolder2)
         myRDOFolder2 = Nothing
         myRDOFolderPlain = Nothing
@@ -695,10 +695,10 @@ ErrorHandler:
             myRDOFolderPlain = m_rdoSession.GetDefaultFolder(Redemption.rdoDefaultFolders.olFolderSentMail)
         End If
         myRDOFolder2 = New TEOShared.CRDOFolder
-        myRDOFolder2.Name = CType(myRDOFolderPlain, Redemption.RDOFolder).Name
-        myRDOFolder2.EntryId = CType(myRDOFolderPlain, Redemption.RDOFolder).EntryID
-        myRDOFolder2.StoreId = CType(myRDOFolderPlain, Redemption.RDOFolder).StoreID
-        myRDOFolder2.FullPathName = CType(myRDOFolderPlain, Redemption.RDOFolder).FolderPath
+        myRDOFolder2.Name = myRDOFolderPlain.Name
+        myRDOFolder2.EntryId = myRDOFolderPlain.EntryID
+        myRDOFolder2.StoreId = myRDOFolderPlain.StoreID
+        myRDOFolder2.FullPathName = myRDOFolderPlain.FolderPath
         myRule.MonitoredFolderList.Add(myRDOFolder2)
         myRDOFolder2 = Nothing
         myRDOFolderPlain = Nothing
