@@ -224,7 +224,7 @@ Public Class CStaleEmailRule
         Return returnString
 
 ErrorHandler:
-        YSUtil_MsgBox(("Error occurred.  Reason: " & Err.Description), MsgBoxResult.Ok, "TimedEmailOrganizer.CStaleEmailRule.XMLText")
+        YSUtil_MsgBox("Error occurred.  Reason: " & Err.Description, MsgBoxResult.Ok, "TimedEmailOrganizer.CStaleEmailRule.XMLText")
         Exit Function
 
     End Function
