@@ -121,15 +121,15 @@ ErrorHandler:
     Private Sub cmdChooseHotkeyEx_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles cmdChooseHotkeyEx.Click
         Dim retKeycode As KeyStroke = m_hotkeyExecuteRules
         Dim retVal As MsgBoxResult
-        Dim myName As String
+        Dim hotkeyDisplay As String
         retVal = m_host.ChooseHotkey(m_section, retKeycode)
         ' Only an Ok result replaces the pending key, updates the label and marks the page dirty.
         If retVal = MsgBoxResult.Ok Then
             m_hotkeyExecuteRules = retKeycode
 
 
-            myName = CYSUtil.YSUtil_GetHotkeyDisplayText(retKeycode)
-            Me.lblHotkeyExecuteRules.Text = myName
+            hotkeyDisplay = CYSUtil.YSUtil_GetHotkeyDisplayText(retKeycode)
+            Me.lblHotkeyExecuteRules.Text = hotkeyDisplay
             SetDirty()
         End If
     End Sub
@@ -1175,7 +1175,7 @@ ErrorHandler:
 
 
         Dim oldEnabled As Boolean
-        Dim newKeystroke As String
+        Dim oldKeystrokeText As String
         Dim oldKeystroke As KeyStroke
         Dim hotkeyDisplay As String
 
@@ -1185,9 +1185,9 @@ ErrorHandler:
         oldEnabled = GetSetting(YSUtil_GetAppTitle, m_section, m_hotkeyExecuteRulesEnabled, CStr(False))
 
         SaveSetting(YSUtil_GetAppTitle, m_section, m_hotkeyExecuteRulesEnabled, CStr(Me.chkHotkeyEnabled.Checked))
-        newKeystroke = GetSetting(YSUtil_GetAppTitle, m_section, m_hotkeyOldKeystrokeDisplay, "F8")
+        oldKeystrokeText = GetSetting(YSUtil_GetAppTitle, m_section, m_hotkeyOldKeystrokeDisplay, "F8")
         'this translates it into a keystroke from a string. the string can be blank, like c_none which is a keystroke
-        oldKeystroke = CYSUtil.YSUtil_ConvertToHotkey(newKeystroke)
+        oldKeystroke = CYSUtil.YSUtil_ConvertToHotkey(oldKeystrokeText)
 
         hotkeyDisplay = CYSUtil.YSUtil_GetHotkeyDisplayText(m_hotkeyExecuteRules)
         ' This is saved before the engine is told to refresh, so the new key is already stored
@@ -1244,12 +1244,12 @@ ErrorHandler:
         End If
 
         Me.chkHotkeyEnabled.Checked = CBool(GetSetting(YSUtil_GetAppTitle, m_section, m_hotkeyExecuteRulesEnabled, CStr(False)))
-        Dim newerKeystroke As String
+        Dim hotkeyDisplay As String
         ' The stored display text doubles as the stored key. It is converted back into the
         ' KeyStroke and shown unchanged.
-        newerKeystroke = GetSetting(YSUtil_GetAppTitle, m_section, m_hotkeyExecuteRulesDisplay, "F8")
-        m_hotkeyExecuteRules = CYSUtil.YSUtil_ConvertToHotkey(newerKeystroke)
-        Me.lblHotkeyExecuteRules.Text = newerKeystroke
+        hotkeyDisplay = GetSetting(YSUtil_GetAppTitle, m_section, m_hotkeyExecuteRulesDisplay, "F8")
+        m_hotkeyExecuteRules = CYSUtil.YSUtil_ConvertToHotkey(hotkeyDisplay)
+        Me.lblHotkeyExecuteRules.Text = hotkeyDisplay
 
         Me.chkOutgoingCopyWanted.Checked = CBool(GetSetting(YSUtil_GetAppTitle, m_section, "OutgoingCopyWanted", CStr(False)))
         Me.chkIncomingCopyWanted.Checked = CBool(GetSetting(YSUtil_GetAppTitle, m_section, "IncomingCopyWanted", CStr(False)))
