@@ -346,7 +346,7 @@ ErrorHandler:
 
         Dim currentjobsPersist As New TEOShared.CTimedRules
         Dim ruleCount As Integer
-        Dim init As Boolean
+        Dim moreKeys As Boolean
 
         Dim myCriteriaKey As String
         Dim myCriteriaValue As String
@@ -400,12 +400,12 @@ ErrorHandler:
 
         ruleCount = 0
         i = 0
-        init = True
+        moreKeys = True
         ' Walks the sorted keys as groups. A key containing "Keyword" starts a keyword rule and a
         ' key containing "Assoc" starts a contacts rule; any other key is skipped. Each branch
         ' leaves i on the first key of the next group, so the outer loop reads that key without
         ' advancing past it.
-        Do While init
+        Do While moreKeys
             myCriteriaKey = myList.GetKey(i)
             myCriteriaValue = myList.GetByIndex(i)
             ' Keyword is tested before Assoc, so a key holding both words is read as the start of
@@ -436,7 +436,7 @@ ErrorHandler:
                     ' Running off the end also ends the outer walk. The rule gathered so far is
                     ' still created below.
                     If i > upperBound Then
-                        init = False
+                        moreKeys = False
                         Exit Do
                     End If
                     myCriteriaKey = myList.GetKey(i)
@@ -501,7 +501,7 @@ ErrorHandler:
                     'move to the next pair
                     i = i + 1
                     If i > upperBound Then
-                        init = False
+                        moreKeys = False
                         Exit Do
                     End If
                     myCriteriaKey = myList.GetKey(i)
@@ -541,7 +541,7 @@ ErrorHandler:
                 i = i + 1
             End If
             If i > upperBound Then
-                init = False
+                moreKeys = False
             End If
             ' Clamping keeps the progress value within the bar's Maximum of 100. With upperBound
             ' 20 and i at 5 the bar shows 25.
@@ -762,7 +762,7 @@ ErrorHandler:
 
         Dim currentjobsPersist As New TEOShared.CTimedRules
         Dim ruleCount As Integer
-        Dim init As Boolean
+        Dim moreKeys As Boolean
 
         Dim myCriteriaKey As String
         Dim myCriteriaValue As String
@@ -809,10 +809,10 @@ ErrorHandler:
 
         ruleCount = 0
         i = 0
-        init = True
+        moreKeys = True
         ' This is the same grouping walk as ImportIMORules, reading the SentOrganizer section.
         ' Rules built from it monitor Sent Items.
-        Do While init
+        Do While moreKeys
             myCriteriaKey = myList.GetKey(i)
             myCriteriaValue = myList.GetByIndex(i)
             If myCriteriaKey.Contains("Keyword") Then
@@ -834,7 +834,7 @@ ErrorHandler:
                     'move to the next pair
                     i = i + 1
                     If i > upperBound Then
-                        init = False
+                        moreKeys = False
                         Exit Do
                     End If
                     myCriteriaKey = myList.GetKey(i)
@@ -893,7 +893,7 @@ ErrorHandler:
                     'move to the next pair
                     i = i + 1
                     If i > upperBound Then
-                        init = False
+                        moreKeys = False
                         Exit Do
                     End If
                     myCriteriaKey = myList.GetKey(i)
@@ -933,7 +933,7 @@ ErrorHandler:
                 i = i + 1
             End If
             If i > upperBound Then
-                init = False
+                moreKeys = False
             End If
             If i > upperBound Then
                 i = upperBound
