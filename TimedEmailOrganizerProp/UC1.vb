@@ -582,7 +582,7 @@ ErrorHandler:
         Dim errorCode As Integer = 2
         Dim retVal As TEOShared.CTimedRule = Nothing
         Dim myRule As TEOShared.CTimedRule
-        Dim myRDOFolder2 As New TEOShared.CRDOFolder
+        Dim myMonitoredFolder As New TEOShared.CRDOFolder
         Dim myRDOFolderPlain As Redemption.RDOFolder2
         Dim myNewKeywords As String
         Dim conditionWanted As Boolean
@@ -604,13 +604,13 @@ ErrorHandler:
         Else
             myRDOFolderPlain = m_rdoSession.GetDefaultFolder(Redemption.rdoDefaultFolders.olFolderSentMail)
         End If
-        myRDOFolder2 = New TEOShared.CRDOFolder
-        myRDOFolder2.Name = myRDOFolderPlain.Name
-        myRDOFolder2.EntryId = myRDOFolderPlain.EntryID
-        myRDOFolder2.StoreId = myRDOFolderPlain.StoreID
-        myRDOFolder2.FullPathName = myRDOFolderPlain.FolderPath
-        myRule.MonitoredFolderList.Add(myRDOFolder2)
-        myRDOFolder2 = Nothing
+        myMonitoredFolder = New TEOShared.CRDOFolder
+        myMonitoredFolder.Name = myRDOFolderPlain.Name
+        myMonitoredFolder.EntryId = myRDOFolderPlain.EntryID
+        myMonitoredFolder.StoreId = myRDOFolderPlain.StoreID
+        myMonitoredFolder.FullPathName = myRDOFolderPlain.FolderPath
+        myRule.MonitoredFolderList.Add(myMonitoredFolder)
+        myMonitoredFolder = Nothing
         myRDOFolderPlain = Nothing
 
 
@@ -672,7 +672,7 @@ ErrorHandler:
         Dim errorCode As Integer = 2
         Dim retVal As TEOShared.CTimedRule = Nothing
         Dim myRule As TEOShared.CTimedRule
-        Dim myRDOFolder2 As TEOShared.CRDOFolder
+        Dim myMonitoredFolder As TEOShared.CRDOFolder
         Dim myRDOFolderPlain As Redemption.RDOFolder2
         Dim conditionWanted As Boolean
         Dim actionWanted As Boolean
@@ -694,13 +694,13 @@ ErrorHandler:
         Else
             myRDOFolderPlain = m_rdoSession.GetDefaultFolder(Redemption.rdoDefaultFolders.olFolderSentMail)
         End If
-        myRDOFolder2 = New TEOShared.CRDOFolder
-        myRDOFolder2.Name = myRDOFolderPlain.Name
-        myRDOFolder2.EntryId = myRDOFolderPlain.EntryID
-        myRDOFolder2.StoreId = myRDOFolderPlain.StoreID
-        myRDOFolder2.FullPathName = myRDOFolderPlain.FolderPath
-        myRule.MonitoredFolderList.Add(myRDOFolder2)
-        myRDOFolder2 = Nothing
+        myMonitoredFolder = New TEOShared.CRDOFolder
+        myMonitoredFolder.Name = myRDOFolderPlain.Name
+        myMonitoredFolder.EntryId = myRDOFolderPlain.EntryID
+        myMonitoredFolder.StoreId = myRDOFolderPlain.StoreID
+        myMonitoredFolder.FullPathName = myRDOFolderPlain.FolderPath
+        myRule.MonitoredFolderList.Add(myMonitoredFolder)
+        myMonitoredFolder = Nothing
         myRDOFolderPlain = Nothing
 
 
