@@ -1341,8 +1341,7 @@ ErrorHandler:
         'Make sure the error state is not saved.
         'All the tab pages will have to set this again
         m_errorState = ""
-        Dim empty As String = ""
-        HandleMouseMove(empty)
+        HandleMouseMove("")
 
     End Sub
 
