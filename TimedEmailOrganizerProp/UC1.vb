@@ -351,7 +351,7 @@ ErrorHandler:
         Dim myCriteriaKey As String
         Dim myCriteriaValue As String
         Dim myPrefix As String
-        Dim myNewPrefix As String
+        Dim myPreviousPrefix As String
 
         Dim myKeywordsRDOFolder As TEOShared.CRDOFolder
         Dim myKeywords As String
@@ -415,12 +415,12 @@ ErrorHandler:
                 ' A key containing "Keyword" has at least seven characters, so the six-character
                 ' cut is in range.
                 myPrefix = myCriteriaKey.Substring(0, 6)
-                myNewPrefix = myPrefix
+                myPreviousPrefix = myPrefix
                 myKeywordsRDOFolder = New TEOShared.CRDOFolder
-                ' After each step myNewPrefix holds the previous key's prefix and myPrefix the
+                ' After each step myPreviousPrefix holds the previous key's prefix and myPrefix the
                 ' current one. The loop therefore ends on the first key whose prefix differs: a
                 ' run of keys starting "AAAAAA" stops at the first key starting "BBBBBB".
-                Do While myPrefix = myNewPrefix
+                Do While myPrefix = myPreviousPrefix
                     If myCriteriaKey.Contains("FolderCount") Then
                     ElseIf myCriteriaKey.Contains("FolderName") Then
                         myKeywordsRDOFolder.FullPathName = myCriteriaValue
@@ -443,7 +443,7 @@ ErrorHandler:
                     myCriteriaValue = myList.GetByIndex(i)
 
 
-                    myNewPrefix = myPrefix
+                    myPreviousPrefix = myPrefix
                     ' Keys of five characters or fewer are compared whole, so Substring never runs
                     ' past the end of the key.
                     If myCriteriaKey.Length > 5 Then
@@ -478,13 +478,13 @@ ErrorHandler:
                 myKeywordsRDOFolder = Nothing
             ElseIf myCriteriaKey.Contains("Assoc") Then
                 myPrefix = myCriteriaKey.Substring(0, 6)
-                myNewPrefix = myPrefix
+                myPreviousPrefix = myPrefix
                 'ok, we've found the beginning of a keyword association
                 ' keep going until we see a new non assoc string
                 myContactsRDOFolder = New TEOShared.CRDOFolder
                 myContacts = New TEOShared.CRDORecipients
 
-                Do While myPrefix = myNewPrefix
+                Do While myPrefix = myPreviousPrefix
                     If myCriteriaKey.Contains("FolderCount") Then
                     ElseIf myCriteriaKey.Contains("FolderName") Then
                         myContactsRDOFolder.FullPathName = myCriteriaValue
@@ -508,7 +508,7 @@ ErrorHandler:
                     myCriteriaValue = myList.GetByIndex(i)
 
 
-                    myNewPrefix = myPrefix
+                    myPreviousPrefix = myPrefix
                     If myCriteriaKey.Length > 5 Then
                         myPrefix = myCriteriaKey.Substring(0, 6)
                     Else
@@ -767,7 +767,7 @@ ErrorHandler:
         Dim myCriteriaKey As String
         Dim myCriteriaValue As String
         Dim myPrefix As String
-        Dim myNewPrefix As String
+        Dim myPreviousPrefix As String
 
         Dim myKeywordsRDOFolder As TEOShared.CRDOFolder
         Dim myKeywords As String
@@ -818,9 +818,9 @@ ErrorHandler:
             If myCriteriaKey.Contains("Keyword") Then
                 myKeywords = ""
                 myPrefix = myCriteriaKey.Substring(0, 6)
-                myNewPrefix = myPrefix
+                myPreviousPrefix = myPrefix
                 myKeywordsRDOFolder = New TEOShared.CRDOFolder
-                Do While myPrefix = myNewPrefix
+                Do While myPrefix = myPreviousPrefix
                     If myCriteriaKey.Contains("FolderCount") Then
                     ElseIf myCriteriaKey.Contains("FolderName") Then
                         myKeywordsRDOFolder.FullPathName = myCriteriaValue
@@ -841,7 +841,7 @@ ErrorHandler:
                     myCriteriaValue = myList.GetByIndex(i)
 
 
-                    myNewPrefix = myPrefix
+                    myPreviousPrefix = myPrefix
                     If myCriteriaKey.Length > 5 Then
                         myPrefix = myCriteriaKey.Substring(0, 6)
                     Else
@@ -870,13 +870,13 @@ ErrorHandler:
                 myKeywordsRDOFolder = Nothing
             ElseIf myCriteriaKey.Contains("Assoc") Then
                 myPrefix = myCriteriaKey.Substring(0, 6)
-                myNewPrefix = myPrefix
+                myPreviousPrefix = myPrefix
                 'ok, we've found the beginning of a keyword association
                 ' keep going until we see a new non assoc string
                 myContactsRDOFolder = New TEOShared.CRDOFolder
                 myContacts = New TEOShared.CRDORecipients
 
-                Do While myPrefix = myNewPrefix
+                Do While myPrefix = myPreviousPrefix
                     If myCriteriaKey.Contains("FolderCount") Then
                     ElseIf myCriteriaKey.Contains("FolderName") Then
                         myContactsRDOFolder.FullPathName = myCriteriaValue
@@ -900,7 +900,7 @@ ErrorHandler:
                     myCriteriaValue = myList.GetByIndex(i)
 
 
-                    myNewPrefix = myPrefix
+                    myPreviousPrefix = myPrefix
                     If myCriteriaKey.Length > 5 Then
                         myPrefix = myCriteriaKey.Substring(0, 6)
                     Else
