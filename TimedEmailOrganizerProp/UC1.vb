@@ -344,7 +344,7 @@ ErrorHandler:
     Private Function ImportIMORules() As Boolean
         On Error GoTo ErrorHandler
 
-        Dim currentjobsPersist As New TEOShared.CTimedRules
+        Dim currentRules As New TEOShared.CTimedRules
         Dim ruleCount As Integer
         Dim moreKeys As Boolean
 
@@ -367,7 +367,7 @@ ErrorHandler:
         Dim allArguments As String(,)
 
         'get the existing list
-        ok = currentjobsPersist.Load()
+        ok = currentRules.Load()
         ' If the current rules cannot be loaded, the import stops before any progress form appears
         ' and returns False.
         If Not ok Then
@@ -458,7 +458,7 @@ ErrorHandler:
                 ' The new rule is numbered after the rules already in the list. With 3 existing
                 ' rules it becomes "Rule 4" with execution order 4. Count grows only when Add
                 ' succeeds, so the number of a rejected rule is reused by the next one.
-                ruleCount = currentjobsPersist.Count + 1
+                ruleCount = currentRules.Count + 1
 
                 'create a rule
                 theRule = ImportKeywordsRule(ruleCount, myKeywordsRDOFolder, myKeywords, "Incoming Mail Organizer")
@@ -467,7 +467,7 @@ ErrorHandler:
                 If theRule Is Nothing Then
                     'error
                 Else
-                    ok = currentjobsPersist.Add(theRule)
+                    ok = currentRules.Add(theRule)
                     If ok Then
                         count = count + 1
                     Else
@@ -517,14 +517,14 @@ ErrorHandler:
 
                 Loop
 
-                ruleCount = currentjobsPersist.Count + 1
+                ruleCount = currentRules.Count + 1
 
                 'create a rule
                 theRule = ImportContactsRule(ruleCount, myContactsRDOFolder, myContacts, "Incoming Mail Organizer")
                 If theRule Is Nothing Then
                     'error
                 Else
-                    ok = currentjobsPersist.Add(theRule)
+                    ok = currentRules.Add(theRule)
                     If ok Then
                         count = count + 1
                     Else
@@ -553,7 +553,7 @@ ErrorHandler:
         myProgressBar.lblStatus.Text = "Complete"
         ' Nothing is saved and no message appears when no rule was added.
         If count > 0 Then
-            ok = currentjobsPersist.Save()
+            ok = currentRules.Save()
             If ok Then
                 MsgBox("Done.  Imported " & CStr(count) & " new rules", MsgBoxStyle.OkOnly)
             Else
@@ -760,7 +760,7 @@ ErrorHandler:
     Private Function ImportSIORules() As Boolean
         On Error GoTo ErrorHandler
 
-        Dim currentjobsPersist As New TEOShared.CTimedRules
+        Dim currentRules As New TEOShared.CTimedRules
         Dim ruleCount As Integer
         Dim moreKeys As Boolean
 
@@ -782,7 +782,7 @@ ErrorHandler:
 
         Dim allArguments As String(,)
         'get the existing list
-        ok = currentjobsPersist.Load()
+        ok = currentRules.Load()
         If Not ok Then
             Exit Function
         End If
@@ -852,14 +852,14 @@ ErrorHandler:
                 Loop
 
                 ' This is numbered after the existing rules, as in ImportIMORules.
-                ruleCount = currentjobsPersist.Count + 1
+                ruleCount = currentRules.Count + 1
 
                 'create a rule
                 theRule = ImportKeywordsRule(ruleCount, myKeywordsRDOFolder, myKeywords, "Sent Items Organizer")
                 If theRule Is Nothing Then
                     'error
                 Else
-                    ok = currentjobsPersist.Add(theRule)
+                    ok = currentRules.Add(theRule)
                     If ok Then
                         count = count + 1
                     Else
@@ -909,14 +909,14 @@ ErrorHandler:
 
                 Loop
 
-                ruleCount = currentjobsPersist.Count + 1
+                ruleCount = currentRules.Count + 1
 
                 'create a rule
                 theRule = ImportContactsRule(ruleCount, myContactsRDOFolder, myContacts, "Sent Items Organizer")
                 If theRule Is Nothing Then
                     'error
                 Else
-                    ok = currentjobsPersist.Add(theRule)
+                    ok = currentRules.Add(theRule)
                     If ok Then
                         count = count + 1
                     Else
@@ -943,7 +943,7 @@ ErrorHandler:
         Loop
         myProgressBar.lblStatus.Text = "Complete"
         If count > 0 Then
-            ok = currentjobsPersist.Save()
+            ok = currentRules.Save()
             If ok Then
                 MsgBox("Done.  Imported " & CStr(count) & " new rules", MsgBoxStyle.OkOnly)
             Else
@@ -973,7 +973,7 @@ ErrorHandler:
         Dim dseRule As CStaleEmailRule
         Dim count As Integer
         Dim ruleCount As Integer
-        Dim currentjobsPersist As New TEOShared.CTimedRules
+        Dim currentRules As New TEOShared.CTimedRules
         Dim timedRule As TEOShared.CTimedRule
         Dim ok As Boolean
         Dim myRDOFolderPlain As Redemption.RDOFolder2
@@ -984,7 +984,7 @@ ErrorHandler:
         Dim myProgressBar As frmProgress
         Dim progressValue As Integer
         'get the existing list
-        ok = currentjobsPersist.Load()
+        ok = currentRules.Load()
         If Not ok Then
             Exit Function
         End If
@@ -1005,7 +1005,7 @@ ErrorHandler:
             For ruleCount = 0 To dseRules.Count - 1
                 dseRule = dseRules.Item(ruleCount)
                 'create a new timedRule with the dseRule criteria
-                i = currentjobsPersist.Count + 1
+                i = currentRules.Count + 1
 
                 timedRule = New TEOShared.CTimedRule
                 timedRule.Name = "Rule " & CStr(i)
@@ -1061,7 +1061,7 @@ ErrorHandler:
 
                 If saveConditions Then
                     'add this to the current rule list
-                    ok = currentjobsPersist.Add(timedRule)
+                    ok = currentRules.Add(timedRule)
                     If ok Then
                         count = count + 1
                     Else
@@ -1079,7 +1079,7 @@ ErrorHandler:
             Next
             myProgressBar.lblStatus.Text = "Complete"
             If count > 0 Then
-                ok = currentjobsPersist.Save()
+                ok = currentRules.Save()
                 If ok Then
                     MsgBox("Done.  Imported " & CStr(count) & " new rules", MsgBoxStyle.OkOnly)
                 Else
