@@ -972,7 +972,7 @@ ErrorHandler:
         Dim dseRules As CStaleEmailRules
         Dim dseRule As CStaleEmailRule
         Dim count As Integer
-        Dim ruleCount As Integer
+        Dim dseIndex As Integer
         Dim currentRules As New TEOShared.CTimedRules
         Dim timedRule As TEOShared.CTimedRule
         Dim ok As Boolean
@@ -980,7 +980,7 @@ ErrorHandler:
         Dim myRDOFolder As TEOShared.CRDOFolder
         Dim saveConditions As Boolean
         Dim myRDORecipient As TEOShared.CRDORecipient
-        Dim i As Integer
+        Dim ruleNumber As Integer
         Dim myProgressBar As frmProgress
         Dim progressValue As Integer
         'get the existing list
@@ -1002,18 +1002,18 @@ ErrorHandler:
             myProgressBar.ProgressBar1.Value = 0
             myProgressBar.lblStatus.Text = "Running"
             count = 0
-            For ruleCount = 0 To dseRules.Count - 1
-                dseRule = dseRules.Item(ruleCount)
+            For dseIndex = 0 To dseRules.Count - 1
+                dseRule = dseRules.Item(dseIndex)
                 'create a new timedRule with the dseRule criteria
-                i = currentRules.Count + 1
+                ruleNumber = currentRules.Count + 1
 
                 timedRule = New TEOShared.CTimedRule
-                timedRule.Name = "Rule " & CStr(i)
+                timedRule.Name = "Rule " & CStr(ruleNumber)
                 ' The tag embeds the import time, formatted by the current culture.
                 timedRule.Tag = "Imported from Delete Stale Emails on " & CStr(Now)
                 timedRule.Enabled = dseRule.Enabled
 
-                timedRule.ExecutionOrder = i
+                timedRule.ExecutionOrder = ruleNumber
 
                 myRDOFolder = New TEOShared.CRDOFolder
                 myRDOFolder.Name = dseRule.FolderName
@@ -1072,7 +1072,7 @@ ErrorHandler:
                 dseRule = Nothing
                 ' This is computed from the index before it advances, so with 4 rules the bar
                 ' shows 0, 25, 50 and 75 and never reaches 100 before "Complete".
-                progressValue = CInt((ruleCount / dseRules.Count) * 100)
+                progressValue = CInt((dseIndex / dseRules.Count) * 100)
                 myProgressBar.ProgressBar1.Value = progressValue
 
 
