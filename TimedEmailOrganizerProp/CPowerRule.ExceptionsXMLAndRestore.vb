@@ -59,8 +59,8 @@ Partial Public Class CPowerRule
 
         ' v1.2.9
         Dim addressEntryId As String
-        Dim recipientAddress As String
         Dim smtpAddress As String
+        Dim recipientName As String
         Dim recipientType As String
 
         strExceptionType = ""
@@ -69,8 +69,8 @@ Partial Public Class CPowerRule
         For iPtr = 1 To strExceptionCount
             ' The recipient strings are cleared once per condition. Between recipients of one
             ' condition they are not cleared here.
-            recipientAddress = ""
             smtpAddress = ""
+            recipientName = ""
             recipientType = ""
             addressEntryId = ""
             thisCondition = exceptions1.Item(iPtr)
@@ -185,11 +185,11 @@ Partial Public Class CPowerRule
                         thisRecipients = thisFrom.Recipients
                         For jPtr = 1 To thisRecipients.Count
                             thisRecipient = thisRecipients.Item(jPtr)
-                            GetRecipientInformation(thisRecipient, recipientAddress, smtpAddress, recipientType, addressEntryId)
+                            GetRecipientInformation(thisRecipient, smtpAddress, recipientName, recipientType, addressEntryId)
                             ' Recipient elements are numbered from 1, following the Recipients
                             ' collection, so two senders give ExceptionFromData1 and
                             ' ExceptionFromData2. This differs from the zero-based text lists.
-                            strLine = "    <ExceptionFromData" & jPtr & " smtpAddress=""" & XMLEncode(recipientAddress) & """ recipType=""" & recipientType & """ addrEntryId=""" & addressEntryId & """>" & XMLEncode(smtpAddress) & "</ExceptionFromData" & jPtr & ">"
+                            strLine = "    <ExceptionFromData" & jPtr & " smtpAddress=""" & XMLEncode(smtpAddress) & """ recipType=""" & recipientType & """ addrEntryId=""" & addressEntryId & """>" & XMLEncode(recipientName) & "</ExceptionFromData" & jPtr & ">"
                             strException = strException & vbCrLf & strLine
                         Next
                         strLine = "  </ExceptionFrom>"
@@ -356,8 +356,8 @@ Partial Public Class CPowerRule
                         thisRecipients = thisSentTo.Recipients
                         For jPtr = 1 To thisRecipients.Count
                             thisRecipient = thisRecipients.Item(jPtr)
-                            GetRecipientInformation(thisRecipient, recipientAddress, smtpAddress, recipientType, addressEntryId)
-                            strLine = "    <ExceptionSentToData" & jPtr & " smtpAddress=""" & XMLEncode(recipientAddress) & """ recipType=""" & recipientType & """ addrEntryId=""" & addressEntryId & """>" & XMLEncode(smtpAddress) & "</ExceptionSentToData" & jPtr & ">"
+                            GetRecipientInformation(thisRecipient, smtpAddress, recipientName, recipientType, addressEntryId)
+                            strLine = "    <ExceptionSentToData" & jPtr & " smtpAddress=""" & XMLEncode(smtpAddress) & """ recipType=""" & recipientType & """ addrEntryId=""" & addressEntryId & """>" & XMLEncode(recipientName) & "</ExceptionSentToData" & jPtr & ">"
                             strException = strException & vbCrLf & strLine
                         Next
                         strLine = "  </ExceptionSentTo>"
