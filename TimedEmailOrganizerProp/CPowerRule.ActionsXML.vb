@@ -65,10 +65,10 @@ Partial Public Class CPowerRule
             ' These are reset at each action, not at each recipient. Within one recipient loop,
             ' any value that GetRecipientInformation does not set keeps what the previous
             ' recipient left in it.
-            Dim RecipInfo1 As String = ""
-            Dim RecipInfo2 As String = ""
-            Dim RecipInfo3 As String = ""
-            Dim RecipInfo4 As String = ""
+            Dim smtpAddress As String = ""
+            Dim recipientName As String = ""
+            Dim recipientType As String = ""
+            Dim addressEntryId As String = ""
 
             olAction = olActions.Item(i)
             ' Disabled actions are skipped entirely, so the fragment lists only enabled actions
@@ -110,13 +110,13 @@ Partial Public Class CPowerRule
                             num = olRecips.Count
                             For x = 1 To num
                                 olRecip = olRecips.Item(x)
-                                GetRecipientInformation(olRecip, RecipInfo1, RecipInfo2, RecipInfo3, RecipInfo4)
+                                GetRecipientInformation(olRecip, smtpAddress, recipientName, recipientType, addressEntryId)
                                 ' Recipient elements are numbered from 1, following the Outlook
                                 ' collection index, e.g. ActionCCMessageData1. smtpAddress and the
                                 ' element text are encoded. recipType and addrEntryId are inserted
                                 ' as they come, so they must not contain quotes, ampersands or
                                 ' angle brackets, or the fragment is no longer well formed.
-                                tmpStr2 = "    <ActionCCMessageData" & x & " smtpAddress=""" & XMLEncode(RecipInfo1) & """ recipType=""" & RecipInfo3 & """ addrEntryId=""" & RecipInfo4 & """>" & XMLEncode(RecipInfo2) & "</ActionCCMessageData" & x & ">"
+                                tmpStr2 = "    <ActionCCMessageData" & x & " smtpAddress=""" & XMLEncode(smtpAddress) & """ recipType=""" & recipientType & """ addrEntryId=""" & addressEntryId & """>" & XMLEncode(recipientName) & "</ActionCCMessageData" & x & ">"
                                 tmpStr = tmpStr & vbNewLine & tmpStr2
                             Next x
                             tmpStr2 = "  </ActionCCMessage>"
@@ -201,8 +201,8 @@ Partial Public Class CPowerRule
                             num = olRecips.Count
                             For x = 1 To num
                                 olRecip = olRecips.Item(x)
-                                GetRecipientInformation(olRecip, RecipInfo1, RecipInfo2, RecipInfo3, RecipInfo4)
-                                tmpStr2 = "    <ActionForwardData" & x & " smtpAddress=""" & XMLEncode(RecipInfo1) & """ recipType=""" & RecipInfo3 & """ addrEntryId=""" & RecipInfo4 & """>" & XMLEncode(RecipInfo2) & "</ActionForwardData" & x & ">"
+                                GetRecipientInformation(olRecip, smtpAddress, recipientName, recipientType, addressEntryId)
+                                tmpStr2 = "    <ActionForwardData" & x & " smtpAddress=""" & XMLEncode(smtpAddress) & """ recipType=""" & recipientType & """ addrEntryId=""" & addressEntryId & """>" & XMLEncode(recipientName) & "</ActionForwardData" & x & ">"
                                 tmpStr = tmpStr & vbNewLine & tmpStr2
                             Next x
                             tmpStr2 = "  </ActionForward>"
@@ -218,8 +218,8 @@ Partial Public Class CPowerRule
                             num = olRecips.Count
                             For x = 1 To num
                                 olRecip = olRecips.Item(x)
-                                GetRecipientInformation(olRecip, RecipInfo1, RecipInfo2, RecipInfo3, RecipInfo4)
-                                tmpStr2 = "    <ActionForwardAsAttachmentData" & x & " smtpAddress=""" & XMLEncode(RecipInfo1) & """ recipType=""" & RecipInfo3 & """ addrEntryId=""" & RecipInfo4 & """>" & XMLEncode(RecipInfo2) & "</ActionForwardAsAttachmentData" & x & ">"
+                                GetRecipientInformation(olRecip, smtpAddress, recipientName, recipientType, addressEntryId)
+                                tmpStr2 = "    <ActionForwardAsAttachmentData" & x & " smtpAddress=""" & XMLEncode(smtpAddress) & """ recipType=""" & recipientType & """ addrEntryId=""" & addressEntryId & """>" & XMLEncode(recipientName) & "</ActionForwardAsAttachmentData" & x & ">"
                                 tmpStr = tmpStr & vbNewLine & tmpStr2
                             Next x
                             tmpStr2 = "  </ActionForwardAsAttachment>"
@@ -315,8 +315,8 @@ Partial Public Class CPowerRule
                             num = olRecips.Count
                             For x = 1 To num
                                 olRecip = olRecips.Item(x)
-                                GetRecipientInformation(olRecip, RecipInfo1, RecipInfo2, RecipInfo3, RecipInfo4)
-                                tmpStr2 = "    <ActionRedirectData" & x & " smtpAddress=""" & XMLEncode(RecipInfo1) & """ recipType=""" & RecipInfo3 & """ addrEntryId=""" & RecipInfo4 & """>" & XMLEncode(RecipInfo2) & "</ActionRedirectData" & x & ">"
+                                GetRecipientInformation(olRecip, smtpAddress, recipientName, recipientType, addressEntryId)
+                                tmpStr2 = "    <ActionRedirectData" & x & " smtpAddress=""" & XMLEncode(smtpAddress) & """ recipType=""" & recipientType & """ addrEntryId=""" & addressEntryId & """>" & XMLEncode(recipientName) & "</ActionRedirectData" & x & ">"
                                 tmpStr = tmpStr & vbNewLine & tmpStr2
                             Next x
                             tmpStr2 = "  </ActionRedirect>"
