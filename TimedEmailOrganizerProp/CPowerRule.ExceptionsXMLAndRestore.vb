@@ -49,13 +49,13 @@ Partial Public Class CPowerRule
         Dim iArrayPtr As Integer
         Dim strMsg As String
 
-        Dim exceptions1 As Outlook.RuleConditions
-        exceptions1 = m_olRule.Exceptions
+        Dim olExceptions As Outlook.RuleConditions
+        olExceptions = m_olRule.Exceptions
 
         ' The count is kept as a String and converted back to a number by the For loop. With no
         ' exceptions the loop does not run and the result is just the opening and closing
         ' Exceptions tags.
-        strExceptionCount = exceptions1.Count
+        strExceptionCount = olExceptions.Count
 
         ' v1.2.9
         Dim addressEntryId As String
@@ -73,7 +73,7 @@ Partial Public Class CPowerRule
             recipientName = ""
             recipientType = ""
             addressEntryId = ""
-            thisCondition = exceptions1.Item(iPtr)
+            thisCondition = olExceptions.Item(iPtr)
             ' Disabled conditions leave no element at all, so every written element carries
             ' Enabled="True".
             If thisCondition.Enabled = True Then
@@ -81,7 +81,7 @@ Partial Public Class CPowerRule
                     Dim thisAccount As Outlook.AccountRuleCondition
                     ' The typed condition is read from the matching property of the collection
                     ' rather than from thisCondition, and its own Enabled flag is checked again.
-                    thisAccount = exceptions1.Account
+                    thisAccount = olExceptions.Account
                     If thisAccount.Enabled = True Then
                         strLine = "  <ExceptionAccount Enabled=""True"">"
                         strException = strException & vbCrLf & strLine
@@ -93,7 +93,7 @@ Partial Public Class CPowerRule
                     thisAccount = Nothing
                 ElseIf thisCondition.ConditionType = Outlook.OlRuleConditionType.olConditionAnyCategory Then
                     Dim thisCategory As Outlook.RuleCondition
-                    thisCategory = exceptions1.AnyCategory
+                    thisCategory = olExceptions.AnyCategory
                     If thisCategory.Enabled = True Then
                         strLine = "  <ExceptionAnyCategory Enabled=""True""></ExceptionAnyCategory>"
                         strException = strException & vbCrLf & strLine
@@ -101,7 +101,7 @@ Partial Public Class CPowerRule
                     thisCategory = Nothing
                 ElseIf thisCondition.ConditionType = Outlook.OlRuleConditionType.olConditionBody Then
                     Dim thisBody As Outlook.TextRuleCondition
-                    thisBody = exceptions1.Body
+                    thisBody = olExceptions.Body
                     If thisBody.Enabled = True Then
                         strTextArray = thisBody.Text
                         strLine = "  <ExceptionBodyContains Enabled=""True"">"
@@ -120,7 +120,7 @@ Partial Public Class CPowerRule
                     thisBody = Nothing
                 ElseIf thisCondition.ConditionType = Outlook.OlRuleConditionType.olConditionBodyOrSubject Then
                     Dim thisBodyOrSubject As Outlook.TextRuleCondition
-                    thisBodyOrSubject = exceptions1.BodyOrSubject
+                    thisBodyOrSubject = olExceptions.BodyOrSubject
                     If thisBodyOrSubject.Enabled = True Then
                         strTextArray = thisBodyOrSubject.Text
                         strLine = "  <ExceptionBodyOrSubjectContains Enabled=""True"">"
@@ -135,7 +135,7 @@ Partial Public Class CPowerRule
                     thisBodyOrSubject = Nothing
                 ElseIf thisCondition.ConditionType = Outlook.OlRuleConditionType.olConditionCategory Then
                     Dim thisCategory As Outlook.CategoryRuleCondition
-                    thisCategory = exceptions1.Category
+                    thisCategory = olExceptions.Category
                     If thisCategory.Enabled = True Then
                         strLine = "  <ExceptionCategories Enabled=""True"">"
                         strException = strException & vbCrLf & strLine
@@ -147,7 +147,7 @@ Partial Public Class CPowerRule
                     thisCategory = Nothing
                 ElseIf thisCondition.ConditionType = Outlook.OlRuleConditionType.olConditionCc Then
                     Dim thisCC As Outlook.RuleCondition
-                    thisCC = exceptions1.CC
+                    thisCC = olExceptions.CC
                     If thisCC.Enabled = True Then
                         strLine = "  <ExceptionCC Enabled=""True""></ExceptionCC>"
                         strException = strException & vbCrLf & strLine
@@ -166,7 +166,7 @@ Partial Public Class CPowerRule
                     strException = strException & vbCrLf & strLine
                 ElseIf thisCondition.ConditionType = Microsoft.Office.Interop.Outlook.OlRuleConditionType.olConditionFormName Then
                     Dim thisFormName As Outlook.FormNameRuleCondition
-                    thisFormName = exceptions1.FormName
+                    thisFormName = olExceptions.FormName
                     If thisFormName.Enabled = True Then
                         strLine = "  <ExceptionFormName Enabled=""True"">"
                         strException = strException & vbCrLf & strLine
@@ -178,7 +178,7 @@ Partial Public Class CPowerRule
                     thisFormName = Nothing
                 ElseIf thisCondition.ConditionType = Outlook.OlRuleConditionType.olConditionFrom Then
                     Dim thisFrom As Outlook.ToOrFromRuleCondition
-                    thisFrom = exceptions1.From
+                    thisFrom = olExceptions.From
                     If thisFrom.Enabled = True Then
                         strLine = "  <ExceptionFrom Enabled=""True"">"
                         strException = strException & vbCrLf & strLine
@@ -198,7 +198,7 @@ Partial Public Class CPowerRule
                     thisFrom = Nothing
                 ElseIf thisCondition.ConditionType = Outlook.OlRuleConditionType.olConditionFromAnyRssFeed Then
                     Dim thisFromRSSFeed As Outlook.RuleCondition
-                    thisFromRSSFeed = exceptions1.FromAnyRSSFeed
+                    thisFromRSSFeed = olExceptions.FromAnyRSSFeed
                     If thisFromRSSFeed.Enabled = True Then
                         strLine = "  <ExceptionFromAnyRSSFeed Enabled=""True""></ExceptionFromAnyRSSFeed>"
                         strException = strException & vbCrLf & strLine
@@ -206,7 +206,7 @@ Partial Public Class CPowerRule
                     thisFromRSSFeed = Nothing
                 ElseIf thisCondition.ConditionType = Outlook.OlRuleConditionType.olConditionFromRssFeed Then
                     Dim thisFromRSSFeed As Outlook.FromRssFeedRuleCondition
-                    thisFromRSSFeed = exceptions1.FromRssFeed
+                    thisFromRSSFeed = olExceptions.FromRssFeed
                     If thisFromRSSFeed.Enabled = True Then
                         strLine = "  <ExceptionFromRSSFeed Enabled=""True"">"
                         strException = strException & vbCrLf & strLine
@@ -220,7 +220,7 @@ Partial Public Class CPowerRule
                     thisFromRSSFeed = Nothing
                 ElseIf thisCondition.ConditionType = Outlook.OlRuleConditionType.olConditionHasAttachment Then
                     Dim thisHasAttachment As Outlook.RuleCondition
-                    thisHasAttachment = exceptions1.HasAttachment
+                    thisHasAttachment = olExceptions.HasAttachment
                     If thisHasAttachment.Enabled = True Then
                         strLine = "  <ExceptionHasAttachment Enabled=""True""></ExceptionHasAttachment>"
                         strException = strException & vbCrLf & strLine
@@ -228,7 +228,7 @@ Partial Public Class CPowerRule
                     thisHasAttachment = Nothing    ' Optional
                 ElseIf thisCondition.ConditionType = Outlook.OlRuleConditionType.olConditionImportance Then
                     Dim thisImportance As Outlook.ImportanceRuleCondition
-                    thisImportance = exceptions1.Importance
+                    thisImportance = olExceptions.Importance
                     If thisImportance.Enabled = True Then
                         strLine = "  <ExceptionImportance Enabled=""True"">"
                         strException = strException & vbCrLf & strLine
@@ -251,7 +251,7 @@ Partial Public Class CPowerRule
                     strException = strException & vbCrLf & strLine
                 ElseIf thisCondition.ConditionType = Outlook.OlRuleConditionType.olConditionMeetingInviteOrUpdate Then
                     Dim thisMeetingInvite As Outlook.RuleCondition
-                    thisMeetingInvite = exceptions1.MeetingInviteOrUpdate
+                    thisMeetingInvite = olExceptions.MeetingInviteOrUpdate
                     If thisMeetingInvite.Enabled = True Then
                         strLine = "  <ExceptionMeetingInviteOrUpdate Enabled=""True""></ExceptionMeetingInviteOrUpdate>"
                         strException = strException & vbCrLf & strLine
@@ -259,7 +259,7 @@ Partial Public Class CPowerRule
                     thisMeetingInvite = Nothing
                 ElseIf thisCondition.ConditionType = Microsoft.Office.Interop.Outlook.OlRuleConditionType.olConditionMessageHeader Then
                     Dim thisHeader As Outlook.TextRuleCondition
-                    thisHeader = exceptions1.MessageHeader
+                    thisHeader = olExceptions.MessageHeader
                     If thisHeader.Enabled = True Then
                         strTextArray = thisHeader.Text
                         strLine = "  <ExceptionMessageHeader Enabled=""True"">"
@@ -274,7 +274,7 @@ Partial Public Class CPowerRule
                     thisHeader = Nothing
                 ElseIf thisCondition.ConditionType = Outlook.OlRuleConditionType.olConditionNotTo Then
                     Dim thisNotTo As Outlook.RuleCondition
-                    thisNotTo = exceptions1.NotTo
+                    thisNotTo = olExceptions.NotTo
                     If thisNotTo.Enabled = True Then
                         strLine = "  <ExceptionNotTo Enabled=""True""></ExceptionNotTo>"
                         strException = strException & vbCrLf & strLine
@@ -282,7 +282,7 @@ Partial Public Class CPowerRule
                     thisNotTo = Nothing
                 ElseIf thisCondition.ConditionType = Outlook.OlRuleConditionType.olConditionOnlyToMe Then
                     Dim thisOnlyToMe As Outlook.RuleCondition
-                    thisOnlyToMe = exceptions1.OnlyToMe
+                    thisOnlyToMe = olExceptions.OnlyToMe
                     If thisOnlyToMe.Enabled = True Then
                         strLine = "  <ExceptionOnlyToMe Enabled=""True""></ExceptionOnlyToMe>"
                         strException = strException & vbCrLf & strLine
@@ -301,7 +301,7 @@ Partial Public Class CPowerRule
                     strException = strException & vbCrLf & strLine
                 ElseIf thisCondition.ConditionType = Microsoft.Office.Interop.Outlook.OlRuleConditionType.olConditionRecipientAddress Then
                     Dim thisRecipientAddress As Outlook.AddressRuleCondition
-                    thisRecipientAddress = exceptions1.RecipientAddress
+                    thisRecipientAddress = olExceptions.RecipientAddress
                     If thisRecipientAddress.Enabled = True Then
                         strTextArray = thisRecipientAddress.Address
                         strLine = "  <ExceptionRecipientAddress Enabled=""True"">"
@@ -316,7 +316,7 @@ Partial Public Class CPowerRule
                     thisRecipientAddress = Nothing
                 ElseIf thisCondition.ConditionType = Microsoft.Office.Interop.Outlook.OlRuleConditionType.olConditionSenderAddress Then
                     Dim thisSenderAddress As Outlook.AddressRuleCondition
-                    thisSenderAddress = exceptions1.SenderAddress
+                    thisSenderAddress = olExceptions.SenderAddress
                     If thisSenderAddress.Enabled = True Then
                         strTextArray = thisSenderAddress.Address
                         strLine = "  <ExceptionSenderAddress Enabled=""True"">"
@@ -331,7 +331,7 @@ Partial Public Class CPowerRule
                     thisSenderAddress = Nothing
                 ElseIf thisCondition.ConditionType = Outlook.OlRuleConditionType.olConditionSenderInAddressBook Then
                     Dim thisAddressList As Outlook.SenderInAddressListRuleCondition
-                    thisAddressList = exceptions1.SenderInAddressList
+                    thisAddressList = olExceptions.SenderInAddressList
                     If thisAddressList.Enabled = True Then
                         strLine = "  <ExceptionSenderInAddressBook Enabled=""True"">"
                         strException = strException & vbCrLf & strLine
@@ -349,7 +349,7 @@ Partial Public Class CPowerRule
                     strException = strException & vbCrLf & strLine
                 ElseIf thisCondition.ConditionType = Outlook.OlRuleConditionType.olConditionSentTo Then
                     Dim thisSentTo As Outlook.ToOrFromRuleCondition
-                    thisSentTo = exceptions1.SentTo
+                    thisSentTo = olExceptions.SentTo
                     If thisSentTo.Enabled = True Then
                         strLine = "  <ExceptionSentTo Enabled=""True"">"
                         strException = strException & vbCrLf & strLine
@@ -370,7 +370,7 @@ Partial Public Class CPowerRule
                     strException = strException & vbCrLf & strLine
                 ElseIf thisCondition.ConditionType = Outlook.OlRuleConditionType.olConditionSubject Then
                     Dim thisSubject As Outlook.TextRuleCondition
-                    thisSubject = exceptions1.Subject
+                    thisSubject = olExceptions.Subject
                     If thisSubject.Enabled = True Then
                         strTextArray = thisSubject.Text
                         strLine = "  <ExceptionSubject Enabled=""True"">"
@@ -385,7 +385,7 @@ Partial Public Class CPowerRule
                     thisSubject = Nothing
                 ElseIf thisCondition.ConditionType = Microsoft.Office.Interop.Outlook.OlRuleConditionType.olConditionTo Then
                     Dim thisTo As Outlook.RuleCondition
-                    thisTo = exceptions1.ToMe
+                    thisTo = olExceptions.ToMe
                     If thisTo.Enabled = True Then
                         strLine = "  <ExceptionToMe Enabled=""True""></ExceptionToMe>"
                         strException = strException & vbCrLf & strLine
@@ -393,7 +393,7 @@ Partial Public Class CPowerRule
                     thisTo = Nothing
                 ElseIf thisCondition.ConditionType = Microsoft.Office.Interop.Outlook.OlRuleConditionType.olConditionToOrCc Then
                     Dim thisToOrCC As Outlook.RuleCondition
-                    thisToOrCC = exceptions1.ToOrCc
+                    thisToOrCC = olExceptions.ToOrCc
                     If thisToOrCC.Enabled = True Then
                         strLine = "  <ExceptionToOrCC Enabled=""True""></ExceptionToOrCC>"
                         strException = strException & vbCrLf & strLine
