@@ -336,8 +336,8 @@ Partial Public Class CPowerRule
                         strLine = "  <ExceptionSenderInAddressBook Enabled=""True"">"
                         strException = strException & vbCrLf & strLine
                         ' AddressList holds a single address list, not an array.
-                        Dim addressEntry As Outlook.AddressList = thisAddressList.AddressList
-                        strLine = "    <ExceptionSenderInAddressBookData0><![CDATA[" & XMLEncode(addressEntry.Name) & "]]></ExceptionSenderInAddressBookData0>"
+                        Dim senderAddressList As Outlook.AddressList = thisAddressList.AddressList
+                        strLine = "    <ExceptionSenderInAddressBookData0><![CDATA[" & XMLEncode(senderAddressList.Name) & "]]></ExceptionSenderInAddressBookData0>"
                         strException = strException & vbCrLf & strLine
                         strLine = "  </ExceptionSenderInAddressBook>"
                         strException = strException & vbCrLf & strLine
@@ -440,7 +440,7 @@ Cleanup:
 
         xmlHeader = "<?xml version=""1.0""?>" & vbCrLf
         xmlHeader = xmlHeader & ruleAsXML
-        Dim m_xmlDoc As New XmlDocument()
+        Dim xmlDoc As New XmlDocument()
 
         Dim nodeSet As XmlNodeList
         Dim node As XmlNode
@@ -448,11 +448,11 @@ Cleanup:
 
         ' Malformed XML makes LoadXml throw, and the user sees the parser's message through
         ' ErrorHandler.
-        m_xmlDoc.LoadXml(ruleAsXML)
+        xmlDoc.LoadXml(ruleAsXML)
 
         ' Only the first Rule element is used. With no Rule element, Item(0) gives Nothing and the
         ' next line raises an error, which goes to ErrorHandler.
-        nodeSet = m_xmlDoc.GetElementsByTagName("Rule")
+        nodeSet = xmlDoc.GetElementsByTagName("Rule")
 
         outerNode = nodeSet.Item(0)
 
