@@ -609,7 +609,7 @@ errorHandler:
         Dim currType As String
         Dim currAddress As String
         Dim newRecip As Outlook.Recipient
-        Dim resolvedOK As String
+        Dim oneOffEntryID As String
         Dim currAddressEntry As Outlook.AddressEntry
         Dim currRes As Boolean
         Dim rdoSession As Redemption.RDOSession
@@ -649,8 +649,8 @@ errorHandler:
                         currAddress = currRecip.Address
                         ' This builds a one-off entry ID from the source's name, type and address.
                         ' GetAddressEntryFromID then turns it into an Outlook AddressEntry.
-                        resolvedOK = rdoSession.CreateOneOffEntryID(currName, currType, currAddress)
-                        currAddressEntry = olSession.GetAddressEntryFromID(resolvedOK)
+                        oneOffEntryID = rdoSession.CreateOneOffEntryID(currName, currType, currAddress)
+                        currAddressEntry = olSession.GetAddressEntryFromID(oneOffEntryID)
                         newRecip.AddressEntry = currAddressEntry
                         If newRecip.Resolved = False Then
                             currRes = newRecip.Resolve
