@@ -585,8 +585,8 @@ errorHandler:
         ' jj is the first free index once the array has been resized.
         jj = theOriginalTextList.Length
         kk = theOriginalTextList.Length + theGivenTextList.Length
-        Array.Resize(theOriginalTextList, CInt(kk))
-        For ii = 0 To CInt(theGivenTextList.Length - 1)
+        Array.Resize(theOriginalTextList, kk)
+        For ii = 0 To theGivenTextList.Length - 1
             theOriginalTextList(jj + ii) = theGivenTextList(ii)
         Next
         Exit Sub
