@@ -15,9 +15,9 @@ Partial Public Class CPowerRule
     ''' <returns>True if completed without problems, false if problems.</returns>
     ''' -------------------------------------------------------------------
     Public Function RTFText(ByVal rtfExRuleAsText As RichTextBoxEx) As Boolean
-        ' Any error from here on jumps to L0, shows the reason and returns False. The list may
-        ' then be only partly rebuilt.
-        On Error GoTo L0
+        ' Any error from here on jumps to ErrorHandler, shows the reason and returns False. The
+        ' list may then be only partly rebuilt.
+        On Error GoTo ErrorHandler
         RTFText = False
         Dim strLine As String
         If RuleType = Outlook.OlRuleType.olRuleReceive Then
@@ -52,9 +52,9 @@ Partial Public Class CPowerRule
             execType = CType(m_allowableExceptions(i), Outlook.OlRuleConditionType)
             m_ruleACEList.Add("Exception::" & CStr(CType(execType, Int32)))
         Next
-        ' Return here so the error message at L0 only appears on failure.
+        ' Return here so the error message at ErrorHandler only appears on failure.
         Return True
-L0:
+ErrorHandler:
         YSUtil_MsgBox("Error occurred.  Reason: " & Err.Description,
                MsgBoxResult.Ok, "TimedEmailOrganizer.CPowerRule.RTFText")
         Return RTFText
