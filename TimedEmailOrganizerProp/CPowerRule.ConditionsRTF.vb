@@ -331,12 +331,12 @@ Partial Public Class CPowerRule
                     olRuleCnd = Nothing
                 ElseIf olCnd.ConditionType = Outlook.OlRuleConditionType.olConditionFromRssFeed Then
 
-                    Dim olRuleCnd1 As Outlook.FromRssFeedRuleCondition
-                    olRuleCnd1 = olRuleCnds.FromRssFeed
+                    Dim olRssFeedCnd As Outlook.FromRssFeedRuleCondition
+                    olRssFeedCnd = olRuleCnds.FromRssFeed
                     ' Unlike the other kinds, this uses And, so it is shown only for an enabled
                     ' condition in normal mode and never in all-conditions mode. No link is
                     ' inserted, and the text ends with TypeName of the condition object.
-                    If olRuleCnd1.Enabled = True And allConditionsWanted = False Then
+                    If olRssFeedCnd.Enabled = True And allConditionsWanted = False Then
                         'Add to list of allowable conditions
                         'See which rule type we have.  This condition is only
                         'available in the Receive rule type
@@ -344,13 +344,13 @@ Partial Public Class CPowerRule
 
                             m_allowableConditions.Add(Outlook.OlRuleConditionType.olConditionFromRssFeed)
 
-                            rtfExRuleAsText.SelectedText = "the message is from these RSS feeds: " & TypeName(olRuleCnd1)
+                            rtfExRuleAsText.SelectedText = "the message is from these RSS feeds: " & TypeName(olRssFeedCnd)
 
                             'No more here to select
                             addAnd = True
                         End If
                     End If
-                    olRuleCnd1 = Nothing
+                    olRssFeedCnd = Nothing
                 ElseIf olCnd.ConditionType = Outlook.OlRuleConditionType.olConditionHasAttachment Then
                     ' Has-attachment has no value, so only fixed text is written.
                     olRuleCnd = olRuleCnds.HasAttachment
@@ -583,14 +583,14 @@ Partial Public Class CPowerRule
 
                             ' AddressList is read as Object and is cast to Outlook.AddressList
                             ' only when it is not Nothing.
-                            Dim obj As Object = sialrc.AddressList
+                            Dim olAddressList As Object = sialrc.AddressList
 
-                            If obj Is Nothing Or allConditionsWanted = True Then
+                            If olAddressList Is Nothing Or allConditionsWanted = True Then
                                 rtfExRuleAsText.InsertLink("address list", "Condition::AddressList::" & ct.ToString & "::New")
                             Else
                                 ' The names returned here serve as both the link label and the
                                 ' link value.
-                                Dim txt As String = FetchAddressListNamesFromList(CType(obj, Outlook.AddressList))
+                                Dim txt As String = FetchAddressListNamesFromList(CType(olAddressList, Outlook.AddressList))
 
                                 rtfExRuleAsText.InsertLink(txt, "Condition::AddressList::" & ct.ToString & "::" & txt)
                             End If
