@@ -320,8 +320,8 @@ Partial Public Class CPowerRule
                     Dim olAddressBook As Outlook.SenderInAddressListRuleCondition
                     olAddressBook = colconditions.SenderInAddressList
                     If olAddressBook.Enabled Then
-                        Dim v As Object = olAddressBook.AddressList
-                        strLine = "  <ConditionSenderInAddressBook Enabled=" & Chr(34) & "True" & Chr(34) & "><ConditionSenderInAddressBookData0><![CDATA[" & XMLEncode(CType(v, Outlook.AddressList).Name) & "]]></ConditionSenderInAddressBookData0></ConditionSenderInAddressBook>"
+                        Dim olAddressList As Object = olAddressBook.AddressList
+                        strLine = "  <ConditionSenderInAddressBook Enabled=" & Chr(34) & "True" & Chr(34) & "><ConditionSenderInAddressBookData0><![CDATA[" & XMLEncode(CType(olAddressList, Outlook.AddressList).Name) & "]]></ConditionSenderInAddressBookData0></ConditionSenderInAddressBook>"
                         strTemp &= ControlChars.NewLine & strLine
                     End If
                     olAddressBook = Nothing
