@@ -30,7 +30,7 @@ Partial Public Class CPowerRule
         Dim x As Integer
         Dim theRecips As Recipients
         Dim theRecip As Recipient
-        Dim theTag As String
+        Dim theSmtpAddress As String
         Dim actualValue As String
         Dim anAccount As AccountRuleCondition
         Dim aCategory As RuleCondition
@@ -152,10 +152,10 @@ Partial Public Class CPowerRule
                             End If
                             theRecip = theRecips(x)
                             theList &= theRecip.Name
-                            theTag = GetRecipientSMTPAddress(theRecip)
+                            theSmtpAddress = GetRecipientSMTPAddress(theRecip)
                             ' Each recipient adds one entry, including repeats of the same
                             ' address.
-                            m_contactsList.Add(theTag)
+                            m_contactsList.Add(theSmtpAddress)
                         Next x
                         theExceptionsStr = theExceptionsStr & theAndWord & "sender is " & theList
                     End If
@@ -276,8 +276,8 @@ Partial Public Class CPowerRule
                             End If
                             theRecip = theRecips(x)
                             theList &= theRecip.Name
-                            theTag = GetRecipientSMTPAddress(theRecip)
-                            m_contactsList.Add(theTag)
+                            theSmtpAddress = GetRecipientSMTPAddress(theRecip)
+                            m_contactsList.Add(theSmtpAddress)
                         Next x
                         theExceptionsStr = theExceptionsStr & theAndWord & "sent to recipients (To or CC): " & theList
                     End If
