@@ -11,13 +11,12 @@ Partial Public Class CPowerRule
     '***********************************************************************************************
     Function ActionsAsXML() As String
         ' Any error jumps to TrapError, so a failure partway through discards everything built so
-        ' far and returns XMLText, which is never assigned after its declaration and stays empty.
+        ' far and returns an empty string.
         ' The caller cannot tell an empty result from a failure by the return value alone.
         On Error GoTo TrapError
 
         'This function converts the Actions collection to XML
 
-        Dim XMLText As String = ""
         Dim tmpStr As String = "<Actions>"
         Dim tmpStr2 As String = ""
         Dim tmpNumActions As String
@@ -361,7 +360,7 @@ TrapError:
         ' The message title names this method, so the user can see where the error came from.
         ' Err.Description carries the Outlook or runtime reason.
         YSUtil_MsgBox("Error occurred.  Reason: " & Err.Description, MsgBoxResult.Ok, "TimedEmailOrganizer.CPowerRule.ActionsAsXML")
-        Return XMLText
+        Return ""
     End Function
 
 End Class
