@@ -20,7 +20,6 @@ Partial Public Class CPowerRule
         Dim tmpStr As String = "<Actions>"
         Dim tmpStr2 As String = ""
         Dim tmpNumActions As String
-        Dim tmpValue As String = ""
         Dim x As Integer
         Dim olRecips As Outlook.Recipients
         Dim olRecip As Outlook.Recipient
@@ -39,7 +38,6 @@ Partial Public Class CPowerRule
         Dim olActForward As Outlook.SendRuleAction
         Dim olActForwardAsAttachment As Outlook.SendRuleAction
         Dim olActMarkAsTask As Outlook.MarkAsTaskRuleAction
-        Dim olActMarkRead As Outlook.RuleAction
         Dim olActMoveToFolder As Outlook.MoveOrCopyRuleAction
         Dim olActNewItemAlert As Outlook.NewItemAlertRuleAction
         Dim olActNotifyDelivery As Outlook.RuleAction
@@ -56,7 +54,6 @@ Partial Public Class CPowerRule
 
         ' The count is held as text and converted back to a number by the For statement.
         tmpNumActions = olActions.Count
-        tmpValue = ""
 
         ' Outlook collections are 1-based. When the rule has no actions, the loop does not run and
         ' the result is only the opening and closing Actions tags.

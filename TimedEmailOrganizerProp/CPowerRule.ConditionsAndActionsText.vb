@@ -29,7 +29,6 @@ Partial Public Class CPowerRule
         ' before the failure stay there.
         On Error GoTo Error_Handler
 
-        Dim strRule As String = ""
         Dim strTemp As String = ""
 
         Dim olConditions As Outlook.RuleConditions
@@ -348,7 +347,6 @@ Error_Handler:
         ' contacts already stored before the failure are kept.
         On Error GoTo Error_Handler
 
-        Dim strRule As String = ""
         Dim strTemp As String = ""
 
         ' start with actions for a rule, only

@@ -32,7 +32,6 @@ Partial Public Class CPowerRule
         'This method provides a RTF of this rule as an IF/THEN statement.
 
         Dim ret As Boolean = False
-        Dim tmpAddr As String = ""
 
         'Add any conditions.
         'Loop through conditions, setting the IF part of the rule
@@ -270,7 +269,6 @@ Partial Public Class CPowerRule
                         If m_olRule.RuleType = Outlook.OlRuleType.olRuleReceive Then
                             m_allowableConditions.Add(Outlook.OlRuleConditionType.olConditionFrom)
 
-                            Dim names As String = ""
                             recips = tcr.Recipients
 
 
@@ -618,7 +616,6 @@ Partial Public Class CPowerRule
                     If tcr.Enabled = True Or allConditionsWanted = True Then
                         m_allowableConditions.Add(Outlook.OlRuleConditionType.olConditionSentTo)
 
-                        Dim names As String = ""
                         Dim frmAddrDisp As String = ""
                         Dim frmAddrValue As String = ""
                         recips = tcr.Recipients

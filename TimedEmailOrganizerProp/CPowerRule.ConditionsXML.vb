@@ -33,7 +33,6 @@ Partial Public Class CPowerRule
         Dim colconditions As Outlook.RuleConditions = m_olRule.Conditions
         Dim lngCount As Integer = colconditions.Count
         Dim j As Integer
-        Dim strPrefix As String = ""
         ' RuleConditions is 1-based, so j runs from 1 to Count. The count is read once, before the
         ' loop starts.
         For j = 1 To lngCount

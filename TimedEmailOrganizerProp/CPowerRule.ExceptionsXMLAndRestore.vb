@@ -39,7 +39,6 @@ Partial Public Class CPowerRule
         Dim strException As String = "<Exceptions>"
         Dim strLine As String = ""
         Dim strExceptionCount As String
-        Dim strExceptionType As String
         Dim iPtr As Integer
         Dim jPtr As Integer
         Dim thisCondition As Outlook.RuleCondition
@@ -62,8 +61,6 @@ Partial Public Class CPowerRule
         Dim smtpAddress As String
         Dim recipientName As String
         Dim recipientType As String
-
-        strExceptionType = ""
 
         ' Outlook collections are 1-based.
         For iPtr = 1 To strExceptionCount

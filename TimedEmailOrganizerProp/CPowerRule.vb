@@ -170,7 +170,6 @@ errorHandler:
         ' the reason from the last failing action. On an error, a message box is shown and the
         ' result found so far is returned.
         Dim invalidBool As Boolean
-        Dim invalidWhyString As String
         Dim iAction As Outlook.RuleAction
         Dim iAssignCategory As Outlook.AssignToCategoryRuleAction
         Dim iCc As Outlook.SendRuleAction
@@ -197,7 +196,6 @@ errorHandler:
 
         On Error GoTo errorHandler
         invalidBool = False
-        invalidWhyString = ""
 
         olActions = m_olRule.Actions()
         ' Count is stored as a string and converted back with CInt for the loop bound.
