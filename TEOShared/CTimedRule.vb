@@ -219,7 +219,7 @@ Public Class CTimedRule
             If i > 0 Then
                 FolderList = FolderList & "; "
             End If
-            oneRDOFolder = CType(m_monitoredFolderList.Item(i), CRDOFolder)
+            oneRDOFolder = m_monitoredFolderList.Item(i)
             If fullPathNamesWanted = True Then
                 FolderList = FolderList & oneRDOFolder.FullPathName
             Else
@@ -1862,7 +1862,7 @@ PROC_ERR:
                             Exit Function
                         End If
                     Case DateInterval.Month
-                        myComparisonTime = myCondition.HasNotBeenReceivedWithinTime.AddMonths(Convert.ToInt32(myCondition.HasNotBeenReceivedWithinAge))
+                        myComparisonTime = myCondition.HasNotBeenReceivedWithinTime.AddMonths(myCondition.HasNotBeenReceivedWithinAge)
                         If myCondition.HasNotBeenReceivedWithinTime <= myComparisonTime Then
                             Exit Function
                         End If
@@ -2447,7 +2447,7 @@ PROC_ERR:
         myAnswer = myAnswer & vbTab & "<MonitoredFolders>" & vbNewLine
         oneRDOFolders = Me.m_monitoredFolderList
         For i = 0 To oneRDOFolders.Count() - 1
-            rdoFolder = CType(oneRDOFolders.Item(i), CRDOFolder)
+            rdoFolder = oneRDOFolders.Item(i)
             ' Element names carry the list index, as in <MonitoredFolder0 entryId="..."
             ' storeId="...">, so a reader must look them up by name plus index.
             myAnswer = myAnswer & vbTab & vbTab & "<MonitoredFolder" & i & " entryId=" & Chr(34) & rdoFolder.EntryId & Chr(34) & " storeId=" & Chr(34) & rdoFolder.StoreId & Chr(34) & ">" & XMLEncode(rdoFolder.FullPathName) & "</MonitoredFolder" & i & ">" & vbNewLine
@@ -2545,7 +2545,7 @@ PROC_ERR:
         myAnswer = myAnswer & vbTab & vbTab & "<ActionCopyToFolders>" & vbNewLine
         oneRDOFolders = m_action.CopyToFolders
         For i = 0 To oneRDOFolders.Count() - 1
-            rdoFolder = CType(oneRDOFolders.Item(i), CRDOFolder)
+            rdoFolder = oneRDOFolders.Item(i)
             myAnswer = myAnswer & vbTab & vbTab & vbTab & "<ActionCopyToFolderLocation" & i & " entryId=" & Chr(34) & rdoFolder.EntryId & Chr(34) & " storeId=" & Chr(34) & rdoFolder.StoreId & Chr(34) & ">" & XMLEncode(rdoFolder.FullPathName) & "</ActionCopyToFolderLocation" & i & ">" & vbNewLine
         Next
         myAnswer = myAnswer & vbTab & vbTab & "</ActionCopyToFolders>" & vbNewLine
@@ -2553,7 +2553,7 @@ PROC_ERR:
         myAnswer = myAnswer & vbTab & vbTab & "<ActionMoveToFolders>" & vbNewLine
         oneRDOFolders = m_action.MoveToFolders
         For i = 0 To oneRDOFolders.Count() - 1
-            rdoFolder = CType(oneRDOFolders.Item(i), CRDOFolder)
+            rdoFolder = oneRDOFolders.Item(i)
             myAnswer = myAnswer & vbTab & vbTab & vbTab & "<ActionMoveToFolderLocation" & i & " entryId=" & Chr(34) & rdoFolder.EntryId & Chr(34) & " storeId=" & Chr(34) & rdoFolder.StoreId & Chr(34) & ">" & XMLEncode(rdoFolder.FullPathName) & "</ActionMoveToFolderLocation" & i & ">" & vbNewLine
         Next
         myAnswer = myAnswer & vbTab & vbTab & "</ActionMoveToFolders>" & vbNewLine
@@ -2859,7 +2859,7 @@ PROC_ERR:
                 Else
                     WriteToLog("Execute", "Folder: " & folderName & "; Filter: " & myFilter)
                     WriteToLog("Execute", "Rule '" & m_name & "' found " & myRecordset.RecordCount & " emails in folder " & folderName)
-                    WorkingEmailCount = CInt(myRecordset.RecordCount)
+                    WorkingEmailCount = myRecordset.RecordCount
                     myLineNumber = 26
                     If myRecordset.RecordCount > 0 Then
                         myLineNumber = 28
@@ -3047,7 +3047,7 @@ PROC_ERR:
                 Else
                     WriteToLog("Execute", "Folder: " & folderName & "; Filter: " & myFilter)
                     WriteToLog("Execute", "Rule '" & m_name & "' found " & myRecordset.RecordCount & " emails in folder " & folderName)
-                    Dim WorkingEmailCount As Integer = CInt(myRecordset.RecordCount)
+                    Dim WorkingEmailCount As Integer = myRecordset.RecordCount
                     myLineNumber = 26
                     If myRecordset.RecordCount > 0 Then
                         myLineNumber = 28
