@@ -595,7 +595,7 @@ PROC_ERR:
             End If
             ' A FlagStatus of 0 selects every value other than 1 and 2. MatchFlagStatus instead
             ' requires FlagStatus to equal 0.
-            If myCondition.FlagStatus = 0 Then
+            If myCondition.FlagStatus = CTimedRuleCondition.FlagStatusValue.statusNoFlag Then
                 conditionElement = conditionElement & "FlagStatus <> 1 AND FlagStatus <> 2"
             Else
                 conditionElement = conditionElement & "FlagStatus = " & myCondition.FlagStatus
@@ -1096,11 +1096,11 @@ PROC_ERR:
             lineNumber = 8
             ' The text of the message's own format is searched. For HTML and RTF this includes
             ' markup, so a phrase split by a tag or control word is not found.
-            If myRDOMail.BodyFormat = 1 Then
+            If myRDOMail.BodyFormat = Redemption.rdoBodyFormat.olFormatPlain Then
                 myValue = myRDOMail.Body
-            ElseIf myRDOMail.BodyFormat = 2 Then
+            ElseIf myRDOMail.BodyFormat = Redemption.rdoBodyFormat.olFormatHTML Then
                 myValue = myRDOMail.HTMLBody
-            ElseIf myRDOMail.BodyFormat = 3 Then
+            ElseIf myRDOMail.BodyFormat = Redemption.rdoBodyFormat.olFormatRichText Then
                 myValue = myRDOMail.RTFBody
             Else
                 myValue = myRDOMail.Body
@@ -1254,10 +1254,10 @@ PROC_ERR:
                     If myCondition.EmailToOrCCType = 0 Then
                         myAnswer = True
                         Exit For
-                    ElseIf myCondition.EmailToOrCCType = 1 AndAlso oneRecipient.Type = 1 Then
+                    ElseIf myCondition.EmailToOrCCType = 1 AndAlso oneRecipient.Type = Redemption.rdoMailRecipientType.olTo Then
                         myAnswer = True
                         Exit For
-                    ElseIf myCondition.EmailToOrCCType = 2 AndAlso oneRecipient.Type = 2 Then
+                    ElseIf myCondition.EmailToOrCCType = 2 AndAlso oneRecipient.Type = Redemption.rdoMailRecipientType.olCC Then
                         myAnswer = True
                         Exit For
                     End If
@@ -1268,10 +1268,10 @@ PROC_ERR:
                     If myCondition.EmailToOrCCType = 0 Then
                         myAnswer = True
                         Exit For
-                    ElseIf myCondition.EmailToOrCCType = 1 AndAlso oneRecipient.Type = 1 Then
+                    ElseIf myCondition.EmailToOrCCType = 1 AndAlso oneRecipient.Type = Redemption.rdoMailRecipientType.olTo Then
                         myAnswer = True
                         Exit For
-                    ElseIf myCondition.EmailToOrCCType = 2 AndAlso oneRecipient.Type = 2 Then
+                    ElseIf myCondition.EmailToOrCCType = 2 AndAlso oneRecipient.Type = Redemption.rdoMailRecipientType.olCC Then
                         myAnswer = True
                         Exit For
                     End If
