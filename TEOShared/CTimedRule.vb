@@ -2774,7 +2774,7 @@ PROC_ERR:
         Dim myRDOMail As Redemption.RDOMail
         Dim foundOne As Boolean
         Dim WorkingEmailCount As Integer
-        Dim Id As Integer
+        Dim emailIndex As Integer
         Dim startTime As DateTime
         Dim myAction As CTimedRuleAction
         Dim myLineNumber As Integer
@@ -2834,7 +2834,7 @@ PROC_ERR:
                     End If
 
                     ' Outside a fixed date range, the folder prompt is shown for only one message
-                    ' per folder; see the check at Id = 2 below.
+                    ' per folder; see the check at emailIndex = 2 below.
                     If m_action.PromptForFolderWanted = True Then
                         m_action.RunOnePromptForFolder = True
                     End If
@@ -2866,10 +2866,10 @@ PROC_ERR:
                         ' The query is sorted oldest first and walked from the end with
                         ' MovePrevious, so the newest message is handled first.
                         myRecordset.MoveLast()
-                        For Id = 1 To myRecordset.RecordCount
+                        For emailIndex = 1 To myRecordset.RecordCount
                             ' The single-prompt mode handles only the newest message, then clears
                             ' the flag.
-                            If Id = 2 AndAlso m_action.RunOnePromptForFolder Then
+                            If emailIndex = 2 AndAlso m_action.RunOnePromptForFolder Then
                                 m_action.RunOnePromptForFolder = False
                                 Exit For
                             End If
@@ -2913,7 +2913,7 @@ PROC_ERR:
                             End If
 
                             myLineNumber = 46
-                            RaiseEvent WorkingEmailUpdate(Id, WorkingEmailCount)
+                            RaiseEvent WorkingEmailUpdate(emailIndex, WorkingEmailCount)
 
                             If foundOne Then
                                 myLineNumber = 48
@@ -2987,7 +2987,7 @@ PROC_ERR:
         Dim myEntryId As String
         Dim myRDOMail As Redemption.RDOMail
         Dim foundOne As Boolean
-        Dim Id As Integer
+        Dim emailIndex As Integer
         Dim myAction As CTimedRuleAction
         Dim myLineNumber As Integer
         Dim folderName As String
@@ -3052,7 +3052,7 @@ PROC_ERR:
                     If myRecordset.RecordCount > 0 Then
                         myLineNumber = 28
                         myRecordset.MoveLast()
-                        For Id = 1 To myRecordset.RecordCount
+                        For emailIndex = 1 To myRecordset.RecordCount
                             myLineNumber = 30
                             WriteToLog("Execute", "In folder " & folderName & ", considering email with:")
                             myLineNumber = 32
