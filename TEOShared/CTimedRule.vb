@@ -655,7 +655,7 @@ PROC_ERR:
     ''' gives: Subject LIKE '%big deal%' AND Subject LIKE '%budget%'. '(a or b) c' gives: (Subject
     ''' LIKE '%a%' OR Subject LIKE '%b%') AND Subject LIKE '%c%'.
     ''' </summary>
-    Private Function PrepareSQLMatch(ByVal rawCondition As String, ByVal conditionElement As String) As String
+    Private Function PrepareSQLMatch(ByVal rawCondition As String, ByVal columnName As String) As String
         Dim sqlNormalSeparators() As String = {" "}
         Dim myCondition As String
         Dim myArray() As String
@@ -690,7 +690,7 @@ PROC_ERR:
                     foundQuote = True
                 End If
                 If foundQuote Then
-                    oneElement = conditionElement & " LIKE " & oneElement.Replace("""", "'%")
+                    oneElement = columnName & " LIKE " & oneElement.Replace("""", "'%")
                 Else
                     oneElement = " " & oneElement.Replace("""", "%'")
                 End If
@@ -720,12 +720,12 @@ PROC_ERR:
                 ' the search text.
                 If oneElement.Contains("(") Then
                     oneElement = oneElement.Replace("(", "")
-                    myCondition = myCondition & "(" & conditionElement & " LIKE '%" & oneElement & "%'"
+                    myCondition = myCondition & "(" & columnName & " LIKE '%" & oneElement & "%'"
                 ElseIf oneElement.Contains(")") Then
                     oneElement = oneElement.Replace(")", "")
-                    myCondition = myCondition & conditionElement & " LIKE '%" & oneElement & "%')"
+                    myCondition = myCondition & columnName & " LIKE '%" & oneElement & "%')"
                 Else
-                    myCondition = myCondition & conditionElement & " LIKE '%" & oneElement & "%'"
+                    myCondition = myCondition & columnName & " LIKE '%" & oneElement & "%'"
                 End If
                 myPrevElement = oneElement
             End If
@@ -744,7 +744,7 @@ PROC_ERR:
 PROC_ERR:
         YSUtil_MsgBox("Error occurred.  Reason: " & Err.Description, MsgBoxResult.Ok, _
             "TimedEmailOrganizer.PrepareSQLMatch")
-        YSUtil_MsgBox("More Information: ConditionElement: " & conditionElement & "; condition: " & rawCondition, _
+        YSUtil_MsgBox("More Information: ConditionElement: " & columnName & "; condition: " & rawCondition, _
                 MsgBoxResult.Ok, "TimedEmailOrganizer.PrepareSQLMatch")
 
     End Function
