@@ -1910,7 +1910,7 @@ PROC_ERR:
         Dim sqlNormalSeparators() As String = {" "}
         Dim i As Integer
         Dim hitCount As Integer
-        Dim quoteCount As Integer
+        Dim openParenCount As Integer
         Dim srchString As String
         Dim fixString As String
 
@@ -2002,11 +2002,11 @@ PROC_ERR:
                 If oneElement.Contains("("c) Then
                     ' Counts the '(' characters in the token by comparing its length before and
                     ' after they are removed, then emits that many '('. "((a" adds two.
-                    quoteCount = oneElement.Length
+                    openParenCount = oneElement.Length
                     oneElement = oneElement.Replace("(", "")
                     hitCount = oneElement.Length
-                    quoteCount = quoteCount - hitCount
-                    For hitCount = 1 To quoteCount
+                    openParenCount = openParenCount - hitCount
+                    For hitCount = 1 To openParenCount
                         Expression = Expression & "("
                     Next
                 End If
