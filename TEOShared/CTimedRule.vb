@@ -1418,7 +1418,7 @@ PROC_ERR:
         Dim myAnswer As Boolean
         Dim i As Integer
         Dim attachmentCount As Integer
-        Dim myPropertyCount As Integer
+        Dim wantedAttachmentCount As Integer
         Dim oneAttachments As Redemption.RDOAttachments
 
         On Error GoTo PROC_ERR
@@ -1430,7 +1430,7 @@ PROC_ERR:
         myAnswer = False
 
         oneAttachments = myRDOMail.Attachments
-        myPropertyCount = myCondition.HasAttachmentsCount
+        wantedAttachmentCount = myCondition.HasAttachmentsCount
         For i = 1 To oneAttachments.Count
             If oneAttachments.Item(i).Hidden = False Then
                 attachmentCount = attachmentCount + 1
@@ -1439,15 +1439,15 @@ PROC_ERR:
 
         Select Case myCondition.HasAttachments
             Case 0
-                If attachmentCount >= myPropertyCount Then
+                If attachmentCount >= wantedAttachmentCount Then
                     myAnswer = True
                 End If
             Case 1
-                If attachmentCount <= myPropertyCount Then
+                If attachmentCount <= wantedAttachmentCount Then
                     myAnswer = True
                 End If
             Case 2
-                If attachmentCount = myPropertyCount Then
+                If attachmentCount = wantedAttachmentCount Then
                     myAnswer = True
                 End If
         End Select
