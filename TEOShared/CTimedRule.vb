@@ -2236,7 +2236,7 @@ PROC_ERR:
         Dim myAnswer As Boolean
         Dim actionSuccess As Boolean
         Dim somethingPerformed As Boolean
-        Dim myRDOnotificationFrm As frmNotification
+        Dim myNotificationForm As frmNotification
         Dim tempNotificationBody As String
         Dim lineNumber As Integer
 
@@ -2268,21 +2268,21 @@ PROC_ERR:
             ' (no dialog), 2 means a remembered Cancel (skip). Execute resets it to 0 at the start
             ' of each run.
             If m_RepeatActionForRule = 0 Then
-                myRDOnotificationFrm = New frmNotification
+                myNotificationForm = New frmNotification
                 tempNotificationBody = m_action.ReplaceKeywords(myRDOEmail, m_action.NotificationBody, TargetTime)
-                myRDOnotificationFrm.RTFMessage = tempNotificationBody
-                myRDOnotificationFrm.Title = m_action.NotificationTitle
-                myRDOnotificationFrm.TopMost = True
-                myRDOnotificationFrm.ShowDialog()
+                myNotificationForm.RTFMessage = tempNotificationBody
+                myNotificationForm.Title = m_action.NotificationTitle
+                myNotificationForm.TopMost = True
+                myNotificationForm.ShowDialog()
                 ' Cancel skips every action for this message. With the repeat option ticked, it
                 ' also skips the rest of this run.
-                If myRDOnotificationFrm.DialogResult = System.Windows.Forms.DialogResult.Cancel Then
-                    If myRDOnotificationFrm.RepeatActionForRule Then
+                If myNotificationForm.DialogResult = System.Windows.Forms.DialogResult.Cancel Then
+                    If myNotificationForm.RepeatActionForRule Then
                         m_RepeatActionForRule = 2
                     End If
                     Return False
                 Else
-                    If myRDOnotificationFrm.RepeatActionForRule Then
+                    If myNotificationForm.RepeatActionForRule Then
                         m_RepeatActionForRule = 1
                     End If
                 End If
