@@ -1123,7 +1123,7 @@ PROC_ERR:
 
     ''' <summary>
     ''' Tries each rule address in order, against SenderName (A), SenderEmailAddress (B, D) and the
-    ''' sender's SMTP address (C, E), and stops at the first YSUtil_CompareFilter hit.
+    ''' sender's SMTP address (C, E), and stops at the first Match hit.
     ''' </summary>
     Private Function MatchFrom(ByVal myCondition As CTimedRuleCondition, ByVal myRDOMail As Redemption.RDOMail) As Boolean
         Dim myAnswer As Boolean
@@ -1148,7 +1148,7 @@ PROC_ERR:
             '   SenderName
             myValue = myRDOMail.SenderName()
             WriteToLog("MatchFrom", "A) Now examining " & myValue & " vs " & theCriteria)
-            If YSUtil_CompareFilter(myValue, theCriteria) Then
+            If Match(myValue, theCriteria) Then
                 myAnswer = True
                 Exit For
             End If
@@ -1159,7 +1159,7 @@ PROC_ERR:
             ' When CompareFilter fails, myAnswer keeps this Match result. After the loop, the
             ' function returns the Match result of the last step that ran.
             myAnswer = Match(myValue, theCriteria)
-            If YSUtil_CompareFilter(myValue, theCriteria) Then
+            If Match(myValue, theCriteria) Then
                 myAnswer = True
                 Exit For
             End If
@@ -1168,7 +1168,7 @@ PROC_ERR:
                 myValue = myRDOMail.Sender.SMTPAddress()
                 WriteToLog("MatchFrom", "C) Now examining " & myValue & " vs " & theCriteria)
                 myAnswer = Match(myValue, theCriteria)
-                If YSUtil_CompareFilter(myValue, theCriteria) Then
+                If Match(myValue, theCriteria) Then
                     myAnswer = True
                     Exit For
                 End If
@@ -1181,7 +1181,7 @@ PROC_ERR:
                 myValue = myRDOMail.SenderEmailAddress()
                 WriteToLog("MatchFrom", "D) Now examining " & myValue & " vs " & theCriteria)
                 myAnswer = Match(myValue, theCriteria)
-                If YSUtil_CompareFilter(myValue, theCriteria) Then
+                If Match(myValue, theCriteria) Then
                     myAnswer = True
                     Exit For
                 End If
@@ -1189,7 +1189,7 @@ PROC_ERR:
                     myValue = myRDOMail.Sender.SMTPAddress()
                     WriteToLog("MatchFrom", "E) Now examining " & myValue & " vs " & theCriteria)
                     myAnswer = Match(myValue, theCriteria)
-                    If YSUtil_CompareFilter(myValue, theCriteria) Then
+                    If Match(myValue, theCriteria) Then
                         myAnswer = True
                         Exit For
                     End If
@@ -1250,7 +1250,7 @@ PROC_ERR:
                 oneRecipient = oneRecipients.Item(j)
                 myValue = oneRecipient.Name
                 WriteToLog("MatchToOrCC", "Email Recipient: " & myValue & "; ; Type: " & oneRecipient.Type)
-                If YSUtil_CompareFilter(myValue, theCriteria) Then
+                If Match(myValue, theCriteria) Then
                     If myCondition.EmailToOrCCType = 0 Then
                         myAnswer = True
                         Exit For
@@ -1264,7 +1264,7 @@ PROC_ERR:
                 End If
                 myValue = Me.GetRecipientSMTPAddress(oneRecipient)
                 WriteToLog("MatchToOrCC", "Email Address: " & myValue & "; Rule Address: " & theEmailAddress)
-                If YSUtil_CompareFilter(myValue, theEmailAddress) Then
+                If Match(myValue, theEmailAddress) Then
                     If myCondition.EmailToOrCCType = 0 Then
                         myAnswer = True
                         Exit For
@@ -1330,7 +1330,7 @@ PROC_ERR:
             If theEmailAddress = "" Then theEmailAddress = theCriteria
             '   SentOnBehalfOfName
             myValue = myRDOMail.SentOnBehalfOfName()
-            If YSUtil_CompareFilter(myValue, theCriteria) Then
+            If Match(myValue, theCriteria) Then
                 myAnswer = True
                 Exit For
             End If
@@ -1338,7 +1338,7 @@ PROC_ERR:
             If theEmailAddress <> "" Then
                 '   SentOnBehalfOfEmailAddress
                 myValue = myRDOMail.SentOnBehalfOfEmailAddress
-                If YSUtil_CompareFilter(myValue, theEmailAddress) Then
+                If Match(myValue, theEmailAddress) Then
                     myAnswer = True
                     Exit For
                 End If
@@ -1895,11 +1895,6 @@ PROC_ERR:
     ''' needs both words somewhere in the text. "a or b" becomes ^((?=.*?a)|(?=.*?b)). "not spam"
     ''' becomes ^((?!.*?spam)). An empty findIn returns False before any regex is built.
     ''' </summary>
-    ' The keyword filter the sender and recipient conditions call is this class's Match.
-    Private Function YSUtil_CompareFilter(ByVal value As String, ByVal criteria As String) As Boolean
-        Return Match(value, criteria)
-    End Function
-
     Private Function Match(ByVal findIn As String, ByVal pattern As String) As Boolean
         Dim Expression As String        '   Used to build regular expression
         Dim myArray() As String
