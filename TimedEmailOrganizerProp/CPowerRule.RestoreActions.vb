@@ -42,7 +42,7 @@ Partial Public Class CPowerRule
         ' one-off entry IDs it builds can be opened by nmSession below.
         sessionR.MAPIOBJECT = nmSession.MAPIOBJECT
 
-        Dim boolooBoo As Boolean
+        Dim isResolved As Boolean
 
         ' Starts True and is cleared only by unsupported action types or by values that cannot be
         ' applied on this machine.
@@ -130,9 +130,9 @@ Partial Public Class CPowerRule
                     ' then by a one-off entry built from name, type and SMTP address.
                     rec = olRule.Actions.CC.Recipients.Add(dispName)
 
-                    boolooBoo = rec.Resolve
+                    isResolved = rec.Resolve
 
-                    If Not boolooBoo Then
+                    If Not isResolved Then
                         If entID <> "" Then
                             ' A stale entry ID raises an error here. It is suppressed so
                             ' holdAddress stays Nothing and the warning and one-off fallback run
@@ -149,19 +149,19 @@ Partial Public Class CPowerRule
                                            " with address " & smtpAddress)
                             End If
                             If Not rec.Resolved Then
-                                boolooBoo = rec.Resolve
+                                isResolved = rec.Resolve
                             Else
-                                boolooBoo = True
+                                isResolved = True
                             End If
                             holdAddress = Nothing
                         End If
                     End If
-                    If Not boolooBoo Then
+                    If Not isResolved Then
                         ' A one-off entry ID carries the name, type and address itself, so it
                         ' needs no address book match.
                         addr = sessionR.CreateOneOffEntryID(dispName, recAdd, smtpAddress)
                         holdAddress = nmSession.GetAddressEntryFromID(addr)
-                        boolooBoo = nmSession.CompareEntryIDs(rec.AddressEntry.ID,
+                        isResolved = nmSession.CompareEntryIDs(rec.AddressEntry.ID,
                                                               holdAddress.ID)
                         rec.AddressEntry = holdAddress
                     End If
@@ -169,14 +169,14 @@ Partial Public Class CPowerRule
                     rec.Type = 2
                     ' This final check only logs a mismatch. The recipient stays in the list
                     ' either way and allActionsRestored is not changed.
-                    boolooBoo = False
+                    isResolved = False
                     If Not rec Is Nothing Then
                         If Not rec.Resolved Then
-                            boolooBoo = rec.Resolve
+                            isResolved = rec.Resolve
                         Else
-                            boolooBoo = True
+                            isResolved = True
                         End If
-                        If boolooBoo Then
+                        If isResolved Then
                             Dim emailAddr As String = ""
                             Dim exchangeUser As String = ""
                             Dim exchangeOU As String = ""
@@ -187,7 +187,7 @@ Partial Public Class CPowerRule
                             If Not emailAddr = smtpAddress Then
                                 WriteToLog("RestoreConditionsFromNode",
                                    "Warning: SMTP recipient mismatch on '" & emailAddr & "' and '" & smtpAddress & "'")
-                                boolooBoo = False
+                                isResolved = False
                             End If
                         End If
                     End If
@@ -280,9 +280,9 @@ Partial Public Class CPowerRule
 
                     rec = olRule.Actions.Forward.Recipients.Add(dispName)
 
-                    boolooBoo = rec.Resolve
+                    isResolved = rec.Resolve
 
-                    If Not boolooBoo Then
+                    If Not isResolved Then
                         If entID <> "" Then
                             On Error Resume Next
                             holdAddress = nmSession.GetAddressEntryFromID(entID)
@@ -296,30 +296,30 @@ Partial Public Class CPowerRule
                                            " with address " & smtpAddress)
                             End If
                             If Not rec.Resolved Then
-                                boolooBoo = rec.Resolve
+                                isResolved = rec.Resolve
                             Else
-                                boolooBoo = True
+                                isResolved = True
                             End If
                             holdAddress = Nothing
                         End If
                     End If
-                    If Not boolooBoo Then
+                    If Not isResolved Then
                         addr = sessionR.CreateOneOffEntryID(dispName, recAdd, smtpAddress)
                         holdAddress = nmSession.GetAddressEntryFromID(addr)
-                        boolooBoo = nmSession.CompareEntryIDs(rec.AddressEntry.ID,
+                        isResolved = nmSession.CompareEntryIDs(rec.AddressEntry.ID,
                                                               holdAddress.ID)
                         rec.AddressEntry = holdAddress
                     End If
                     ' 1 is olTo in OlMailRecipientType.
                     rec.Type = 1
-                    boolooBoo = False
+                    isResolved = False
                     If Not rec Is Nothing Then
                         If Not rec.Resolved Then
-                            boolooBoo = rec.Resolve
+                            isResolved = rec.Resolve
                         Else
-                            boolooBoo = True
+                            isResolved = True
                         End If
-                        If boolooBoo Then
+                        If isResolved Then
                             Dim emailAddr As String = ""
                             Dim exchangeUser As String = ""
                             Dim exchangeOU As String = ""
@@ -328,7 +328,7 @@ Partial Public Class CPowerRule
                             If Not emailAddr = smtpAddress Then
                                 WriteToLog("RestoreConditionsFromNode",
                                    "Warning: SMTP recipient mismatch on '" & emailAddr & "' and '" & smtpAddress & "'")
-                                boolooBoo = False
+                                isResolved = False
                             End If
                         End If
                     End If
@@ -369,9 +369,9 @@ Partial Public Class CPowerRule
 
                     rec = olRule.Actions.ForwardAsAttachment.Recipients.Add(dispName)
 
-                    boolooBoo = rec.Resolve
+                    isResolved = rec.Resolve
 
-                    If Not boolooBoo Then
+                    If Not isResolved Then
                         If entID <> "" Then
                             On Error Resume Next
                             holdAddress = nmSession.GetAddressEntryFromID(entID)
@@ -385,29 +385,29 @@ Partial Public Class CPowerRule
                                            " with address " & smtpAddress)
                             End If
                             If Not rec.Resolved Then
-                                boolooBoo = rec.Resolve
+                                isResolved = rec.Resolve
                             Else
-                                boolooBoo = True
+                                isResolved = True
                             End If
                             holdAddress = Nothing
                         End If
                     End If
-                    If Not boolooBoo Then
+                    If Not isResolved Then
                         addr = sessionR.CreateOneOffEntryID(dispName, recAdd, smtpAddress)
                         holdAddress = nmSession.GetAddressEntryFromID(addr)
-                        boolooBoo = nmSession.CompareEntryIDs(rec.AddressEntry.ID,
+                        isResolved = nmSession.CompareEntryIDs(rec.AddressEntry.ID,
                                                               holdAddress.ID)
                         rec.AddressEntry = holdAddress
                     End If
                     rec.Type = 1
-                    boolooBoo = False
+                    isResolved = False
                     If Not rec Is Nothing Then
                         If Not rec.Resolved Then
-                            boolooBoo = rec.Resolve
+                            isResolved = rec.Resolve
                         Else
-                            boolooBoo = True
+                            isResolved = True
                         End If
-                        If boolooBoo Then
+                        If isResolved Then
                             Dim emailAddr As String = ""
                             Dim exchangeUser As String = ""
                             Dim exchangeOU As String = ""
@@ -416,7 +416,7 @@ Partial Public Class CPowerRule
                             If Not emailAddr = smtpAddress Then
                                 WriteToLog("RestoreConditionsFromNode",
                                    "Warning: SMTP recipient mismatch on '" & emailAddr & "' and '" & smtpAddress & "'")
-                                boolooBoo = False
+                                isResolved = False
                             End If
                         End If
                     End If
@@ -535,9 +535,9 @@ Partial Public Class CPowerRule
 
                     rec = olRule.Actions.Redirect.Recipients.Add(dispName)
 
-                    boolooBoo = rec.Resolve
+                    isResolved = rec.Resolve
 
-                    If Not boolooBoo Then
+                    If Not isResolved Then
                         If entID <> "" Then
                             On Error Resume Next
                             holdAddress = nmSession.GetAddressEntryFromID(entID)
@@ -551,29 +551,29 @@ Partial Public Class CPowerRule
                                            " with address " & smtpAddress)
                             End If
                             If Not rec.Resolved Then
-                                boolooBoo = rec.Resolve
+                                isResolved = rec.Resolve
                             Else
-                                boolooBoo = True
+                                isResolved = True
                             End If
                             holdAddress = Nothing
                         End If
                     End If
-                    If Not boolooBoo Then
+                    If Not isResolved Then
                         addr = sessionR.CreateOneOffEntryID(dispName, recAdd, smtpAddress)
                         holdAddress = nmSession.GetAddressEntryFromID(addr)
-                        boolooBoo = nmSession.CompareEntryIDs(rec.AddressEntry.ID,
+                        isResolved = nmSession.CompareEntryIDs(rec.AddressEntry.ID,
                                                               holdAddress.ID)
                         rec.AddressEntry = holdAddress
                     End If
                     rec.Type = 1
-                    boolooBoo = False
+                    isResolved = False
                     If Not rec Is Nothing Then
                         If Not rec.Resolved Then
-                            boolooBoo = rec.Resolve
+                            isResolved = rec.Resolve
                         Else
-                            boolooBoo = True
+                            isResolved = True
                         End If
-                        If boolooBoo Then
+                        If isResolved Then
                             Dim emailAddr As String = ""
                             Dim exchangeUser As String = ""
                             Dim exchangeOU As String = ""
@@ -582,7 +582,7 @@ Partial Public Class CPowerRule
                             If Not emailAddr = smtpAddress Then
                                 WriteToLog("RestoreConditionsFromNode",
                                    "Warning: SMTP recipient mismatch on '" & emailAddr & "' and '" & smtpAddress & "'")
-                                boolooBoo = False
+                                isResolved = False
                             End If
                         End If
                     End If
