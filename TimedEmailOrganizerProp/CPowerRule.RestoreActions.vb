@@ -165,8 +165,7 @@ Partial Public Class CPowerRule
                                                               holdAddress.ID)
                         rec.AddressEntry = holdAddress
                     End If
-                    ' 2 is olCC in OlMailRecipientType.
-                    rec.Type = 2
+                    rec.Type = Outlook.OlMailRecipientType.olCC
                     ' This final check only logs a mismatch. The recipient stays in the list
                     ' either way and allActionsRestored is not changed.
                     isResolved = False
@@ -310,8 +309,7 @@ Partial Public Class CPowerRule
                                                               holdAddress.ID)
                         rec.AddressEntry = holdAddress
                     End If
-                    ' 1 is olTo in OlMailRecipientType.
-                    rec.Type = 1
+                    rec.Type = Outlook.OlMailRecipientType.olTo
                     isResolved = False
                     If Not rec Is Nothing Then
                         If Not rec.Resolved Then
@@ -399,7 +397,7 @@ Partial Public Class CPowerRule
                                                               holdAddress.ID)
                         rec.AddressEntry = holdAddress
                     End If
-                    rec.Type = 1
+                    rec.Type = Outlook.OlMailRecipientType.olTo
                     isResolved = False
                     If Not rec Is Nothing Then
                         If Not rec.Resolved Then
@@ -565,7 +563,7 @@ Partial Public Class CPowerRule
                                                               holdAddress.ID)
                         rec.AddressEntry = holdAddress
                     End If
-                    rec.Type = 1
+                    rec.Type = Outlook.OlMailRecipientType.olTo
                     isResolved = False
                     If Not rec Is Nothing Then
                         If Not rec.Resolved Then
