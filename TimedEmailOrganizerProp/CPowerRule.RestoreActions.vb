@@ -100,12 +100,11 @@ Partial Public Class CPowerRule
 
                 currCount = recips.Count
 
-                Dim min As Integer = currCount
                 Dim k As Integer
                 ' Removal runs from the end because the collection is 1-based and shifts down on
                 ' removal. With 3 entries it removes 3, 2, 1, while a forward pass would skip
                 ' entries.
-                For k = min To 1 Step -1
+                For k = currCount To 1 Step -1
                     recips.Remove(k)
                 Next
 
@@ -257,9 +256,8 @@ Partial Public Class CPowerRule
 
                 currCount = recips.Count
 
-                Dim min As Integer = currCount
                 Dim k As Integer
-                For k = min To 1 Step -1
+                For k = currCount To 1 Step -1
                     recips.Remove(k)
                 Next
 
@@ -345,9 +343,8 @@ Partial Public Class CPowerRule
 
                 currCount = recips.Count
 
-                Dim min As Integer = currCount
                 Dim k As Integer
-                For k = min To 1 Step -1
+                For k = currCount To 1 Step -1
                     recips.Remove(k)
                 Next
 
@@ -511,9 +508,8 @@ Partial Public Class CPowerRule
 
                 currCount = recips.Count
 
-                Dim min As Integer = currCount
                 Dim k As Integer
-                For k = min To 1 Step -1
+                For k = currCount To 1 Step -1
                     recips.Remove(k)
                 Next
 
