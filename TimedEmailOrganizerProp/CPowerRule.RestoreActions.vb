@@ -176,10 +176,10 @@ Partial Public Class CPowerRule
                         End If
                         If isResolved Then
                             Dim emailAddr As String = ""
-                            Dim exchangeUser As String = ""
-                            Dim exchangeOU As String = ""
-                            Dim exchangeOrgName As String = ""
-                            GetRecipientInformation(rec, emailAddr, exchangeUser, exchangeOU, exchangeOrgName)
+                            Dim fullName As String = ""
+                            Dim recipType As String = ""
+                            Dim addrEntryID As String = ""
+                            GetRecipientInformation(rec, emailAddr, fullName, recipType, addrEntryID)
                             ' Under Option Compare Text this is case-insensitive, so addresses
                             ' that differ only in case give no warning.
                             If Not emailAddr = smtpAddress Then
@@ -317,10 +317,10 @@ Partial Public Class CPowerRule
                         End If
                         If isResolved Then
                             Dim emailAddr As String = ""
-                            Dim exchangeUser As String = ""
-                            Dim exchangeOU As String = ""
-                            Dim exchangeOrgName As String = ""
-                            GetRecipientInformation(rec, emailAddr, exchangeUser, exchangeOU, exchangeOrgName)
+                            Dim fullName As String = ""
+                            Dim recipType As String = ""
+                            Dim addrEntryID As String = ""
+                            GetRecipientInformation(rec, emailAddr, fullName, recipType, addrEntryID)
                             If Not emailAddr = smtpAddress Then
                                 WriteToLog("RestoreConditionsFromNode",
                                    "Warning: SMTP recipient mismatch on '" & emailAddr & "' and '" & smtpAddress & "'")
@@ -404,10 +404,10 @@ Partial Public Class CPowerRule
                         End If
                         If isResolved Then
                             Dim emailAddr As String = ""
-                            Dim exchangeUser As String = ""
-                            Dim exchangeOU As String = ""
-                            Dim exchangeOrgName As String = ""
-                            GetRecipientInformation(rec, emailAddr, exchangeUser, exchangeOU, exchangeOrgName)
+                            Dim fullName As String = ""
+                            Dim recipType As String = ""
+                            Dim addrEntryID As String = ""
+                            GetRecipientInformation(rec, emailAddr, fullName, recipType, addrEntryID)
                             If Not emailAddr = smtpAddress Then
                                 WriteToLog("RestoreConditionsFromNode",
                                    "Warning: SMTP recipient mismatch on '" & emailAddr & "' and '" & smtpAddress & "'")
@@ -569,10 +569,10 @@ Partial Public Class CPowerRule
                         End If
                         If isResolved Then
                             Dim emailAddr As String = ""
-                            Dim exchangeUser As String = ""
-                            Dim exchangeOU As String = ""
-                            Dim exchangeOrgName As String = ""
-                            GetRecipientInformation(rec, emailAddr, exchangeUser, exchangeOU, exchangeOrgName)
+                            Dim fullName As String = ""
+                            Dim recipType As String = ""
+                            Dim addrEntryID As String = ""
+                            GetRecipientInformation(rec, emailAddr, fullName, recipType, addrEntryID)
                             If Not emailAddr = smtpAddress Then
                                 WriteToLog("RestoreConditionsFromNode",
                                    "Warning: SMTP recipient mismatch on '" & emailAddr & "' and '" & smtpAddress & "'")
