@@ -43,9 +43,9 @@ On Error GoTo ErrorHandler
         Dim k As Integer
         Dim itemCount As Integer
         Dim lCount As Integer
-        Dim address As String
-        Dim addressType As String
         Dim recipName As String
+        Dim addressType As String
+        Dim smtpAddress As String
         Dim entryIDString As String
         Dim recipient As Outlook.Recipient
         Dim emailStrForRecip As String
@@ -183,11 +183,11 @@ On Error GoTo ErrorHandler
                 addressNodes = clause.ChildNodes
                 For k = 0 To addressNodes.Count - 1
                     addNode = addressNodes(k)
-                    address = XMLDecode(addNode.InnerText)
-                    ' Attributes are read by position: 0 is the name, 1 is the address type, and 2
-                    ' is an optional entry ID. An address node with fewer than two attributes
+                    recipName = XMLDecode(addNode.InnerText)
+                    ' Attributes are read by position: 0 is the SMTP address, 1 is the address type,
+                    ' and 2 is an optional entry ID. An address node with fewer than two attributes
                     ' raises.
-                    recipName = XMLDecode(addNode.Attributes.Item(0).InnerText)
+                    smtpAddress = XMLDecode(addNode.Attributes.Item(0).InnerText)
                     addressType = addNode.Attributes.Item(1).InnerText
                     entryIDString = ""
                     If (addNode.Attributes.Count >= 3) Then
@@ -195,9 +195,9 @@ On Error GoTo ErrorHandler
                     End If
 
                     lCount = 56
-                    recipient = olRule.Conditions.From.Recipients.Add(address)
+                    recipient = olRule.Conditions.From.Recipients.Add(recipName)
                     lCount = 58
-                    ' Resolution falls back in three steps: the address text, then the stored
+                    ' Resolution falls back in three steps: the name text, then the stored
                     ' entry ID, then a one-off entry built from address, type and name. Each step
                     ' runs only if the previous one failed.
                     bFound = recipient.Resolve()
@@ -232,7 +232,7 @@ On Error GoTo ErrorHandler
                     If bFound = False Then
                         ' A one-off entry ID holds the address, type and display name directly, so
                         ' the recipient gets an address entry even when no address book knows it.
-                        oneOffEntryID = rdoSession.CreateOneOffEntryID(address, addressType, recipName, , )
+                        oneOffEntryID = rdoSession.CreateOneOffEntryID(recipName, addressType, smtpAddress, , )
                         lCount = 66
                         entryRet = [nameSpace].GetAddressEntryFromID(oneOffEntryID)
                         recipient.AddressEntry = entryRet
@@ -258,10 +258,10 @@ On Error GoTo ErrorHandler
                             typeForRecip = ""
                             GetRecipientInformation(recipient, entryIdForRecip, emailStrForRecip, displayNameForRecip, typeForRecip)
                             ' Option Compare Text makes this comparison case-insensitive.
-                            If (entryIdForRecip = recipName) Then
+                            If (entryIdForRecip = smtpAddress) Then
                                 ''  OK
                             Else
-                                SharedGlobals.WriteToLog("RestoreConditionsFromNode", "Warning: SMTP recipient mismatch on '" & entryIdForRecip & "' and '" & recipName & "'")
+                                SharedGlobals.WriteToLog("RestoreConditionsFromNode", "Warning: SMTP recipient mismatch on '" & entryIdForRecip & "' and '" & smtpAddress & "'")
                                 bFound = False
                             End If
                         End If
@@ -415,14 +415,14 @@ On Error GoTo ErrorHandler
                 addressNodes = clause.ChildNodes
                 For k = 0 To addressNodes.Count - 1
                     addNode = addressNodes(k)
-                    address = XMLDecode(addNode.InnerText)
-                    recipName = XMLDecode(addNode.Attributes.Item(0).InnerText)
+                    recipName = XMLDecode(addNode.InnerText)
+                    smtpAddress = XMLDecode(addNode.Attributes.Item(0).InnerText)
                     addressType = addNode.Attributes.Item(1).InnerText
                     entryIDString = ""
                     If (addNode.Attributes.Count >= 3) Then
                         entryIDString = addNode.Attributes.Item(2).InnerText
                     End If
-                    recipient = olRule.Conditions.SentTo.Recipients.Add(address)
+                    recipient = olRule.Conditions.SentTo.Recipients.Add(recipName)
                     bFound = recipient.Resolve()
                     If (bFound = False) Then
                         If (entryIDString <> "") Then
@@ -436,7 +436,7 @@ On Error GoTo ErrorHandler
                             If (entryRet Is Nothing = False) Then
                                 recipient.AddressEntry = entryRet
                             Else
-                                SharedGlobals.WriteToLog("RestoreConditionsFromNode", "Warning: Failed to resolve " & address & " with address " & recipName)
+                                SharedGlobals.WriteToLog("RestoreConditionsFromNode", "Warning: Failed to resolve " & recipName & " with address " & smtpAddress)
                             End If
                             If (recipient.Resolved = False) Then
                                 bFound = recipient.Resolve()
@@ -448,7 +448,7 @@ On Error GoTo ErrorHandler
                     End If
 
                     If (bFound = False) Then
-                        oneOffEntryID = rdoSession.CreateOneOffEntryID(address, addressType, recipName, , )
+                        oneOffEntryID = rdoSession.CreateOneOffEntryID(recipName, addressType, smtpAddress, , )
                         entryRet = [nameSpace].GetAddressEntryFromID(oneOffEntryID)
                         bFound = [nameSpace].CompareEntryIDs(recipient.AddressEntry.ID, entryRet.ID)
                         recipient.AddressEntry = entryRet
@@ -468,10 +468,10 @@ On Error GoTo ErrorHandler
                             displayNameForRecip = ""
                             typeForRecip = ""
                             GetRecipientInformation(recipient, entryIdForRecip, emailStrForRecip, displayNameForRecip, typeForRecip)
-                            If (entryIdForRecip = recipName) Then
+                            If (entryIdForRecip = smtpAddress) Then
                                 ''  OK
                             Else
-                                SharedGlobals.WriteToLog("RestoreConditionsFromNode", "Warning: SMTP recipient mismatch on '" & entryIdForRecip & "' and '" & recipName & "'")
+                                SharedGlobals.WriteToLog("RestoreConditionsFromNode", "Warning: SMTP recipient mismatch on '" & entryIdForRecip & "' and '" & smtpAddress & "'")
                                 bFound = False
                             End If
                         End If
