@@ -48,10 +48,10 @@ On Error GoTo ErrorHandler
         Dim smtpAddress As String
         Dim entryIDString As String
         Dim recipient As Outlook.Recipient
-        Dim emailStrForRecip As String
-        Dim entryIdForRecip As String
-        Dim displayNameForRecip As String
+        Dim fullNameForRecip As String
+        Dim smtpForRecip As String
         Dim typeForRecip As String
+        Dim entryIdForRecip As String
 
         ' This is a late-bound Redemption session that shares Outlook's logged-on MAPI session
         ' through MAPIOBJECT. It is used only to build one-off entry IDs for addresses that cannot
@@ -252,16 +252,16 @@ On Error GoTo ErrorHandler
                             bFound = True
                         End If
                         If (bFound = True) Then
-                            emailStrForRecip = ""
-                            entryIdForRecip = ""
-                            displayNameForRecip = ""
+                            fullNameForRecip = ""
+                            smtpForRecip = ""
                             typeForRecip = ""
-                            GetRecipientInformation(recipient, entryIdForRecip, emailStrForRecip, displayNameForRecip, typeForRecip)
+                            entryIdForRecip = ""
+                            GetRecipientInformation(recipient, smtpForRecip, fullNameForRecip, typeForRecip, entryIdForRecip)
                             ' Option Compare Text makes this comparison case-insensitive.
-                            If (entryIdForRecip = smtpAddress) Then
+                            If (smtpForRecip = smtpAddress) Then
                                 ''  OK
                             Else
-                                SharedGlobals.WriteToLog("RestoreConditionsFromNode", "Warning: SMTP recipient mismatch on '" & entryIdForRecip & "' and '" & smtpAddress & "'")
+                                SharedGlobals.WriteToLog("RestoreConditionsFromNode", "Warning: SMTP recipient mismatch on '" & smtpForRecip & "' and '" & smtpAddress & "'")
                                 bFound = False
                             End If
                         End If
@@ -463,15 +463,15 @@ On Error GoTo ErrorHandler
                             bFound = True
                         End If
                         If (bFound = True) Then
-                            emailStrForRecip = ""
-                            entryIdForRecip = ""
-                            displayNameForRecip = ""
+                            fullNameForRecip = ""
+                            smtpForRecip = ""
                             typeForRecip = ""
-                            GetRecipientInformation(recipient, entryIdForRecip, emailStrForRecip, displayNameForRecip, typeForRecip)
-                            If (entryIdForRecip = smtpAddress) Then
+                            entryIdForRecip = ""
+                            GetRecipientInformation(recipient, smtpForRecip, fullNameForRecip, typeForRecip, entryIdForRecip)
+                            If (smtpForRecip = smtpAddress) Then
                                 ''  OK
                             Else
-                                SharedGlobals.WriteToLog("RestoreConditionsFromNode", "Warning: SMTP recipient mismatch on '" & entryIdForRecip & "' and '" & smtpAddress & "'")
+                                SharedGlobals.WriteToLog("RestoreConditionsFromNode", "Warning: SMTP recipient mismatch on '" & smtpForRecip & "' and '" & smtpAddress & "'")
                                 bFound = False
                             End If
                         End If
