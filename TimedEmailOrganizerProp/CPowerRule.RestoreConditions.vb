@@ -42,7 +42,7 @@ On Error GoTo ErrorHandler
         Dim addNode As Xml.XmlNode
         Dim k As Integer
         Dim itemCount As Integer
-        Dim lCount As Integer
+        Dim lineMarker As Integer
         Dim recipName As String
         Dim addressType As String
         Dim smtpAddress As String
@@ -164,12 +164,12 @@ On Error GoTo ErrorHandler
                 olRule.Conditions.FormName.FormName = formNameArr
 
             ElseIf (clause.Name = "ConditionFrom") Then
-                lCount = 50
+                lineMarker = 50
                 attrValue = clause.Attributes(0).InnerText
                 If (attrValue = "True") Then
                     olRule.Conditions.From.Enabled = True
                 End If
-                lCount = 52
+                lineMarker = 52
                 With olRule.Conditions.From.Recipients
                     itemCount = .Count
                     ' The loop runs from the end because the collection is 1-based and shifts down
@@ -179,7 +179,7 @@ On Error GoTo ErrorHandler
                     Next
                 End With
 
-                lCount = 54
+                lineMarker = 54
                 addressNodes = clause.ChildNodes
                 For k = 0 To addressNodes.Count - 1
                     addNode = addressNodes(k)
@@ -194,16 +194,16 @@ On Error GoTo ErrorHandler
                         entryIDString = addNode.Attributes.Item(2).InnerText
                     End If
 
-                    lCount = 56
+                    lineMarker = 56
                     recipient = olRule.Conditions.From.Recipients.Add(recipName)
-                    lCount = 58
+                    lineMarker = 58
                     ' Resolution falls back in three steps: the name text, then the stored
                     ' entry ID, then a one-off entry built from address, type and name. Each step
                     ' runs only if the previous one failed.
                     bFound = recipient.Resolve()
                     If (bFound = False) Then
                         If (entryIDString <> "") Then
-                            lCount = 60
+                            lineMarker = 60
                             ' GetAddressEntryFromID raises for an ID from another profile or a
                             ' deleted entry. The error is dropped so entryRet stays Nothing,
                             ' because it was cleared at the end of the previous pass.
@@ -217,7 +217,7 @@ On Error GoTo ErrorHandler
                             If (entryRet Is Nothing = False) Then
                                 recipient.AddressEntry = entryRet
                             End If
-                            lCount = 62
+                            lineMarker = 62
                             If (recipient.Resolved = False) Then
                                 bFound = recipient.Resolve()
                             Else
@@ -228,12 +228,12 @@ On Error GoTo ErrorHandler
                     End If
 
                     '          ''  Added 15 May 2008
-                    lCount = 64
+                    lineMarker = 64
                     If bFound = False Then
                         ' A one-off entry ID holds the address, type and display name directly, so
                         ' the recipient gets an address entry even when no address book knows it.
                         oneOffEntryID = rdoSession.CreateOneOffEntryID(recipName, addressType, smtpAddress, , )
-                        lCount = 66
+                        lineMarker = 66
                         entryRet = [nameSpace].GetAddressEntryFromID(oneOffEntryID)
                         recipient.AddressEntry = entryRet
                     End If
@@ -241,7 +241,7 @@ On Error GoTo ErrorHandler
                     ' Sender recipients are stored with the To type.
                     recipient.Type = Outlook.OlMailRecipientType.olTo
 
-                    lCount = 68
+                    lineMarker = 68
                     ' This final check only feeds the mismatch warning. It does not stop the loop
                     ' or change allConditionsRestored.
                     bFound = False
@@ -525,11 +525,11 @@ On Error GoTo ErrorHandler
         Exit Function
 
 ErrorHandler:
-        ' Only the ConditionFrom branch sets lCount, so an error in any other branch reports 0 or
-        ' the last marker reached. The function then returns False. allConditionsRestored keeps
+        ' Only the ConditionFrom branch sets lineMarker, so an error in any other branch reports 0
+        ' or the last marker reached. The function then returns False. allConditionsRestored keeps
         ' whatever value it had when the error occurred, so callers should rely on the return
         ' value.
-        YSUtil_MsgBox("Error occurred at line " & lCount & ".  Reason: " & Err.Description, MsgBoxResult.Ok, "TimedEmailOrganizer.CPowerRule.RestoreConditionsFromNode")
+        YSUtil_MsgBox("Error occurred at line " & lineMarker & ".  Reason: " & Err.Description, MsgBoxResult.Ok, "TimedEmailOrganizer.CPowerRule.RestoreConditionsFromNode")
     End Function
 
 End Class
