@@ -36,8 +36,8 @@ On Error GoTo ErrorHandler
         Dim importance As Outlook.OlImportance
         Dim impEntries As Xml.XmlNodeList
         Dim oneImportance As String
-        Dim categoryNodes As Xml.XmlNodeList
-        Dim Category As String
+        Dim addressListNodes As Xml.XmlNodeList
+        Dim addressListName As String
         Dim addressNodes As Xml.XmlNodeList
         Dim addNode As Xml.XmlNode
         Dim k As Integer
@@ -381,14 +381,14 @@ On Error GoTo ErrorHandler
                 If (attrValue = "True") Then
                     olRule.Conditions.SenderInAddressList.Enabled = True
                 End If
-                categoryNodes = clause.ChildNodes
+                addressListNodes = clause.ChildNodes
                 ' Every list is looked up, but only the first is assigned because the condition
                 ' holds a single address list. With no child nodes, index 0 raises.
-                Dim addressListArray(categoryNodes.Count - 1) As Outlook.AddressList
+                Dim addressListArray(addressListNodes.Count - 1) As Outlook.AddressList
                 Dim addressList As Outlook.AddressList
-                For k = 0 To categoryNodes.Count - 1
-                    Category = XMLDecode(categoryNodes.Item(k).InnerText)
-                    addressList = FetchAddressList([nameSpace], Category)
+                For k = 0 To addressListNodes.Count - 1
+                    addressListName = XMLDecode(addressListNodes.Item(k).InnerText)
+                    addressList = FetchAddressList([nameSpace], addressListName)
                     addressListArray(k) = addressList
                 Next
                 olRule.Conditions.SenderInAddressList.AddressList = addressListArray(0)
