@@ -262,11 +262,11 @@ Partial Public Class CPowerRule
                                 End If
 
                                 If result = True Then
-                                    Dim name1 As String = ""
+                                    Dim fullName As String = ""
                                     Dim smtpAddy As String = ""
-                                    Dim entryID2 As String = ""
-                                    Dim exchType1 As String = ""
-                                    GetRecipientInformation(olRecipient, smtpAddy, name1, entryID2, exchType1)
+                                    Dim recipType As String = ""
+                                    Dim recipEntryID As String = ""
+                                    GetRecipientInformation(olRecipient, smtpAddy, fullName, recipType, recipEntryID)
                                     ' Under Option Compare Text this comparison ignores case, so
                                     ' addresses that differ only in letter case are not logged.
                                     If smtpAddy <> address Then
@@ -490,12 +490,12 @@ Partial Public Class CPowerRule
                                 End If
 
                                 If result = True Then
-                                    Dim name1 As String = ""
+                                    Dim fullName As String = ""
                                     Dim smtpAddy As String = ""
-                                    Dim entryID2 As String = ""
-                                    Dim exchType1 As String = ""
+                                    Dim recipType As String = ""
+                                    Dim recipEntryID As String = ""
 
-                                    GetRecipientInformation(olRecipient, smtpAddy, name1, entryID2, exchType1)
+                                    GetRecipientInformation(olRecipient, smtpAddy, fullName, recipType, recipEntryID)
                                     If smtpAddy <> address Then
                                         WriteToLog("RestoreConditionsFromNode", "Warning: SMTP recipient mismatch on '" & smtpAddy & "' and '" & address & "'")
                                         result = False
