@@ -33,10 +33,10 @@ Partial Public Class CPowerRule
         Dim account As String                       'account to assign to rule
         Dim olAccount As Outlook.Account            'outlook account object
         Dim olAddresList As Outlook.AddressList     'outlook address list object
-        Dim children2 As Xml.XmlNodeList            'children of given node
+        Dim importanceNodes As Xml.XmlNodeList      'children of given node
         Dim importance As String                    'importance value for rule exception
         Dim olImportance As Outlook.OlImportance    'outlook importance enumeration
-        Dim children3 As Xml.XmlNodeList            'children of given node
+        Dim addressListNodes As Xml.XmlNodeList     'children of given node
         Dim addressList As String                   'name of outlook address list to assign to rule
 
         Dim rdoSession As Redemption.RDOSession
@@ -193,22 +193,22 @@ Partial Public Class CPowerRule
 
                         children = subNode.ChildNodes
                         For recipIndex = 0 To children.Count - 1
-                            Dim temp = children.Item(recipIndex)
+                            Dim recipNode = children.Item(recipIndex)
 
-                            recipName = XMLDecode(temp.InnerText)
+                            recipName = XMLDecode(recipNode.InnerText)
                             ' Recipient node layout: the text is the display name, attribute 0 the
                             ' address, attribute 1 the address type, and attribute 2 an optional
                             ' entry ID.
-                            address = XMLDecode(temp.Attributes.Item(0).InnerText)
-                            exchType = temp.Attributes.Item(1).InnerText
+                            address = XMLDecode(recipNode.Attributes.Item(0).InnerText)
+                            exchType = recipNode.Attributes.Item(1).InnerText
                             Dim entryID As String = ""
 
                             ' Older nodes with only two attributes have no entry ID, so the lookup
                             ' by ID below is skipped.
-                            If temp.Attributes.Count < 3 Then
+                            If recipNode.Attributes.Count < 3 Then
                                 'do nothing
                             Else
-                                entryID = temp.Attributes.Item(2).InnerText
+                                entryID = recipNode.Attributes.Item(2).InnerText
                             End If
 
                             ' The first attempt resolves the display name against the address
@@ -313,10 +313,10 @@ Partial Public Class CPowerRule
                             olRule.Exceptions.Importance.Enabled = True
                         End If
 
-                        children2 = subNode.ChildNodes
+                        importanceNodes = subNode.ChildNodes
                         ' Only the first child is read, and its text is passed as stored to
                         ' FetchImportance.
-                        importance = children2.Item(0).InnerText
+                        importance = importanceNodes.Item(0).InnerText
                         olImportance = FetchImportance(olNS, importance)
                         olRule.Exceptions.Importance.Importance = olImportance
 
@@ -401,13 +401,13 @@ Partial Public Class CPowerRule
                             olRule.Exceptions.SenderInAddressList.Enabled = True
                         End If
 
-                        children3 = subNode.ChildNodes
+                        addressListNodes = subNode.ChildNodes
                         ' With no child nodes this array has zero length, and reading addrList(0)
                         ' below raises an error that goes to ErrHandler.
-                        Dim addrList(children3.Count - 1) As Outlook.AddressList
-                        For j As Integer = 0 To children3.Count - 1
+                        Dim addrList(addressListNodes.Count - 1) As Outlook.AddressList
+                        For j As Integer = 0 To addressListNodes.Count - 1
                             'multiple
-                            addressList = XMLDecode(children3.Item(j).InnerText)
+                            addressList = XMLDecode(addressListNodes.Item(j).InnerText)
                             olAddresList = FetchAddressList(olNS, addressList)
                             addrList(j) = olAddresList
                         Next
@@ -436,17 +436,17 @@ Partial Public Class CPowerRule
 
                         children = subNode.ChildNodes
                         For recipIndex = 0 To children.Count - 1
-                            Dim temp = children.Item(recipIndex)
+                            Dim recipNode = children.Item(recipIndex)
 
-                            recipName = XMLDecode(temp.InnerText)
-                            address = XMLDecode(temp.Attributes.Item(0).InnerText)
-                            exchType = temp.Attributes.Item(1).InnerText
+                            recipName = XMLDecode(recipNode.InnerText)
+                            address = XMLDecode(recipNode.Attributes.Item(0).InnerText)
+                            exchType = recipNode.Attributes.Item(1).InnerText
                             Dim entryID As String = ""
 
-                            If temp.Attributes.Count < 3 Then
+                            If recipNode.Attributes.Count < 3 Then
                                 'do nothing
                             Else
-                                entryID = temp.Attributes.Item(2).InnerText
+                                entryID = recipNode.Attributes.Item(2).InnerText
                             End If
 
                             olRecipient = olRule.Exceptions.SentTo.Recipients.Add(recipName)
