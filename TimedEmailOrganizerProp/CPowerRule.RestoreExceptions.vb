@@ -32,7 +32,7 @@ Partial Public Class CPowerRule
         Dim children As Xml.XmlNodeList             'child nodes in given node
         Dim account As String                       'account to assign to rule
         Dim olAccount As Outlook.Account            'outlook account object
-        Dim olAddresList As Outlook.AddressList     'outlook address list object
+        Dim olAddressList As Outlook.AddressList    'outlook address list object
         Dim importanceNodes As Xml.XmlNodeList      'children of given node
         Dim importance As String                    'importance value for rule exception
         Dim olImportance As Outlook.OlImportance    'outlook importance enumeration
@@ -45,7 +45,7 @@ Partial Public Class CPowerRule
         rdoSession = CreateObject("SSOutlook.SSRDOSession")
         rdoSession.MAPIOBJECT = olNS.MAPIOBJECT
 
-        Dim addrEntry As String
+        Dim oneOffEntryID As String
         Dim rdoAddrEntry As Outlook.AddressEntry
         Dim olRecipients As Outlook.Recipients
         Dim olRecipient As Outlook.Recipient
@@ -245,8 +245,8 @@ Partial Public Class CPowerRule
                                 ' Last fallback: a one-off entry is built from the saved name,
                                 ' type and address, so the recipient points at the saved address
                                 ' even when no address book holds it.
-                                addrEntry = rdoSession.CreateOneOffEntryID(recipName, exchType, address)
-                                rdoAddrEntry = olNS.GetAddressEntryFromID(addrEntry)
+                                oneOffEntryID = rdoSession.CreateOneOffEntryID(recipName, exchType, address)
+                                rdoAddrEntry = olNS.GetAddressEntryFromID(oneOffEntryID)
                                 result = olNS.CompareEntryIDs(olRecipient.AddressEntry.ID, rdoAddrEntry.ID)
                                 olRecipient.AddressEntry = rdoAddrEntry
                             End If
@@ -408,8 +408,8 @@ Partial Public Class CPowerRule
                         For j As Integer = 0 To addressListNodes.Count - 1
                             'multiple
                             addressList = XMLDecode(addressListNodes.Item(j).InnerText)
-                            olAddresList = FetchAddressList(olNS, addressList)
-                            addrList(j) = olAddresList
+                            olAddressList = FetchAddressList(olNS, addressList)
+                            addrList(j) = olAddressList
                         Next
                         ' SenderInAddressList takes one AddressList, so only the first listed name
                         ' is assigned.
@@ -473,8 +473,8 @@ Partial Public Class CPowerRule
                             End If
 
                             If result = False Then
-                                addrEntry = rdoSession.CreateOneOffEntryID(recipName, exchType, address)
-                                rdoAddrEntry = olNS.GetAddressEntryFromID(addrEntry)
+                                oneOffEntryID = rdoSession.CreateOneOffEntryID(recipName, exchType, address)
+                                rdoAddrEntry = olNS.GetAddressEntryFromID(oneOffEntryID)
                                 result = olNS.CompareEntryIDs(olRecipient.AddressEntry.ID, rdoAddrEntry.ID)
                                 olRecipient.AddressEntry = rdoAddrEntry
                             End If
