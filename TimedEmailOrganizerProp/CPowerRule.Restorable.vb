@@ -384,7 +384,7 @@ ProcError:
         On Error GoTo ProcError
 
         Dim anAccounts As Accounts
-        Dim epref, i As Integer
+        Dim compareResult, i As Integer
         Dim olAccount As Account
 
         FetchAccount = Nothing
@@ -395,8 +395,8 @@ ProcError:
 
             ' String.Compare returns 0 only for equal text; the True argument makes the match
             ' case-insensitive.
-            epref = String.Compare(olAccount.DisplayName, accountName, True)
-            If epref = 0 Then
+            compareResult = String.Compare(olAccount.DisplayName, accountName, True)
+            If compareResult = 0 Then
                 ' The matching account is kept by exiting before the reference is cleared below.
                 FetchAccount = olAccount
                 Exit For
@@ -420,7 +420,7 @@ ProcError:
         On Error GoTo ProcError
 
         Dim anAddressLists As AddressLists
-        Dim epref, i As Integer
+        Dim compareResult, i As Integer
         Dim olAddressList As AddressList
 
         FetchAddressList = Nothing
@@ -429,8 +429,8 @@ ProcError:
         For i = 1 To anAddressLists.Count
             olAddressList = anAddressLists.Item(i)
 
-            epref = String.Compare(olAddressList.Name, addressListName, True)
-            If epref = 0 Then
+            compareResult = String.Compare(olAddressList.Name, addressListName, True)
+            If compareResult = 0 Then
                 ' Exiting here keeps the found list; every non-matching list is cleared before the
                 ' next one is read.
                 FetchAddressList = olAddressList
