@@ -318,13 +318,13 @@ Partial Public Class CPowerRule
                         End If
                         oRSS = Nothing
                     ElseIf oEx.ConditionType = Outlook.OlRuleConditionType.olConditionHasAttachment Then
-                        Dim eddy1 As Outlook.RuleCondition = oExs.HasAttachment
-                        If eddy1.Enabled = True Or allExceptionsWanted = True Then
+                        Dim oHasAttachment As Outlook.RuleCondition = oExs.HasAttachment
+                        If oHasAttachment.Enabled = True Or allExceptionsWanted = True Then
                             m_allowableExceptions.Add(Outlook.OlRuleConditionType.olConditionHasAttachment)
                             rtfExRuleAsText.SelectedText = "message has an attachment"
                             bClauseEstablished = True
                         End If
-                        eddy1 = Nothing
+                        oHasAttachment = Nothing
                     ElseIf oEx.ConditionType = Outlook.OlRuleConditionType.olConditionImportance Then
                         Dim oImportance As Outlook.ImportanceRuleCondition
                         Dim oType As Outlook.OlRuleConditionType
@@ -371,13 +371,13 @@ Partial Public Class CPowerRule
                         bClauseEstablished = True
 
                     ElseIf oEx.ConditionType = Outlook.OlRuleConditionType.olConditionMeetingInviteOrUpdate Then
-                        Dim eddy1 As Outlook.RuleCondition = oExs.MeetingInviteOrUpdate
-                        If eddy1.Enabled = True Or allExceptionsWanted = True Then
+                        Dim oMeetingInvite As Outlook.RuleCondition = oExs.MeetingInviteOrUpdate
+                        If oMeetingInvite.Enabled = True Or allExceptionsWanted = True Then
                             m_allowableExceptions.Add(Outlook.OlRuleConditionType.olConditionMeetingInviteOrUpdate)
                             rtfExRuleAsText.SelectedText = "message is a meeting item or update"
                             bClauseEstablished = True
                         End If
-                        eddy1 = Nothing
+                        oMeetingInvite = Nothing
                     ElseIf oEx.ConditionType = Outlook.OlRuleConditionType.olConditionMessageHeader Then
                         'NOTE: message header exceptions only for Exceptions, but not Conditions
                         Dim oMsgHdr As Outlook.TextRuleCondition
