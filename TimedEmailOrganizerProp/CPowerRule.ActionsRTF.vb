@@ -94,7 +94,7 @@ Partial Public Class CPowerRule
             olAction = olActions(iIdx)          'Fetch one action
 
             'Support only those actions that are enabled
-            If CBool(olAction.Enabled()) Or allActionsWanted Then
+            If olAction.Enabled Or allActionsWanted Then
                 If bFirstOneListed Then
                     If Not allActionsWanted Then
                         ' Normal mode joins sentences with a line break and "and ". Full-list mode
@@ -120,7 +120,7 @@ Partial Public Class CPowerRule
                         ' Action::<kind>::<action type>::<value>; for example, an empty category
                         ' list gives Action::Categories::olRuleActionAssignToCategory::New.
                         type = olCat.ActionType
-                        If CBool(olCat.Enabled) Or allActionsWanted Then
+                        If olCat.Enabled Or allActionsWanted Then
                             Dim bEmptyList As Boolean
 
                             ' Recorded before any text for this action is written.
@@ -157,7 +157,7 @@ Partial Public Class CPowerRule
                     Case Outlook.OlRuleActionType.olRuleActionCcMessage
                         olCC = olActions.CC
                         type = olCC.ActionType
-                        If CBool(olCC.Enabled) Or allActionsWanted Then
+                        If olCC.Enabled Or allActionsWanted Then
                             'CC statements only make sense on Send rules
                             If m_olRule.RuleType = Outlook.OlRuleType.olRuleSend Then
                                 Dim sTmpEid As String
@@ -217,7 +217,7 @@ Partial Public Class CPowerRule
 
                     Case Outlook.OlRuleActionType.olRuleActionClearCategories
                         olClr = olActions.ClearCategories
-                        If CBool(olClr.Enabled) Or allActionsWanted Then
+                        If olClr.Enabled Or allActionsWanted Then
                             m_allowableActions.Add(Outlook.OlRuleActionType.olRuleActionClearCategories)
                             rtfExRuleAsText.SelectedText = "clear all categories for the message"
                             bFirstOneListed = True
@@ -227,7 +227,7 @@ Partial Public Class CPowerRule
                     Case Outlook.OlRuleActionType.olRuleActionCopyToFolder
                         olCopy = olActions.CopyToFolder
                         type = olCopy.ActionType
-                        If CBool(olCopy.Enabled) Or allActionsWanted Then
+                        If olCopy.Enabled Or allActionsWanted Then
                             m_allowableActions.Add(Outlook.OlRuleActionType.olRuleActionCopyToFolder)
 
                             mpfFolder = olCopy.Folder
@@ -269,7 +269,7 @@ Partial Public Class CPowerRule
                         End If
                     Case Outlook.OlRuleActionType.olRuleActionDelete
                         olDel = olActions.Delete
-                        If CBool(olDel.Enabled) Or allActionsWanted Then
+                        If olDel.Enabled Or allActionsWanted Then
                             ' Delete, move, forward, redirect, alerts and similar actions show
                             ' only for receive rules. CC, defer, notify and sensitivity show only
                             ' for send rules. Categories, copy, clear, stop, custom action,
@@ -284,7 +284,7 @@ Partial Public Class CPowerRule
 
                     Case Outlook.OlRuleActionType.olRuleActionDeletePermanently
                         olPerm = olActions.DeletePermanently
-                        If CBool(olPerm.Enabled) Or allActionsWanted Then
+                        If olPerm.Enabled Or allActionsWanted Then
                             If m_olRule.RuleType = Outlook.OlRuleType.olRuleReceive Then              'Shows for 'receive' rules only
                                 m_allowableActions.Add(Outlook.OlRuleActionType.olRuleActionDeletePermanently)
                                 rtfExRuleAsText.SelectedText = "delete the message permanently"
@@ -295,7 +295,7 @@ Partial Public Class CPowerRule
 
                     Case Outlook.OlRuleActionType.olRuleActionDesktopAlert
                         olDesk = olActions.DesktopAlert
-                        If CBool(olDesk.Enabled) Or allActionsWanted Then
+                        If olDesk.Enabled Or allActionsWanted Then
                             If m_olRule.RuleType = Outlook.OlRuleType.olRuleReceive Then              'Shows for 'receive' rules only
                                 m_allowableActions.Add(Outlook.OlRuleActionType.olRuleActionDesktopAlert)
                                 rtfExRuleAsText.SelectedText = "display a desktop alert"
@@ -332,7 +332,7 @@ Partial Public Class CPowerRule
                     Case Outlook.OlRuleActionType.olRuleActionForward
                         olFwd = olActions.Forward
                         type = olFwd.ActionType
-                        If CBool(olFwd.Enabled) Or allActionsWanted Then
+                        If olFwd.Enabled Or allActionsWanted Then
                             If m_olRule.RuleType = Outlook.OlRuleType.olRuleReceive Then              'Shows for 'receive' rules only
                                 Dim sTmpEid As String
 
@@ -380,7 +380,7 @@ Partial Public Class CPowerRule
                     Case Outlook.OlRuleActionType.olRuleActionForwardAsAttachment
                         olFwdAsAttach = olActions.ForwardAsAttachment
                         type = olFwdAsAttach.ActionType
-                        If CBool(olFwdAsAttach.Enabled) Or allActionsWanted Then
+                        If olFwdAsAttach.Enabled Or allActionsWanted Then
                             If m_olRule.RuleType = Outlook.OlRuleType.olRuleReceive Then              'Shows for 'receive' rules only
                                 Dim sTmpEid As String
 
@@ -433,7 +433,7 @@ Partial Public Class CPowerRule
                     Case Outlook.OlRuleActionType.olRuleActionMarkAsTask         'Displayed only for Receive Rules
                         olMark = olActions.MarkAsTask
                         type = olMark.ActionType
-                        If CBool(olMark.Enabled) Or allActionsWanted Then
+                        If olMark.Enabled Or allActionsWanted Then
                             If m_olRule.RuleType = Outlook.OlRuleType.olRuleReceive Then              'Shows for 'receive' rules only
                                 m_allowableActions.Add(Outlook.OlRuleActionType.olRuleActionMarkAsTask)
                                 rtfExRuleAsText.SelectedText = "mark the message as a task to "
@@ -468,7 +468,7 @@ Partial Public Class CPowerRule
                     Case Outlook.OlRuleActionType.olRuleActionMoveToFolder
                         olMove = olActions.MoveToFolder
                         type = olMove.ActionType
-                        If CBool(olMove.Enabled) Or allActionsWanted Then
+                        If olMove.Enabled Or allActionsWanted Then
                             If m_olRule.RuleType = Outlook.OlRuleType.olRuleReceive Then              'Shows for 'receive' rules only
                                 m_allowableActions.Add(Outlook.OlRuleActionType.olRuleActionMoveToFolder)
                                 rtfExRuleAsText.SelectedText = "move the message to "
@@ -496,7 +496,7 @@ Partial Public Class CPowerRule
                     Case Outlook.OlRuleActionType.olRuleActionNewItemAlert
                         olAlert = olActions.NewItemAlert
                         type = olAlert.ActionType
-                        If CBool(olAlert.Enabled) Or allActionsWanted Then
+                        If olAlert.Enabled Or allActionsWanted Then
                             If m_olRule.RuleType = Outlook.OlRuleType.olRuleReceive Then              'Shows for 'receive' rules only
                                 m_allowableActions.Add(Outlook.OlRuleActionType.olRuleActionNewItemAlert)
                                 rtfExRuleAsText.SelectedText = "display "
@@ -515,7 +515,7 @@ Partial Public Class CPowerRule
                     Case Outlook.OlRuleActionType.olRuleActionNotifyDelivery            'Not supported
                         olNotifyDeliv = olActions.NotifyDelivery
                         type = olNotifyDeliv.ActionType
-                        If CBool(olNotifyDeliv.Enabled) Or allActionsWanted Then
+                        If olNotifyDeliv.Enabled Or allActionsWanted Then
                             If m_olRule.RuleType = Outlook.OlRuleType.olRuleSend Then              'Shows for 'send' rules only
                                 m_allowableActions.Add(Outlook.OlRuleActionType.olRuleActionNotifyDelivery)
                                 rtfExRuleAsText.SelectedText = "notify when the message has been delivered"
@@ -527,7 +527,7 @@ Partial Public Class CPowerRule
                     Case Outlook.OlRuleActionType.olRuleActionNotifyRead
                         olNotifyRead = olActions.NotifyRead
                         type = olNotifyRead.ActionType
-                        If CBool(olNotifyRead.Enabled) Or allActionsWanted Then
+                        If olNotifyRead.Enabled Or allActionsWanted Then
                             If m_olRule.RuleType = Outlook.OlRuleType.olRuleSend Then              'Shows for 'send' rules only
                                 m_allowableActions.Add(Outlook.OlRuleActionType.olRuleActionNotifyRead)
                                 rtfExRuleAsText.SelectedText = "notify when the message has been read"
@@ -539,7 +539,7 @@ Partial Public Class CPowerRule
                     Case Outlook.OlRuleActionType.olRuleActionPlaySound            'Not supported
                         olSound = olActions.PlaySound
                         type = olSound.ActionType
-                        If CBool(olSound.Enabled) Or allActionsWanted Then
+                        If olSound.Enabled Or allActionsWanted Then
                             If m_olRule.RuleType = Outlook.OlRuleType.olRuleReceive Then              'Shows for 'receive' rules only
                                 m_allowableActions.Add(Outlook.OlRuleActionType.olRuleActionPlaySound)
                                 rtfExRuleAsText.SelectedText = "play the sound at "
@@ -569,7 +569,7 @@ Partial Public Class CPowerRule
                     Case Outlook.OlRuleActionType.olRuleActionRedirect
                         olRedir = olActions.Redirect
                         type = olRedir.ActionType
-                        If CBool(olRedir.Enabled) Or allActionsWanted Then
+                        If olRedir.Enabled Or allActionsWanted Then
                             If m_olRule.RuleType = Outlook.OlRuleType.olRuleReceive Then              'Shows for 'receive' rules only
                                 Dim sTmpEid As String
                                 m_allowableActions.Add(Outlook.OlRuleActionType.olRuleActionRedirect)
@@ -649,7 +649,7 @@ Partial Public Class CPowerRule
 
                     Case Outlook.OlRuleActionType.olRuleActionStop
                         olStop = olActions.Stop
-                        If CBool(olStop.Enabled) Or allActionsWanted Then
+                        If olStop.Enabled Or allActionsWanted Then
                             m_allowableActions.Add(Outlook.OlRuleActionType.olRuleActionStop)
                             rtfExRuleAsText.SelectedText = "stop processing more rules on this message"
                             bFirstOneListed = True
