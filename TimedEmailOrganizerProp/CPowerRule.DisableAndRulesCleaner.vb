@@ -326,9 +326,9 @@ ErrorHandler:
                 On Error Resume Next
                 m_olRules = m_olStore.GetRules
                 If Err.Number <> 0 Then
-                    Dim userChoice As DialogResult
+                    Dim userChoice As MsgBoxResult
                     userChoice = MsgBox("This store does not support rules.  Would you like to choose another?", MsgBoxStyle.YesNo, "Timed Email Organizer")
-                    If userChoice = DialogResult.Yes Then
+                    If userChoice = MsgBoxResult.Yes Then
                         ' Released so the next pass builds a fresh session and dialog.
                         rdoSelectFldDlg = Nothing
                         rdoSession = Nothing
