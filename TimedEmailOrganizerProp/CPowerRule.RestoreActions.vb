@@ -109,21 +109,21 @@ Partial Public Class CPowerRule
                 Next
 
                 nmParams = actNode.ChildNodes
-                Dim recAdd, addr As String, ddress As XmlNode
+                Dim addrType, oneOffEntryID As String, recipNode As XmlNode
                 Dim dispName, smtpAddress As String, rec As Outlook.Recipient, idx As Integer, entID As String
                 Dim holdAddress As Outlook.AddressEntry
                 For idx = 0 To nmParams.Count - 1
 
-                    ddress = nmParams.Item(idx)
+                    recipNode = nmParams.Item(idx)
 
                     ' Each child holds the display name as text, the SMTP address in attribute 0,
                     ' the address type in attribute 1 and an optional entry ID in attribute 2.
                     ' Attributes are read by position, so their order in the saved XML matters.
-                    dispName = XMLDecode(ddress.InnerText)
-                    smtpAddress = XMLDecode(ddress.Attributes.Item(0).InnerText)
-                    recAdd = ddress.Attributes.Item(1).InnerText
+                    dispName = XMLDecode(recipNode.InnerText)
+                    smtpAddress = XMLDecode(recipNode.Attributes.Item(0).InnerText)
+                    addrType = recipNode.Attributes.Item(1).InnerText
                     entID = ""
-                    If ddress.Attributes.Count > 2 Then entID = ddress.Attributes.Item(2).InnerText
+                    If recipNode.Attributes.Count > 2 Then entID = recipNode.Attributes.Item(2).InnerText
 
                     ' Resolution is tried in turn: by display name, then by the saved entry ID,
                     ' then by a one-off entry built from name, type and SMTP address.
@@ -158,8 +158,8 @@ Partial Public Class CPowerRule
                     If Not isResolved Then
                         ' A one-off entry ID carries the name, type and address itself, so it
                         ' needs no address book match.
-                        addr = sessionR.CreateOneOffEntryID(dispName, recAdd, smtpAddress)
-                        holdAddress = nmSession.GetAddressEntryFromID(addr)
+                        oneOffEntryID = sessionR.CreateOneOffEntryID(dispName, addrType, smtpAddress)
+                        holdAddress = nmSession.GetAddressEntryFromID(oneOffEntryID)
                         isResolved = nmSession.CompareEntryIDs(rec.AddressEntry.ID,
                                                               holdAddress.ID)
                         rec.AddressEntry = holdAddress
@@ -262,18 +262,18 @@ Partial Public Class CPowerRule
                 Next
 
                 nmParams = actNode.ChildNodes
-                Dim recAdd, addr As String, ddress As XmlNode
+                Dim addrType, oneOffEntryID As String, recipNode As XmlNode
                 Dim dispName, smtpAddress As String, rec As Outlook.Recipient, idx As Integer, entID As String
                 Dim holdAddress As Outlook.AddressEntry
                 For idx = 0 To nmParams.Count - 1
 
-                    ddress = nmParams.Item(idx)
+                    recipNode = nmParams.Item(idx)
 
-                    dispName = XMLDecode(ddress.InnerText)
-                    smtpAddress = XMLDecode(ddress.Attributes.Item(0).InnerText)
-                    recAdd = ddress.Attributes.Item(1).InnerText
+                    dispName = XMLDecode(recipNode.InnerText)
+                    smtpAddress = XMLDecode(recipNode.Attributes.Item(0).InnerText)
+                    addrType = recipNode.Attributes.Item(1).InnerText
                     entID = ""
-                    If ddress.Attributes.Count > 2 Then entID = ddress.Attributes.Item(2).InnerText
+                    If recipNode.Attributes.Count > 2 Then entID = recipNode.Attributes.Item(2).InnerText
 
                     rec = olRule.Actions.Forward.Recipients.Add(dispName)
 
@@ -301,8 +301,8 @@ Partial Public Class CPowerRule
                         End If
                     End If
                     If Not isResolved Then
-                        addr = sessionR.CreateOneOffEntryID(dispName, recAdd, smtpAddress)
-                        holdAddress = nmSession.GetAddressEntryFromID(addr)
+                        oneOffEntryID = sessionR.CreateOneOffEntryID(dispName, addrType, smtpAddress)
+                        holdAddress = nmSession.GetAddressEntryFromID(oneOffEntryID)
                         isResolved = nmSession.CompareEntryIDs(rec.AddressEntry.ID,
                                                               holdAddress.ID)
                         rec.AddressEntry = holdAddress
@@ -349,18 +349,18 @@ Partial Public Class CPowerRule
                 Next
 
                 nmParams = actNode.ChildNodes
-                Dim recAdd, addr As String, ddress As XmlNode
+                Dim addrType, oneOffEntryID As String, recipNode As XmlNode
                 Dim dispName, smtpAddress As String, rec As Outlook.Recipient, idx As Integer, entID As String
                 Dim holdAddress As Outlook.AddressEntry
                 For idx = 0 To nmParams.Count - 1
 
-                    ddress = nmParams.Item(idx)
+                    recipNode = nmParams.Item(idx)
 
-                    dispName = XMLDecode(ddress.InnerText)
-                    smtpAddress = XMLDecode(ddress.Attributes.Item(0).InnerText)
-                    recAdd = ddress.Attributes.Item(1).InnerText
+                    dispName = XMLDecode(recipNode.InnerText)
+                    smtpAddress = XMLDecode(recipNode.Attributes.Item(0).InnerText)
+                    addrType = recipNode.Attributes.Item(1).InnerText
                     entID = ""
-                    If ddress.Attributes.Count > 2 Then entID = ddress.Attributes.Item(2).InnerText
+                    If recipNode.Attributes.Count > 2 Then entID = recipNode.Attributes.Item(2).InnerText
 
                     rec = olRule.Actions.ForwardAsAttachment.Recipients.Add(dispName)
 
@@ -388,8 +388,8 @@ Partial Public Class CPowerRule
                         End If
                     End If
                     If Not isResolved Then
-                        addr = sessionR.CreateOneOffEntryID(dispName, recAdd, smtpAddress)
-                        holdAddress = nmSession.GetAddressEntryFromID(addr)
+                        oneOffEntryID = sessionR.CreateOneOffEntryID(dispName, addrType, smtpAddress)
+                        holdAddress = nmSession.GetAddressEntryFromID(oneOffEntryID)
                         isResolved = nmSession.CompareEntryIDs(rec.AddressEntry.ID,
                                                               holdAddress.ID)
                         rec.AddressEntry = holdAddress
@@ -514,18 +514,18 @@ Partial Public Class CPowerRule
                 Next
 
                 nmParams = actNode.ChildNodes
-                Dim recAdd, addr As String, ddress As XmlNode
+                Dim addrType, oneOffEntryID As String, recipNode As XmlNode
                 Dim dispName, smtpAddress As String, rec As Outlook.Recipient, idx As Integer, entID As String
                 Dim holdAddress As Outlook.AddressEntry
                 For idx = 0 To nmParams.Count - 1
 
-                    ddress = nmParams.Item(idx)
+                    recipNode = nmParams.Item(idx)
 
-                    dispName = XMLDecode(ddress.InnerText)
-                    smtpAddress = XMLDecode(ddress.Attributes.Item(0).InnerText)
-                    recAdd = ddress.Attributes.Item(1).InnerText
+                    dispName = XMLDecode(recipNode.InnerText)
+                    smtpAddress = XMLDecode(recipNode.Attributes.Item(0).InnerText)
+                    addrType = recipNode.Attributes.Item(1).InnerText
                     entID = ""
-                    If ddress.Attributes.Count > 2 Then entID = ddress.Attributes.Item(2).InnerText
+                    If recipNode.Attributes.Count > 2 Then entID = recipNode.Attributes.Item(2).InnerText
 
                     rec = olRule.Actions.Redirect.Recipients.Add(dispName)
 
@@ -553,8 +553,8 @@ Partial Public Class CPowerRule
                         End If
                     End If
                     If Not isResolved Then
-                        addr = sessionR.CreateOneOffEntryID(dispName, recAdd, smtpAddress)
-                        holdAddress = nmSession.GetAddressEntryFromID(addr)
+                        oneOffEntryID = sessionR.CreateOneOffEntryID(dispName, addrType, smtpAddress)
+                        holdAddress = nmSession.GetAddressEntryFromID(oneOffEntryID)
                         isResolved = nmSession.CompareEntryIDs(rec.AddressEntry.ID,
                                                               holdAddress.ID)
                         rec.AddressEntry = holdAddress
