@@ -230,7 +230,7 @@ ErrorHandler:
         Dim i As Integer
         Dim rFolder As CRDOFolder
         Dim subNode As XmlNode
-        Dim OurOutlookBody As Redemption.RDOSession
+        Dim OurRDOSession As Redemption.RDOSession
 
         Dim wasFit As Boolean
 
@@ -240,8 +240,8 @@ ErrorHandler:
         OurOutlookNS = SharedGlobals.m_engine.olApp.GetNamespace("MAPI")
         ' A Redemption session is created and given Outlook's own MAPI object, so folder lookups
         ' during load use the profile Outlook already has open instead of logging on again.
-        OurOutlookBody = CreateObject("SSOutlook.SSRDOSession")
-        OurOutlookBody.MAPIOBJECT = OurOutlookNS.MAPIOBJECT
+        OurRDOSession = CreateObject("SSOutlook.SSRDOSession")
+        OurRDOSession.MAPIOBJECT = OurOutlookNS.MAPIOBJECT
 
         XMLDoc = New XmlDocument
         XMLDoc.Load(FilePath)
@@ -306,7 +306,7 @@ ErrorHandler:
                                 rFolder.UseEmailFolderEvents = .UseEmailFolderEvents
                                 WriteToDebugLog("ReadFromXML", "Folder " & i + 1 & ": " & rFolder.FullPathName)
                                 wasFit = False
-                                CheckAndFixFolder(rFolder, OurOutlookBody, wasFit, .Name)
+                                CheckAndFixFolder(rFolder, OurRDOSession, wasFit, .Name)
                                 If wasFit Then m_SaveRules = True
                                 MonitoredFolders.Add(rFolder)
 
@@ -469,7 +469,7 @@ ErrorHandler:
                                 rFolder.FullPathName = subNode.InnerText
                                 WriteToDebugLog("ReadFromXML", "Folder " & i + 1 & ": " & rFolder.FullPathName)
                                 wasFit = False
-                                CheckAndFixFolder(rFolder, OurOutlookBody, wasFit, .Name)
+                                CheckAndFixFolder(rFolder, OurRDOSession, wasFit, .Name)
                                 If wasFit Then m_SaveRules = True
                                 CopyToFolders.Add(rFolder)
                                 subNode = Nothing
@@ -499,7 +499,7 @@ ErrorHandler:
                                 rFolder.FullPathName = subNode.InnerText
                                 WriteToDebugLog("ReadFromXML", "Folder " & i + 1 & ": " & rFolder.FullPathName)
                                 wasFit = False
-                                CheckAndFixFolder(rFolder, OurOutlookBody, wasFit, .Name)
+                                CheckAndFixFolder(rFolder, OurRDOSession, wasFit, .Name)
                                 If wasFit Then m_SaveRules = True
                                 MoveToFolders.Add(rFolder)
 
