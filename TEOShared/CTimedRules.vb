@@ -232,7 +232,7 @@ ErrorHandler:
         Dim subNode As XmlNode
         Dim OurRDOSession As Redemption.RDOSession
 
-        Dim wasFit As Boolean
+        Dim wasFixed As Boolean
 
         Dim isUnique As Boolean
 
@@ -305,9 +305,9 @@ ErrorHandler:
                                 ' Copy and move targets are not given it.
                                 rFolder.UseEmailFolderEvents = .UseEmailFolderEvents
                                 WriteToDebugLog("ReadFromXML", "Folder " & i + 1 & ": " & rFolder.FullPathName)
-                                wasFit = False
-                                CheckAndFixFolder(rFolder, OurRDOSession, wasFit, .Name)
-                                If wasFit Then m_SaveRules = True
+                                wasFixed = False
+                                CheckAndFixFolder(rFolder, OurRDOSession, wasFixed, .Name)
+                                If wasFixed Then m_SaveRules = True
                                 MonitoredFolders.Add(rFolder)
 
                                 ' Only monitored folders go into the shared unique list, not copy
@@ -468,9 +468,9 @@ ErrorHandler:
                                 rFolder.StoreId = subNode.Attributes.Item(1).InnerText
                                 rFolder.FullPathName = subNode.InnerText
                                 WriteToDebugLog("ReadFromXML", "Folder " & i + 1 & ": " & rFolder.FullPathName)
-                                wasFit = False
-                                CheckAndFixFolder(rFolder, OurRDOSession, wasFit, .Name)
-                                If wasFit Then m_SaveRules = True
+                                wasFixed = False
+                                CheckAndFixFolder(rFolder, OurRDOSession, wasFixed, .Name)
+                                If wasFixed Then m_SaveRules = True
                                 CopyToFolders.Add(rFolder)
                                 subNode = Nothing
                                 rFolder = Nothing
@@ -498,9 +498,9 @@ ErrorHandler:
                                 rFolder.StoreId = subNode.Attributes.Item(1).InnerText
                                 rFolder.FullPathName = subNode.InnerText
                                 WriteToDebugLog("ReadFromXML", "Folder " & i + 1 & ": " & rFolder.FullPathName)
-                                wasFit = False
-                                CheckAndFixFolder(rFolder, OurRDOSession, wasFit, .Name)
-                                If wasFit Then m_SaveRules = True
+                                wasFixed = False
+                                CheckAndFixFolder(rFolder, OurRDOSession, wasFixed, .Name)
+                                If wasFixed Then m_SaveRules = True
                                 MoveToFolders.Add(rFolder)
 
                                 subNode = Nothing
@@ -1008,7 +1008,7 @@ Finished:
 
     End Sub
 
-    Private Function CheckAndFixFolder(ByRef CheckedRDOFolder As CRDOFolder, myRDOSession As Redemption.RDOSession, ByRef FitIt As Boolean, Name As String) As Boolean
+    Private Function CheckAndFixFolder(ByRef CheckedRDOFolder As CRDOFolder, myRDOSession As Redemption.RDOSession, ByRef WasFixed As Boolean, Name As String) As Boolean
 
         On Error GoTo ErrorHandler
 
@@ -1018,7 +1018,7 @@ Finished:
 
         ' Each full path is looked up only the first time it appears in m_CheckedFolderList. A
         ' later appearance, in this rule or another one, returns False without a lookup and leaves
-        ' FitIt and the folder's ids as they are; a repaired path is dropped from the list, so its
+        ' WasFixed and the folder's ids as they are; a repaired path is dropped from the list, so its
         ' later copies are looked up and repaired too.
         If Not m_CheckedFolderList.Contains(FullPathName) Then
             m_CheckedFolderList.Add(FullPathName)
@@ -1037,12 +1037,12 @@ Finished:
                         Return True
                     Else
 
-                        ' Only the repaired case sets FitIt. A caller must reset it to False
+                        ' Only the repaired case sets WasFixed. A caller must reset it to False
                         ' before each call, because this function never sets it back.
                         YSUtil_MsgBox("Folder " & FullPathName & " in rule " & Name & " fixed.", MsgBoxResult.Ok, "TimedEmailOrganizer.CheckAndFixFolder")
                         CheckedRDOFolder.EntryId = rFolder.EntryID
                         CheckedRDOFolder.StoreId = rFolder.StoreID
-                        FitIt = True
+                        WasFixed = True
                         m_CheckedFolderList.Remove(FullPathName)
 
                     End If
