@@ -667,16 +667,16 @@ ErrorHandler:
 
             LinkedParent = Nothing
             anRDORecipient = Nothing
-            Dim rdoNode As XmlNode = TheNode.SelectSingleNode(XML_Field)
+            Dim fieldNode As XmlNode = TheNode.SelectSingleNode(XML_Field)
 
             ' A missing field returns Nothing rather than an empty collection, so callers must
             ' allow for Nothing.
-            If rdoNode IsNot Nothing Then
+            If fieldNode IsNot Nothing Then
                 LinkedParent = New CRDORecipients
-                For l As Integer = 0 To rdoNode.ChildNodes.Count - 1
+                For l As Integer = 0 To fieldNode.ChildNodes.Count - 1
 
                     anRDORecipient = New CRDORecipient
-                    subNode = rdoNode.ChildNodes.Item(l)
+                    subNode = fieldNode.ChildNodes.Item(l)
 
                     If subNode IsNot Nothing Then
                         ' Recipient attributes are positional too: email address, address type,
@@ -714,13 +714,13 @@ ErrorHandler:
     Private Function GetXnodeBoolean(ByVal TheNode As XmlNode, XML_Field As String, Optional SetTrue As Boolean = False) As Boolean
 
         Try
-            Dim rdoNode As XmlNode = TheNode.SelectSingleNode(XML_Field)
-            If rdoNode IsNot Nothing Then
+            Dim fieldNode As XmlNode = TheNode.SelectSingleNode(XML_Field)
+            If fieldNode IsNot Nothing Then
                 ' A missing element returns the SetTrue default, but text CBool cannot convert
                 ' returns False regardless of SetTrue. CBool accepts "True", "False" or a number,
                 ' for example "1" gives True and "0" gives False.
-                GetXnodeBoolean = CBool(rdoNode.InnerText)
-                WriteToDebugLog("ReadFromXML", rdoNode.Name & ": " & rdoNode.InnerText)
+                GetXnodeBoolean = CBool(fieldNode.InnerText)
+                WriteToDebugLog("ReadFromXML", fieldNode.Name & ": " & fieldNode.InnerText)
             Else
                 If SetTrue Then
                     GetXnodeBoolean = True
@@ -738,13 +738,13 @@ ErrorHandler:
 
     Private Function GetXnodeDateInterval(ByVal TheNode As XmlNode, XML_Field As String) As DateInterval
         Try
-            Dim rdoNode As XmlNode = TheNode.SelectSingleNode(XML_Field)
-            If rdoNode IsNot Nothing Then
+            Dim fieldNode As XmlNode = TheNode.SelectSingleNode(XML_Field)
+            If fieldNode IsNot Nothing Then
                 ' Enum.Parse takes a member name or a number and is case-sensitive, for example
                 ' "Day" gives DateInterval.Day. A missing or unparsable value falls back to
                 ' DateInterval.Year.
-                GetXnodeDateInterval = CInt([Enum].Parse(GetType(DateInterval), rdoNode.InnerText))
-                WriteToDebugLog("ReadFromXML", rdoNode.Name & ": " & rdoNode.InnerText)
+                GetXnodeDateInterval = CInt([Enum].Parse(GetType(DateInterval), fieldNode.InnerText))
+                WriteToDebugLog("ReadFromXML", fieldNode.Name & ": " & fieldNode.InnerText)
             Else
                 GetXnodeDateInterval = DateInterval.Year
                 WriteToDebugLog("ReadFromXML", "Error occurred. Reason: " & XML_Field & " not found")
@@ -758,10 +758,10 @@ ErrorHandler:
 
     Private Function GetXnodeString(ByVal TheNode As XmlNode, XML_Field As String) As String
         Try
-            Dim rdoNode As XmlNode = TheNode.SelectSingleNode(XML_Field)
-            If rdoNode IsNot Nothing Then
-                GetXnodeString = rdoNode.InnerText
-                WriteToDebugLog("ReadFromXML", rdoNode.Name & ": " & rdoNode.InnerText)
+            Dim fieldNode As XmlNode = TheNode.SelectSingleNode(XML_Field)
+            If fieldNode IsNot Nothing Then
+                GetXnodeString = fieldNode.InnerText
+                WriteToDebugLog("ReadFromXML", fieldNode.Name & ": " & fieldNode.InnerText)
             Else
                 GetXnodeString = ""
                 WriteToDebugLog("ReadFromXML", "Error occurred. Reason: " & XML_Field & " not found")
@@ -775,12 +775,12 @@ ErrorHandler:
 
     Private Function GetXnodeDate(ByVal TheNode As XmlNode, XML_Field As String) As DateTime
         Try
-            Dim rdoNode As XmlNode = TheNode.SelectSingleNode(XML_Field)
-            If rdoNode IsNot Nothing Then
+            Dim fieldNode As XmlNode = TheNode.SelectSingleNode(XML_Field)
+            If fieldNode IsNot Nothing Then
                 ' CDate parses with the current culture. A missing or unparsable date becomes the
                 ' current time.
-                GetXnodeDate = CDate(rdoNode.InnerText)
-                WriteToDebugLog("ReadFromXML", rdoNode.Name & ": " & rdoNode.InnerText)
+                GetXnodeDate = CDate(fieldNode.InnerText)
+                WriteToDebugLog("ReadFromXML", fieldNode.Name & ": " & fieldNode.InnerText)
             Else
                 GetXnodeDate = Now
                 WriteToDebugLog("ReadFromXML", "Error occurred. Reason: " & XML_Field & " not found")
@@ -794,13 +794,13 @@ ErrorHandler:
 
     Private Function GetXnodeInteger(ByVal TheNode As XmlNode, XML_Field As String) As Integer
         Try
-            Dim rdoNode As XmlNode = TheNode.SelectSingleNode(XML_Field)
-            If rdoNode IsNot Nothing Then
+            Dim fieldNode As XmlNode = TheNode.SelectSingleNode(XML_Field)
+            If fieldNode IsNot Nothing Then
 
                 ' CInt rounds text with a fraction to even, for example "2.5" gives 2. A missing
                 ' or unparsable value gives 0.
-                GetXnodeInteger = CInt(rdoNode.InnerText)
-                WriteToDebugLog("ReadFromXML", rdoNode.Name & ": " & rdoNode.InnerText)
+                GetXnodeInteger = CInt(fieldNode.InnerText)
+                WriteToDebugLog("ReadFromXML", fieldNode.Name & ": " & fieldNode.InnerText)
             Else
                 GetXnodeInteger = 0
                 WriteToDebugLog("ReadFromXML", "Error occurred. Reason: " & XML_Field & " not found")
