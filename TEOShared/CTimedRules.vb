@@ -659,20 +659,20 @@ ErrorHandler:
 
     Private Function GetXnodeRecipients(ByVal TheNode As XmlNode, XML_Field As String) As CRDORecipients
 
-        Dim LinkedParent As CRDORecipients
+        Dim recipients As CRDORecipients
         Dim anRDORecipient As CRDORecipient
         Dim subNode As XmlNode
 
         Try
 
-            LinkedParent = Nothing
+            recipients = Nothing
             anRDORecipient = Nothing
             Dim fieldNode As XmlNode = TheNode.SelectSingleNode(XML_Field)
 
             ' A missing field returns Nothing rather than an empty collection, so callers must
             ' allow for Nothing.
             If fieldNode IsNot Nothing Then
-                LinkedParent = New CRDORecipients
+                recipients = New CRDORecipients
                 For l As Integer = 0 To fieldNode.ChildNodes.Count - 1
 
                     anRDORecipient = New CRDORecipient
@@ -690,12 +690,12 @@ ErrorHandler:
 
                         WriteToDebugLog("ReadFromXML", "Recipient " & l + 1 & ": " & anRDORecipient.DisplayName)
 
-                        LinkedParent.Add(anRDORecipient)
+                        recipients.Add(anRDORecipient)
                     End If
 
                     anRDORecipient = Nothing
                 Next
-                Return LinkedParent
+                Return recipients
 
             Else
                 WriteToDebugLog("ReadFromXML", "Error occurred. Reason: " & XML_Field & " not found")
