@@ -1559,31 +1559,31 @@ ErrorHandler:
         ' read as cleared, complete and flagged, and other values add no text.
         On Error GoTo ErrorHandler
         Dim result As String = ""
-        Dim doComma As String = CBool(False)
+        Dim doComma As Boolean = False
 
         If NotificationWanted Then
-            If CBool(doComma) Then
+            If doComma Then
                 result = result & " and "
             End If
             result = result + "notification wanted"
             doComma = True
         End If
         If CategoryChangeWanted Then
-            If CBool(doComma) Then
+            If doComma Then
                 result = result & " and "
             End If
             result = result + "add category '" + CategoryName + "' replacement '" + ReplacementCategoryName + "'"
             doComma = True
         End If
         If ClearAllCategoriesWanted Then
-            If CBool(doComma) Then
+            If doComma Then
                 result = result & " and "
             End If
             result = result + "clear all categories"
             doComma = True
         End If
         If MarkAsUnreadWanted Then
-            If CBool(doComma) Then
+            If doComma Then
                 result = result + " and "
             End If
             If MarkAsUnreadValue Then
@@ -1594,7 +1594,7 @@ ErrorHandler:
             doComma = True
         End If
         If SetImportanceWanted Then
-            If CBool(doComma) Then
+            If doComma Then
                 result = result & " and "
             End If
             If SetImportance = rdoImportance.olImportanceHigh Then
@@ -1607,7 +1607,7 @@ ErrorHandler:
             doComma = True
         End If
         If FlagStatusWanted Then
-            If CBool(doComma) Then
+            If doComma Then
                 result = result + " and "
             End If
             If FlagStatus = 0 Then
@@ -1620,7 +1620,7 @@ ErrorHandler:
             doComma = True
         End If
         If FlagDueDateWanted Then
-            If CBool(doComma) Then
+            If doComma Then
                 result = result + " and "
             End If
             If FlagDueDateAgeUnits = DateInterval.Minute Then
@@ -1655,7 +1655,7 @@ ErrorHandler:
             doComma = True
         End If
         If ModifySubjectWanted Then
-            If CBool(doComma) Then
+            If doComma Then
                 result = result & " and "
             End If
             Select Case ModifySubject
@@ -1673,7 +1673,7 @@ ErrorHandler:
         If CopyToFoldersWanted Then
             Dim actionCopyToFolders As CRDOFolders = CopyToFolders
             Dim actionCRDOFolder As CRDOFolder
-            If CBool(doComma) Then
+            If doComma Then
                 result = result & " and "
             End If
             If actionCopyToFolders.Count > 0 Then
@@ -1698,7 +1698,7 @@ ErrorHandler:
         If MoveToFoldersWanted Then
             Dim actionMoveToFolders As CRDOFolders = MoveToFolders
             Dim actionCRDOFolder As CRDOFolder
-            If CBool(doComma) Then
+            If doComma Then
                 result = result & " and "
             End If
             If actionMoveToFolders.Count > 0 Then
@@ -1721,49 +1721,49 @@ ErrorHandler:
             actionMoveToFolders = Nothing
         End If
         If PromptForFolderWanted Then
-            If CBool(doComma) Then
+            If doComma Then
                 result = result & " and "
             End If
             result = result + "prompt for a folder"
             doComma = True
         End If
         If ForwardWanted Then
-            If CBool(doComma) Then
+            If doComma Then
                 result = result & " and "
             End If
             result = result + "forward the item to " + m_actionForwardTo.AsAList("; ")
             doComma = True
         End If
         If ForwardAsAttachmentWanted Then
-            If CBool(doComma) Then
+            If doComma Then
                 result = result & " and "
             End If
             result = result + "forward the item as an attachment to " + m_actionForwardAsAttachmentTo.AsAList("; ")
             doComma = True
         End If
         If ReplyWanted Then
-            If CBool(doComma) Then
+            If doComma Then
                 result = result & " and "
             End If
             result = result & "reply to the item"
             doComma = True
         End If
         If SendEmailWanted Then
-            If CBool(doComma) Then
+            If doComma Then
                 result = result & " and "
             End If
             result = result + "send email with subject " + SendEmailSubject
             doComma = True
         End If
         If DeleteWanted Then
-            If CBool(doComma) Then
+            If doComma Then
                 result = result & " and "
             End If
             result = result & "delete the item"
             doComma = True
         End If
         If PermanentlyDeleteWanted Then
-            If CBool(doComma) Then
+            If doComma Then
                 result = result & " and "
             End If
             result = result & "permanently delete the item"
