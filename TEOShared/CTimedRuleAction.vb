@@ -2415,7 +2415,7 @@ ErrorHandler:
         ' thread.
         On Error GoTo ErrorHandler
         Dim partin As Word.Range
-        Dim result As Boolean = CBool(False)
+        Dim result As Boolean = False
         Dim lastLineNumber As Long = 2
 
         lastLineNumber = 4
@@ -2427,27 +2427,27 @@ ErrorHandler:
         partin.Select()
 
         lastLineNumber = 8
-        Dim containsNative As Boolean = CBool(False)
+        Dim containsNative As Boolean = False
         Dim priorData As String = ""
         Dim priorFormat As String = DataFormats.UnicodeText
         If System.Windows.Forms.Clipboard.ContainsData(System.Windows.Forms.DataFormats.Html) Then
             priorFormat = DataFormats.Html
-            containsNative = CBool(True)
+            containsNative = True
         ElseIf Clipboard.ContainsData(DataFormats.Rtf) Then
             priorFormat = DataFormats.Rtf
-            containsNative = CBool(True)
+            containsNative = True
         ElseIf Clipboard.ContainsData(DataFormats.StringFormat) Then
             priorFormat = DataFormats.StringFormat
-            containsNative = CBool(True)
+            containsNative = True
         ElseIf Clipboard.ContainsData(DataFormats.Text) Then
             priorFormat = DataFormats.Text
-            containsNative = CBool(True)
+            containsNative = True
         ElseIf Clipboard.ContainsData(DataFormats.UnicodeText) Then
             priorFormat = DataFormats.UnicodeText
-            containsNative = CBool(True)
+            containsNative = True
         ElseIf Clipboard.ContainsData(DataFormats.OemText) Then
             priorFormat = DataFormats.OemText
-            containsNative = CBool(True)
+            containsNative = True
         End If
 
         ' Only the one format chosen above is saved and restored. Any other formats the
@@ -2464,7 +2464,7 @@ ErrorHandler:
         If formatStyleWanted = OlBodyFormat.olFormatPlain Then
 
             lastLineNumber = 121
-            System.Windows.Forms.Clipboard.SetData(DataFormats.Text, CType(textToInsert, Object))
+            System.Windows.Forms.Clipboard.SetData(DataFormats.Text, textToInsert)
             lastLineNumber = 122
             partin.Paste()
 
@@ -2473,7 +2473,7 @@ ErrorHandler:
             ' Paste if that raises. Resume Next stays in force for the rest of the method, so
             ' later errors no longer reach the handler.
             lastLineNumber = 123
-            System.Windows.Forms.Clipboard.SetData(DataFormats.Text, CType(textToInsert, Object))
+            System.Windows.Forms.Clipboard.SetData(DataFormats.Text, textToInsert)
 
             lastLineNumber = 124
             On Error Resume Next
@@ -2487,7 +2487,7 @@ ErrorHandler:
         Else
 
             lastLineNumber = 125
-            System.Windows.Forms.Clipboard.SetData(DataFormats.Rtf, CType(rtfToInsert, Object))
+            System.Windows.Forms.Clipboard.SetData(DataFormats.Rtf, rtfToInsert)
             lastLineNumber = 126
 
             ' False keeps the RTF's own formatting. True makes the pasted text take on the
@@ -2505,7 +2505,7 @@ ErrorHandler:
         ' Restoring is skipped when nothing was saved or the saved data was empty. In that
         ' case the clipboard is left holding the inserted text.
         If priorData <> "" Then
-            System.Windows.Forms.Clipboard.SetData(priorFormat, CType(priorData, Object))
+            System.Windows.Forms.Clipboard.SetData(priorFormat, priorData)
         End If
 
         'ISS-7956  overlay problem
@@ -2515,7 +2515,7 @@ ErrorHandler:
         Thread.Sleep(10)
         partin = Nothing
         myWordDoc = Nothing
-        result = CBool(True)
+        result = True
         InsertTextAtStart = result
         Exit Function
 ErrorHandler:
