@@ -2357,10 +2357,9 @@ ErrorHandler:
         insp = Mail.GetInspector
         wdDoc = CType(insp.WordEditor(), Word.Document)
         If Not insp Is Nothing Then
-            ' OlBodyFormat value 1 is olFormatPlain. Every other body format, HTML included,
-            ' keeps the rich-text path. InsertTextAtStart therefore only ever receives plain
-            ' or rich text from here.
-            If insp.CurrentItem.BodyFormat = 1 Then formatStyleWanted = OlBodyFormat.olFormatPlain
+            ' Every body format but plain, HTML included, keeps the rich-text path.
+            ' InsertTextAtStart therefore only ever receives plain or rich text from here.
+            If insp.CurrentItem.BodyFormat = OlBodyFormat.olFormatPlain Then formatStyleWanted = OlBodyFormat.olFormatPlain
             Err.Clear()
 
 
