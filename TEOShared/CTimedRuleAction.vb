@@ -2023,12 +2023,12 @@ ErrorHandler:
         Dim DateFormat As String
         Dim DateTarget As DateTime
 
-        Dim KeyWordFound As Boolean = False
+        Dim NoKeyWordLeft As Boolean = False
         ' Date-Time keywords
         Dim CounterStart As Integer
         Dim TextBetween As String
         Dim sTempResult As String
-        While KeyWordFound = False
+        While NoKeyWordLeft = False
             ' Each pass takes the first token starting "<received date" up to its ">". It
             ' formats the date and replaces every copy of that exact token text. The loop ends
             ' when no such token is left, or the first one has no ">" and stays as it is, so
@@ -2064,13 +2064,13 @@ ErrorHandler:
                 sTempResult = Replace(sTempResult, ":", "-")
                 returnStr = Replace(returnStr, TextBetween, sTempResult, , , CompareMethod.Text)
             Else
-                KeyWordFound = True
+                NoKeyWordLeft = True
             End If
         End While
         lastLineNumber = 8
-        KeyWordFound = False
+        NoKeyWordLeft = False
 
-        While KeyWordFound = False
+        While NoKeyWordLeft = False
             ' Client submit date uses SentOn, falling back to CreationTime when that is unset.
             ' Token and format rules are the same as for received date.
             If returnStr.IndexOf("<client submit date", StringComparison.InvariantCultureIgnoreCase) >= 0 Then
@@ -2096,15 +2096,15 @@ ErrorHandler:
 
                 returnStr = Replace(returnStr, TextBetween, sTempResult, , , CompareMethod.Text)
             Else
-                KeyWordFound = True
+                NoKeyWordLeft = True
 
             End If
         End While
 
         lastLineNumber = 10
-        KeyWordFound = False
+        NoKeyWordLeft = False
 
-        While KeyWordFound = False
+        While NoKeyWordLeft = False
             If returnStr.IndexOf("<today date", StringComparison.InvariantCultureIgnoreCase) >= 0 Then
                 CounterStart = returnStr.IndexOf("<today date", StringComparison.InvariantCultureIgnoreCase)
                 TextBetween = returnStr.Substring(CounterStart, returnStr.Length - CounterStart)
@@ -2121,14 +2121,14 @@ ErrorHandler:
                 sTempResult = Replace(sTempResult, ":", "-")
                 returnStr = Replace(returnStr, TextBetween, sTempResult, , , CompareMethod.Text)
             Else
-                KeyWordFound = True
+                NoKeyWordLeft = True
             End If
         End While
 
         lastLineNumber = 12
-        KeyWordFound = False
+        NoKeyWordLeft = False
 
-        While KeyWordFound = False
+        While NoKeyWordLeft = False
             If returnStr.IndexOf("<last modified date", StringComparison.InvariantCultureIgnoreCase) >= 0 Then
                 CounterStart = returnStr.IndexOf("<last modified date", StringComparison.InvariantCultureIgnoreCase)
                 TextBetween = returnStr.Substring(CounterStart, returnStr.Length - CounterStart)
@@ -2148,7 +2148,7 @@ ErrorHandler:
                 sTempResult = Replace(sTempResult, ":", "-")
                 returnStr = Replace(returnStr, TextBetween, sTempResult, , , CompareMethod.Text)
             Else
-                KeyWordFound = True
+                NoKeyWordLeft = True
             End If
         End While
 
