@@ -672,7 +672,7 @@ ErrorHandler:
         Return buffer
 ErrorHandler:
         Dim errText As String = "Error occurred.  Reason: " & Err.Description
-        YSUtil_MsgBox(errText, 0, "TimedEmailOrganizer.CTimedRuleAction.CorrectLength")
+        YSUtil_MsgBox(errText, MsgBoxStyle.OkOnly, "TimedEmailOrganizer.CTimedRuleAction.CorrectLength")
     End Function
 
     ' Prompt for a folder
@@ -2565,7 +2565,7 @@ ErrorHandler:
         Return True
 ErrorHandler:
         Dim errText As String = "Error occurred.  Reason: " & Err.Description
-        YSUtil_MsgBox(errText, 0, "TimedEmailOrganizer.StartTimer")
+        YSUtil_MsgBox(errText, MsgBoxStyle.OkOnly, "TimedEmailOrganizer.StartTimer")
         Return False
     End Function
 

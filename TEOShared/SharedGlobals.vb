@@ -121,8 +121,8 @@ Public Module SharedGlobals
 ' Start errors are reported through YSUtil_MsgBox and return False, so callers only see the
 ' Boolean.
 errHandler:
-        YSUtil_MsgBox("Error occurred.  Reason: " & Err.Description, 0, "TimedEmailOrganizer.Execute")
-        YSUtil_MsgBox("Error occurred processing: " & exeFile, 0, "TimedEmailOrganizer.Execute")
+        YSUtil_MsgBox("Error occurred.  Reason: " & Err.Description, vbOKOnly, "TimedEmailOrganizer.Execute")
+        YSUtil_MsgBox("Error occurred processing: " & exeFile, vbOKOnly, "TimedEmailOrganizer.Execute")
         Return False
     End Function
 
@@ -162,7 +162,7 @@ errHandler:
         Exit Sub
 
 errHandler:
-        YSUtil_MsgBox("Error occurred.  Reason: " & Err.Description & "; dataFile Path: " & dataFile, 0, "TimedEmailOrganizer.WriteTodataFile")
+        YSUtil_MsgBox("Error occurred.  Reason: " & Err.Description & "; dataFile Path: " & dataFile, vbOKOnly, "TimedEmailOrganizer.WriteTodataFile")
         Err.Clear()
     End Sub
     Public Sub WriteToDebugLog(ByVal moduleName As String, ByVal message As String)
@@ -255,7 +255,7 @@ errHandler:
 
 errHandler:
         MsgBox("Error occurred.  Reason: " & Err.Description, , "GetAppDataFolder")
-        YSUtil_MsgBox("Error occurred.  Reason: " & Err.Description, 0, "YSUtil.GetAppDataFolder")
+        YSUtil_MsgBox("Error occurred.  Reason: " & Err.Description, vbOKOnly, "YSUtil.GetAppDataFolder")
 
         Return appDataFolder
     End Function
@@ -297,7 +297,7 @@ errHandler:
 
 errHandler:
         MsgBox("Error occurred.  Reason: " & Err.Description, , "GetUserDefaultFolder")
-        YSUtil_MsgBox("Error occurred.  Reason: " & Err.Description, 0, "YSUtil.GetUserDefaultFolder")
+        YSUtil_MsgBox("Error occurred.  Reason: " & Err.Description, vbOKOnly, "YSUtil.GetUserDefaultFolder")
 
         ' On error the result is "C:\" rather than an empty string.
         Return currentUserDefaultFolder
@@ -320,7 +320,7 @@ errHandler:
             Try
                 tempRdoSession = CreateObject("SSOutlook.SSRDOSession")
             Catch ex As Exception
-                YSUtil_MsgBox("Error occurred creating SSRDOSession in " & ex.Source & ": " & ex.Message, 0, "TimedEmailOrganizer.StartRDOSession (from " & caller & ")")
+                YSUtil_MsgBox("Error occurred creating SSRDOSession in " & ex.Source & ": " & ex.Message, vbOKOnly, "TimedEmailOrganizer.StartRDOSession (from " & caller & ")")
                 YSUtil_MsgBox("More Information => StackTrace: " & Err.GetException().StackTrace, vbOKOnly, "TimedEmailOrganizer.StartRDOSession")
                 Return rdoSession
             End Try
@@ -392,7 +392,7 @@ errHandler:
             End If
             rdoSession = tempRdoSession
         Catch ex As Exception
-            YSUtil_MsgBox("Error occurred creating SSRDOSession in " & ex.Source & ": " & ex.Message, 0, "TimedEmailOrganizer.StartRDOSession (from " & caller & ")")
+            YSUtil_MsgBox("Error occurred creating SSRDOSession in " & ex.Source & ": " & ex.Message, vbOKOnly, "TimedEmailOrganizer.StartRDOSession (from " & caller & ")")
             YSUtil_MsgBox("More Information => StackTrace: " & Err.GetException().StackTrace, vbOKOnly, "TimedEmailOrganizer.StartRDOSession")
             rdoSession = Nothing
         End Try
