@@ -10,12 +10,12 @@ Public Class CLog
         Dim logFilePathName As String
 
         Dim strm As System.IO.StreamWriter
-        Dim path As String
+        Dim logLine As String
 
         logFilePathName = SharedGlobals.YSUtil_GetAppDataFolder(False) & ERRFILENAME
         logFilePathName = GetSetting(SharedGlobals.YSUtil_GetAppTitle, "ElnetoSoftware", "LogFilePathName", logFilePathName)
 
-        path = Now & vbTab & moduleName & vbTab & title & vbTab & message
+        logLine = Now & vbTab & moduleName & vbTab & title & vbTab & message
 
         Dim logFileMutex As New System.Threading.Mutex(False, "D432EAFA-2C3C-4DDE-8807-DEBDFB152E3E")
         logFileMutex.WaitOne()
@@ -24,7 +24,7 @@ Public Class CLog
         Else
             strm = New System.IO.StreamWriter(logFilePathName, False)
         End If
-        strm.WriteLine(path)
+        strm.WriteLine(logLine)
         strm.Flush()
 
         strm.Close()
