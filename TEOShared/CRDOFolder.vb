@@ -16,10 +16,10 @@ Public Class CRDOFolder
 
     Public Property UseEmailFolderEvents() As Boolean
         Get
-            UseEmailFolderEvents = Trim(CStr(m_UseEmailFolderEvents))
+            UseEmailFolderEvents = m_UseEmailFolderEvents
         End Get
         Set(ByVal value As Boolean)
-            m_UseEmailFolderEvents = Trim(CStr(value))
+            m_UseEmailFolderEvents = value
         End Set
     End Property
 
