@@ -169,7 +169,7 @@ PROC_ERR:
         Dim testFolder As CRDOFolder
         ' Reported in the error message to show how far the loop got before it failed.
         Dim lineAt As Integer = 2
-        Dim canFind As Boolean = False
+        Dim found As Boolean = False
         '
         For i = 0 To m_rdoFolders.Count - 1
             '
@@ -178,7 +178,7 @@ PROC_ERR:
             If testFolder.EntryId <> "" Then
                 lineAt = 6
                 If testFolder.EntryId = myRDOFolder.EntryId Then
-                    canFind = True
+                    found = True
                     Exit For
                 End If
             End If
@@ -186,7 +186,7 @@ PROC_ERR:
             testFolder = Nothing
         Next i
         '
-        Return canFind
+        Return found
         '
 PROC_ERR:
         YSUtil_MsgBox("Error occurred at line " & lineAt & ". Reason: " & Err.Description, MsgBoxResult.Ok, "TimedEmailOrganizer.CRDOFolders.Find")
