@@ -2413,17 +2413,17 @@ ErrorHandler:
         ' and the earlier contents are put back. Windows Forms clipboard calls need an STA
         ' thread.
         On Error GoTo ErrorHandler
-        Dim partin As Word.Range
+        Dim startRange As Word.Range
         Dim result As Boolean = False
         Dim lastLineNumber As Long = 2
 
         lastLineNumber = 4
 
         ' A collapsed range at 0 is the very start of the body.
-        partin = myWordDoc.Range(0, 0)
+        startRange = myWordDoc.Range(0, 0)
 
         lastLineNumber = 6
-        partin.Select()
+        startRange.Select()
 
         lastLineNumber = 8
         Dim containsNative As Boolean = False
@@ -2465,7 +2465,7 @@ ErrorHandler:
             lastLineNumber = 121
             System.Windows.Forms.Clipboard.SetData(DataFormats.Text, textToInsert)
             lastLineNumber = 122
-            partin.Paste()
+            startRange.Paste()
 
         ElseIf formatStyleWanted = OlBodyFormat.olFormatUnspecified Then
             ' Unspecified format tries Word's default paste first and falls back to a plain
@@ -2477,9 +2477,9 @@ ErrorHandler:
             lastLineNumber = 124
             On Error Resume Next
             Err.Clear()
-            partin.PasteAndFormat(Word.WdRecoveryType.wdPasteDefault)
+            startRange.PasteAndFormat(Word.WdRecoveryType.wdPasteDefault)
             If Err.Number <> 0 Then
-                partin.Paste()
+                startRange.Paste()
                 Err.Clear()
             End If
             SendKeys.Send("{END}")
@@ -2493,9 +2493,9 @@ ErrorHandler:
             ' surrounding formatting. TextInsert passes its AdoptFont here, and of the shown
             ' callers only the reply path sets it.
             If ClearFormat = False Then
-                partin.PasteAndFormat(Word.WdRecoveryType.wdFormatOriginalFormatting)
+                startRange.PasteAndFormat(Word.WdRecoveryType.wdFormatOriginalFormatting)
             Else
-                partin.PasteAndFormat(Word.WdRecoveryType.wdFormatSurroundingFormattingWithEmphasis)
+                startRange.PasteAndFormat(Word.WdRecoveryType.wdFormatSurroundingFormattingWithEmphasis)
             End If
         End If
 
@@ -2508,11 +2508,11 @@ ErrorHandler:
         End If
 
         'ISS-7956  overlay problem
-        partin.MoveStart() 'end the selection, or it overlays the next entry
+        startRange.MoveStart() 'end the selection, or it overlays the next entry
 
         System.Windows.Forms.Application.DoEvents()
         Thread.Sleep(10)
-        partin = Nothing
+        startRange = Nothing
         myWordDoc = Nothing
         result = True
         InsertTextAtStart = result
