@@ -239,13 +239,13 @@ errHandler:
         ' RawPathOnly only drops the subfolder. The documents folder is always included, e.g.
         ' "C:\Users\Name\Documents\Elneto Software\".
         If RawPathOnly = False Then
-            Dim tempStr As String
+            Dim subfolder As String
             If Right$(folderName, 1) = "\" Then
-                tempStr = "Elneto Software\"
+                subfolder = "Elneto Software\"
             Else
-                tempStr = "\Elneto Software\"
+                subfolder = "\Elneto Software\"
             End If
-            folderName &= tempStr
+            folderName &= subfolder
         End If
 
 
