@@ -32,7 +32,7 @@ Public Class CRDOFolders
         Dim myName As String
         Dim myFullPathName As String
         Dim SetName As String
-        Dim nCount As Integer
+        Dim lastSlot As Integer
         Dim i As Integer
         '
         If OutgoingSetWanted Then
@@ -43,9 +43,9 @@ Public Class CRDOFolders
         ' Subtracting one turns the saved count into the last slot index; with no saved count the
         ' default "0" gives -1 and the loop does not run. A non-numeric value raises an error here
         ' and the method returns False.
-        nCount = CInt(GetSetting(YSUtil_GetAppTitle, "TimedEmailOrganizer", "SavedFolderCount" & SetName, "0")) - 1
+        lastSlot = CInt(GetSetting(YSUtil_GetAppTitle, "TimedEmailOrganizer", "SavedFolderCount" & SetName, "0")) - 1
         '
-        For i = 0 To nCount
+        For i = 0 To lastSlot
 
             myRDOFolder = New CRDOFolder
             '
