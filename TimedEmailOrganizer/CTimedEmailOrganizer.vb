@@ -225,7 +225,7 @@ E_Handler:
         myRules = Nothing
         Exit Sub
 E_Handler:
-        YSUtil_MsgBox("Error occurred.  Reason: " & Err.Description, 0, "TimedEmailOrganizer.MapFolders")
+        YSUtil_MsgBox("Error occurred.  Reason: " & Err.Description, MsgBoxStyle.OkOnly, "TimedEmailOrganizer.MapFolders")
     End Sub
 
     Private Function ElnetoInterfaceEngine_IModuleAPI_YSExplorerClose(explorer As Microsoft.Office.Interop.Outlook.Explorer) As Integer Implements IModuleAPI.YSExplorerClose
