@@ -46,7 +46,7 @@ Partial Public Class CPowerRule
         rdoSession.MAPIOBJECT = olNS.MAPIOBJECT
 
         Dim oneOffEntryID As String
-        Dim rdoAddrEntry As Outlook.AddressEntry
+        Dim olAddrEntry As Outlook.AddressEntry
         Dim olRecipients As Outlook.Recipients
         Dim olRecipient As Outlook.Recipient
         Dim numRecipients As Integer
@@ -218,16 +218,16 @@ Partial Public Class CPowerRule
                             If result = False Then
                                 If entryID <> "" Then
                                     ' A stored entry ID that no longer opens raises an error here.
-                                    ' The error is suppressed and rdoAddrEntry stays Nothing,
+                                    ' The error is suppressed and olAddrEntry stays Nothing,
                                     ' because each recipient pass clears it.
                                     On Error Resume Next
-                                    rdoAddrEntry = olNS.GetAddressEntryFromID(entryID)
+                                    olAddrEntry = olNS.GetAddressEntryFromID(entryID)
                                     Err.Clear()
                                     ' The normal handler is restored at once, so later failures
                                     ' still reach ErrHandler.
                                     On Error GoTo ErrHandler
-                                    If rdoAddrEntry IsNot Nothing Then
-                                        olRecipient.AddressEntry = rdoAddrEntry
+                                    If olAddrEntry IsNot Nothing Then
+                                        olRecipient.AddressEntry = olAddrEntry
                                     Else
                                         WriteToLog("RestoreExceptionsFromNode", "Warning: Failed to resolve " & recipName & " with address " & address)
                                     End If
@@ -237,7 +237,7 @@ Partial Public Class CPowerRule
                                     Else
                                         result = True
                                     End If
-                                    rdoAddrEntry = Nothing
+                                    olAddrEntry = Nothing
                                 End If
                             End If
 
@@ -246,9 +246,9 @@ Partial Public Class CPowerRule
                                 ' type and address, so the recipient points at the saved address
                                 ' even when no address book holds it.
                                 oneOffEntryID = rdoSession.CreateOneOffEntryID(recipName, exchType, address)
-                                rdoAddrEntry = olNS.GetAddressEntryFromID(oneOffEntryID)
-                                result = olNS.CompareEntryIDs(olRecipient.AddressEntry.ID, rdoAddrEntry.ID)
-                                olRecipient.AddressEntry = rdoAddrEntry
+                                olAddrEntry = olNS.GetAddressEntryFromID(oneOffEntryID)
+                                result = olNS.CompareEntryIDs(olRecipient.AddressEntry.ID, olAddrEntry.ID)
+                                olRecipient.AddressEntry = olAddrEntry
                             End If
                             olRecipient.Type = Outlook.OlMailRecipientType.olTo
 
@@ -277,7 +277,7 @@ Partial Public Class CPowerRule
                             End If
 
                             'do not call releaseobject
-                            rdoAddrEntry = Nothing
+                            olAddrEntry = Nothing
                             olRecipient = Nothing
                         Next recipIndex
 
@@ -454,11 +454,11 @@ Partial Public Class CPowerRule
                             If result = False Then
                                 If entryID <> "" Then
                                     On Error Resume Next
-                                    rdoAddrEntry = olNS.GetAddressEntryFromID(entryID)
+                                    olAddrEntry = olNS.GetAddressEntryFromID(entryID)
                                     Err.Clear()
                                     On Error GoTo ErrHandler
-                                    If rdoAddrEntry IsNot Nothing Then
-                                        olRecipient.AddressEntry = rdoAddrEntry
+                                    If olAddrEntry IsNot Nothing Then
+                                        olRecipient.AddressEntry = olAddrEntry
                                     Else
                                         WriteToLog("RestoreConditionsFromNode", "Warning: Failed to resolve " & recipName & " with address " & address)
                                     End If
@@ -468,15 +468,15 @@ Partial Public Class CPowerRule
                                     Else
                                         result = True
                                     End If
-                                    rdoAddrEntry = Nothing
+                                    olAddrEntry = Nothing
                                 End If
                             End If
 
                             If result = False Then
                                 oneOffEntryID = rdoSession.CreateOneOffEntryID(recipName, exchType, address)
-                                rdoAddrEntry = olNS.GetAddressEntryFromID(oneOffEntryID)
-                                result = olNS.CompareEntryIDs(olRecipient.AddressEntry.ID, rdoAddrEntry.ID)
-                                olRecipient.AddressEntry = rdoAddrEntry
+                                olAddrEntry = olNS.GetAddressEntryFromID(oneOffEntryID)
+                                result = olNS.CompareEntryIDs(olRecipient.AddressEntry.ID, olAddrEntry.ID)
+                                olRecipient.AddressEntry = olAddrEntry
                             End If
                             olRecipient.Type = Outlook.OlMailRecipientType.olTo
 
@@ -504,7 +504,7 @@ Partial Public Class CPowerRule
                             End If
 
                             'do not call releaseobject
-                            rdoAddrEntry = Nothing
+                            olAddrEntry = Nothing
                             olRecipient = Nothing
                         Next recipIndex
 
