@@ -1098,9 +1098,9 @@ ErrorHandler:
         If myRDOEmail IsNot Nothing Then
             SharedGlobals.WriteToLog("SendEmail", "Sending email with subject " & myRDOEmail.Subject)
         End If
-        Dim newCRDOEmail As RDOMail = myRDOSession.GetDefaultFolder(rdoDefaultFolders.olFolderDrafts).Items.Add(rdoItemType.olMailItem)
+        Dim newRDOEmail As RDOMail = myRDOSession.GetDefaultFolder(rdoDefaultFolders.olFolderDrafts).Items.Add(rdoItemType.olMailItem)
         Dim myRecipient As CRDORecipient
-        Dim recipsTo As RDORecipients = newCRDOEmail.Recipients
+        Dim recipsTo As RDORecipients = newRDOEmail.Recipients
         For j As Integer = 0 To m_actionSendEmailTo.Count - 1
             myRecipient = m_actionSendEmailTo.Item(j)
 
@@ -1129,7 +1129,7 @@ ErrorHandler:
             SharedGlobals.WriteToLog("SendEmail", "Failed to resolve all BCC recipients")
         End If
 
-        newCRDOEmail.Subject = m_actionSendEmailSubject
+        newRDOEmail.Subject = m_actionSendEmailSubject
 
         'ISS-7322 Avoid a second SendEmail
         'Write a UserProperty to SendEmail, when this function is complete. 
@@ -1137,17 +1137,17 @@ ErrorHandler:
 
         ' By this point the source mail already carries the TEO:SendEmail marker, so a failure
         ' from here on still leaves it marked.
-        newCRDOEmail.Save()
+        newRDOEmail.Save()
 
         ' With myRDOEmail Nothing, date keywords fall back to TargetTime. It is not passed
         ' here and so holds DateTime's default value.
         Dim sendEmailBody As String = ReplaceKeywords(myRDOEmail, m_actionSendEmailBody, Nothing)
 
-        TextInsert(newCRDOEmail, "", sendEmailBody, False, Nothing)
-        SharedGlobals.WriteToLog("SendEmail", "Sending email with subject " & newCRDOEmail.Subject)
+        TextInsert(newRDOEmail, "", sendEmailBody, False, Nothing)
+        SharedGlobals.WriteToLog("SendEmail", "Sending email with subject " & newRDOEmail.Subject)
 
         recipsTo = Nothing
-        newCRDOEmail = Nothing
+        newRDOEmail = Nothing
         Return True
 ErrorHandler:
         Dim errText As String = "Error occurred.  Reason: " & Err.Description
@@ -1170,14 +1170,14 @@ ErrorHandler:
             Return True
         End If
         SharedGlobals.WriteToLog("ForwardEmail", "Forwarding email with subject " & myRDOEmail.Subject)
-        Dim newCRDOEmail As RDOMail = myRDOEmail.Forward()
+        Dim newRDOEmail As RDOMail = myRDOEmail.Forward()
         ' Marked as forwarded?
         myRDOEmail.Save()
         Dim myRecipient As CRDORecipient
         ' To, CC and BCC all go into the forward's one Recipients collection, and the type
         ' passed to AddEx keeps them apart. ResolveAll runs again after each group, but for CC
         ' and BCC only when that group is non-empty.
-        Dim recipsTo As RDORecipients = newCRDOEmail.Recipients
+        Dim recipsTo As RDORecipients = newRDOEmail.Recipients
         For j As Integer = 0 To m_actionForwardTo.Count - 1
             myRecipient = m_actionForwardTo.Item(j)
 
@@ -1216,13 +1216,13 @@ ErrorHandler:
 
         ' Unresolved recipients are only logged, and the forward is sent anyway. No body text
         ' is inserted on this path, unlike the send actions that go through TextInsert.
-        newCRDOEmail.Send()
-        SharedGlobals.WriteToLog("ForwardEmailAsAttachment", "Forwarded email with subject " & newCRDOEmail.Subject)
+        newRDOEmail.Send()
+        SharedGlobals.WriteToLog("ForwardEmailAsAttachment", "Forwarded email with subject " & newRDOEmail.Subject)
 
         UserPropertyAdd(myRDOEmail, "TEO:" & "ForwardedEmail")
 
         recipsTo = Nothing
-        newCRDOEmail = Nothing
+        newRDOEmail = Nothing
         Return True
 
 ErrorHandler:
@@ -1246,9 +1246,9 @@ ErrorHandler:
         SharedGlobals.WriteToLog("ForwardEmailAsAttachment", "Forwarding email with subject " & myRDOEmail.Subject)
         ' The attachment-style forward is a new draft in Drafts, not a Forward of the
         ' original. Only the configured subject, body and the .msg attachment carry over.
-        Dim newCRDOEmail As RDOMail = myRDOSession.GetDefaultFolder(rdoDefaultFolders.olFolderDrafts).Items.Add(rdoItemType.olMailItem)
+        Dim newRDOEmail As RDOMail = myRDOSession.GetDefaultFolder(rdoDefaultFolders.olFolderDrafts).Items.Add(rdoItemType.olMailItem)
         Dim myRecipient As CRDORecipient
-        Dim recipsTo As RDORecipients = newCRDOEmail.Recipients
+        Dim recipsTo As RDORecipients = newRDOEmail.Recipients
         For j As Integer = 0 To m_actionForwardAsAttachmentTo.Count - 1
             myRecipient = m_actionForwardAsAttachmentTo.Item(j)
 
@@ -1285,7 +1285,7 @@ ErrorHandler:
             SharedGlobals.WriteToLog("ForwardEmailAsAttachment", "Failed to resolve all BCC recipients")
         End If
 
-        newCRDOEmail.Subject = m_actionForwardAsAttachmentSubject
+        newRDOEmail.Subject = m_actionForwardAsAttachmentSubject
 
         Dim forwardEmailBody As String = ReplaceKeywords(myRDOEmail, m_actionForwardAsAttachmentBody, Nothing)
 
@@ -1306,13 +1306,13 @@ ErrorHandler:
         ' olMSGUnicode is the Outlook save-as type for a Unicode .msg file. The attachment is
         ' added from this path, so the file must still exist when Attachments.Add runs.
         myRDOEmail.SaveAs(tempFolder & tempFilename & ".msg", olMSGUnicode)
-        newCRDOEmail.Attachments.Add(tempFolder & tempFilename & ".msg")
-        newCRDOEmail.Save()
+        newRDOEmail.Attachments.Add(tempFolder & tempFilename & ".msg")
+        newRDOEmail.Save()
 
         ' TextInsert places the body above the draft's content and sends the draft through the
         ' timer. This line returns only after that send has run.
-        TextInsert(newCRDOEmail, "", forwardEmailBody, False, Nothing)
-        SharedGlobals.WriteToLog("ForwardEmailAsAttachment", "Forwarded email as attachment with subject " & newCRDOEmail.Subject)
+        TextInsert(newRDOEmail, "", forwardEmailBody, False, Nothing)
+        SharedGlobals.WriteToLog("ForwardEmailAsAttachment", "Forwarded email as attachment with subject " & newRDOEmail.Subject)
 
         UserPropertyAdd(myRDOEmail, "TEO:" & "ForwardedEmailAsAttachment")
         ' Deleted only after the draft was saved with the attachment and handed to the send.
@@ -1320,7 +1320,7 @@ ErrorHandler:
             My.Computer.FileSystem.DeleteFile(tempFolder & tempFilename & ".msg")
         End If
         recipsTo = Nothing
-        newCRDOEmail = Nothing
+        newRDOEmail = Nothing
         Return True
 ErrorHandler:
         Dim errText As String = "Error occurred.  Reason: " & Err.Description
@@ -1397,7 +1397,7 @@ ErrorHandler:
         End If
 
         SharedGlobals.WriteToLog("ModifyEmailSubject", "Modify Subject to email with subject " & myRDOEmail.Subject)
-        Dim newCRDOEmail As RDOMail = myRDOEmail.Reply()
+        Dim newRDOEmail As RDOMail = myRDOEmail.Reply()
 
         Dim existingSubject As String = myRDOEmail.Subject
         ' 0 replaces the subject, 1 puts the text before it and 2 after it, each joined by one
@@ -1413,11 +1413,11 @@ ErrorHandler:
         End Select
 
 
-        SharedGlobals.WriteToLog("ModifyEmailSubject", "Modify Email Subject is " & newCRDOEmail.Subject)
+        SharedGlobals.WriteToLog("ModifyEmailSubject", "Modify Email Subject is " & newRDOEmail.Subject)
 
         UserPropertyAdd(myRDOEmail, "TEO:" & "ModifyEmailSubject")
 
-        newCRDOEmail = Nothing
+        newRDOEmail = Nothing
         Return True
 ErrorHandler:
         Dim errText As String = "Error occurred.  Reason: " & Err.Description
