@@ -1692,11 +1692,11 @@ PROC_ERR:
             End If
 
             If myCondition.RepliedTo Then
-                If Not (lastVerbExecuted = 102 Or lastVerbExecuted = 103) Then
+                If Not (lastVerbExecuted = CTimedRuleAction.m_lastVerbReplyToSender Or lastVerbExecuted = CTimedRuleAction.m_lastVerbReplyToAll) Then
                     Return myAnswer
                 End If
             Else
-                If lastVerbExecuted = 102 Or lastVerbExecuted = 103 Then
+                If lastVerbExecuted = CTimedRuleAction.m_lastVerbReplyToSender Or lastVerbExecuted = CTimedRuleAction.m_lastVerbReplyToAll Then
                     Return myAnswer
                 End If
             End If

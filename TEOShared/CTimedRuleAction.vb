@@ -88,8 +88,8 @@ Public Class CTimedRuleAction
     ''' </summary>
     Private m_userChoosingFolder As Boolean
     Private WithEvents m_pickFoldersDialog As RDOSelectFoldersDialog
-    Private Const m_lastVerbReplyToSender As Integer = 102
-    Private Const m_lastVerbReplyToAll As Integer = 103
+    Friend Const m_lastVerbReplyToSender As Integer = 102
+    Friend Const m_lastVerbReplyToAll As Integer = 103
     Private Const m_lastVerbForward As Integer = 104
     ''' <summary>
     ''' Outlook's save-as type for a Unicode .msg file, passed to SaveAs.
