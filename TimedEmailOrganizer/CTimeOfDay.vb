@@ -100,8 +100,9 @@ Public Class CTimeOfDay
                 'Found Message That Hasnt Been Received For The Dated Time
 
                 TimeOfDayIndex = FetchTimeOfDay(TimedRule.Condition.HasNotBeenReceivedByTime)
-                ' The index comes from the by-time before it moves, and CInt rounds the hours. So
-                ' 09:20 becomes 09:00 on the next day, and the minutes are not kept.
+                ' The index comes from the by-time before it moves, and CInt rounds the hours, up to
+                ' 23. So 09:20 becomes 09:00 on the next day, 23:40 becomes 23:00, and the minutes
+                ' are not kept.
                 TimedRule.Condition.HasNotBeenReceivedByTime = FetchHasNotBeenReceivedByTimeAddOneDay(TimeOfDayIndex)
                 If TEOShared.SharedGlobals.m_RepeatActionForRule <> 0 Then
                   ' A by-time still ahead (such as tomorrow's) is left for a later check.
@@ -287,6 +288,6 @@ ErrorHandler:
   End Function
 
   Private Function FetchTimeOfDay(ByVal ThisDate As Date) As Integer
-    Return CInt(ThisDate.TimeOfDay.TotalHours)
+    Return Math.Min(CInt(ThisDate.TimeOfDay.TotalHours), 23)
   End Function
 End Class

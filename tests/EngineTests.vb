@@ -90,6 +90,24 @@ Public Class EngineTests
     End Sub
 
     <Fact>
+    Public Sub AByTimeInTheLastHalfHourMovesToTheNextDayAt23()
+        Dim rule As CTimedRule = WatchRule("Late status", "\\Mailbox\Inbox\Late")
+        rule.Condition.HasNotBeenReceivedWithinWanted = False
+        rule.Condition.HasNotBeenReceivedByWanted = True
+        rule.Condition.HasNotBeenReceivedByHours = 2
+        rule.Condition.HasNotBeenReceivedByTime = Now.Date.AddDays(-1).AddHours(23).AddMinutes(45)
+        Dim nextCheck As Date = Mailbox.Run(Function()
+                                                Mailbox.SaveRules(rule)
+                                                CheckTimeOfDayRules()
+                                                Dim rules As New CTimedRules
+                                                rules.Load("")
+                                                Mailbox.SaveRules()
+                                                Return rules(0).Condition.HasNotBeenReceivedByTime
+                                            End Function)
+        Assert.Equal(Now.Date.AddHours(23), nextCheck)
+    End Sub
+
+    <Fact>
     Public Sub AnHourWindowEndingInAMinuteIsCheckedWhenItEnds()
         Dim rule As CTimedRule = WatchRule("Noon status", "\\Mailbox\Inbox\Noon")
         rule.Condition.HasNotBeenReceivedWithinTime = Now.AddMinutes(-59)
